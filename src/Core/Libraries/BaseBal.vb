@@ -1,0 +1,6 @@
+Imports Core.Bals
+Namespace Global.Core.Libraries
+    Public MustInherit Class BaseBal
+
+    End Class
+End Namespace
