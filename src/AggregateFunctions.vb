@@ -61,7 +61,7 @@ Public Class AggregateFunctions
     ''' names in the where text must match the keys in whereParams.
     ''' </summary>
     Public Function GetAggregateFunctions(Optional ByVal selectString As String = "*", Optional ByVal whereString As String = "", Optional ByVal whereParams As Hashtable = Nothing, Optional ByVal orderbystring As String = "", Optional ByVal startRowNumber As Integer = 0, Optional ByVal endRowNumber As Integer = 0) As DataTable
-		Dim bo As New Core.Bals.Objects(_connectionString, _currentuserID)
+		Dim bo As New Bals.Objects(_connectionString, _currentuserID)
         Return bo.GetObjectRecords("AggregateFunction", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
 

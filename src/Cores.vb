@@ -67,7 +67,7 @@ Public Class Cores : Inherits BaseBal
     Public Function GetCores(Optional selectString As String = "*", Optional whereString As String = "", Optional whereParams As Hashtable = Nothing, Optional orderbystring As String = "", Optional startRowNumber As Integer = 0, Optional endRowNumber As Integer = 0) As DataTable
         ' Delegates to the generic record reader, using the record type "Core". The defaults
         ' of 0 for startRowNumber and endRowNumber are passed on unchanged.
-        Dim _objectsBal As New Core.Bals.Objects(Me._connectionString, Me._currentuserID)
+        Dim _objectsBal As New Bals.Objects(Me._connectionString, Me._currentuserID)
         Return _objectsBal.GetObjectRecords("Core", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
     'Een enkele Core ophalen

@@ -62,7 +62,7 @@ Public Class CriteriaFilterAssignments : Inherits BaseBal
     Public Function GetCriteriaFilterAssignments(Optional selectString As String = "*", Optional whereString As String = "", Optional whereParams As Hashtable = Nothing, Optional orderbystring As String = "", Optional startRowNumber As Integer = 0, Optional endRowNumber As Integer = 0) As DataTable
         ' Passes the record type "CriteriaFilterAssignment" and all of the caller's filters,
         ' sorting and row range to the shared reader.
-        Dim _objectsBal As New Core.Bals.Objects(Me._connectionString, Me._currentuserID)
+        Dim _objectsBal As New Bals.Objects(Me._connectionString, Me._currentuserID)
         Return _objectsBal.GetObjectRecords("CriteriaFilterAssignment", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
 

@@ -62,7 +62,7 @@ Public Class CriteriaFilterGroups : Inherits BaseBal
     Public Function GetCriteriaFilterGroups(Optional selectString As String = "*", Optional whereString As String = "", Optional whereParams As Hashtable = Nothing, Optional orderbystring As String = "", Optional startRowNumber As Integer = 0, Optional endRowNumber As Integer = 0) As DataTable
         ' Forwards to the shared reader with the record type "CriteriaFilterGroup". Empty
         ' where and order strings are passed through as given.
-        Dim _objectsBal As New Core.Bals.Objects(Me._connectionString, Me._currentuserID)
+        Dim _objectsBal As New Bals.Objects(Me._connectionString, Me._currentuserID)
         Return _objectsBal.GetObjectRecords("CriteriaFilterGroup", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
 

@@ -61,7 +61,7 @@ Public Class CriteriaOperators : Inherits BaseBal
     'Een collectie van CriteriaOperators ophalen
     Public Function GetCriteriaOperators(Optional selectString As String = "*", Optional whereString As String = "", Optional whereParams As Hashtable = Nothing, Optional orderbystring As String = "", Optional startRowNumber As Integer = 0, Optional endRowNumber As Integer = 0) As DataTable
         ' Forwards everything to the shared reader under the record type "CriteriaOperator".
-        Dim _objectsBal As New Core.Bals.Objects(Me._connectionString, Me._currentuserID)
+        Dim _objectsBal As New Bals.Objects(Me._connectionString, Me._currentuserID)
         Return _objectsBal.GetObjectRecords("CriteriaOperator", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
 

@@ -2,7 +2,7 @@
 ''' Bal for DetailView
 ''' </summary>
 Public Class DetailView
-    Inherits Core.Libraries.BaseBal
+    Inherits Libraries.BaseBal
     ''' <summary>
     ''' Each constructor replaces this initial connection with one built from the caller's
     ''' connection string.

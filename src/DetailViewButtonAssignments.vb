@@ -2,7 +2,7 @@
 ''' Bal for DetailViewButtonAssignment
 ''' </summary>
 Public Class DetailViewButtonAssignments
-    Inherits Core.Libraries.BaseBal
+    Inherits Libraries.BaseBal
     Private _connection As New SqlClient.SqlConnection
     Private _connectionString As String = ""
     Private _currentuserID As Integer = 0

@@ -11,7 +11,7 @@ Imports Core.Libraries
 ''' defaults below until a row is loaded into it.
 ''' </summary>
 Public Class DetailViewFieldAssignment
-    Inherits Core.Libraries.BaseBal
+    Inherits Libraries.BaseBal
 
 #Region "Variable Declarations"
 
@@ -550,7 +550,7 @@ End Class
 ''' and IDs are found by GuID with its own parameterised command on _connection.
 ''' </summary>
 Public Class DetailViewFieldAssignments
-    Inherits Core.Libraries.BaseBal
+    Inherits Libraries.BaseBal
 
 #Region "Variable Declarations"
 

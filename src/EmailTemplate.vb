@@ -332,7 +332,7 @@ Public Class EmailTemplate
         Dim dr As DataRow = dt.GetEmailTemplate(_ID)
         ' The mail settings always come from the settings record with ID 1, whatever template
         ' is loaded.
-        Dim drcore As DataRow = (New Core.Bals.Cores(_connectionString, _currentuserID)).GetCore(1)
+        Dim drcore As DataRow = (New Bals.Cores(_connectionString, _currentuserID)).GetCore(1)
         ' LoadDataRow reads both rows, so it runs only when both were found. Otherwise every
         ' field keeps its default.
         If Not dr Is Nothing And Not drcore Is Nothing Then

@@ -1,5 +1,5 @@
 Public Class [Error]
-	Inherits Core.Libraries.BaseBal
+	Inherits Libraries.BaseBal
 
 	''' <summary>
 	''' Created in the constructor from the connection string. The code here never opens it,

@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 Imports Core.Data
 
 Public Class FieldUpdates
-	Inherits Core.Libraries.BaseBal
+	Inherits Libraries.BaseBal
 
 	'Private Variables
 	Private _connection As New SqlConnection
@@ -146,10 +146,10 @@ Public Class FieldUpdates
 	''' Inserts A New FieldUpdate
 	''' </summary>
 	''' <param name="fieldupdate">The fieldupdate object containing field values</param>
-	Public Function InsertFieldUpdate(ByVal fieldupdate As FieldUpdate) As Core.Libraries.ReturnItem
+	Public Function InsertFieldUpdate(ByVal fieldupdate As FieldUpdate) As Libraries.ReturnItem
 
 		'instantiate objects
-		Dim objectbal As New Core.Bals.Objects(_connectionString, _currentuserID)
+		Dim objectbal As New Bals.Objects(_connectionString, _currentuserID)
 
 		'get the objectID.
 		Dim objectID As Integer = objectbal.GetIdByName("FieldUpdate")
@@ -189,16 +189,16 @@ Public Class FieldUpdates
 		Dim fieldvalues As List(Of Objects.RecordFieldValue) = objectbal.GetRecordFieldValue(objectID, newID)
 		' Nothing stands for "no earlier values". The objectID used here is the FieldUpdate
 		' type's own id from GetIdByName, not fieldupdate.ObjectID.
-		Dim ActionResult As Core.Libraries.ReturnItem = objectbal.InsertObjectRecordFieldHistories(fieldvalues, Nothing)
+		Dim ActionResult As Libraries.ReturnItem = objectbal.InsertObjectRecordFieldHistories(fieldvalues, Nothing)
 
-		Return New Core.Libraries.ReturnItem(newID > 0, "", newID)
+		Return New Libraries.ReturnItem(newID > 0, "", newID)
 	End Function
 
 	''' <summary>
 	''' Updates a fieldupdate
 	''' </summary>
 	''' <param name="fieldupdate">The fieldupdate instance containing the updated field values</param>
-	Public Function UpdateFieldUpdate(ByVal fieldupdate As FieldUpdate) As Core.Libraries.ReturnItem
+	Public Function UpdateFieldUpdate(ByVal fieldupdate As FieldUpdate) As Libraries.ReturnItem
 		Dim objectbal As New Bals.Objects(_connectionString, _currentuserID)
 		Dim objectID As Integer = objectbal.GetIdByName("FieldUpdate")
 		'Next Get the current values so we can check them for changes
@@ -235,13 +235,13 @@ Public Class FieldUpdates
 
 		'Next Insert the Field Value History for any changed field with history turned on.
 		Dim fieldvalues As List(Of Objects.RecordFieldValue) = objectbal.GetRecordFieldValue(objectID, fieldupdate.ID)
-		Dim ActionResult As Core.Libraries.ReturnItem = objectbal.InsertObjectRecordFieldHistories(fieldvalues, currentvalues)
+		Dim ActionResult As Libraries.ReturnItem = objectbal.InsertObjectRecordFieldHistories(fieldvalues, currentvalues)
 
 		' Success reflects only whether the passed ID is positive, not the outcome of the
 		' update or of the history step.
-		Return New Core.Libraries.ReturnItem(fieldupdate.ID > 0, "", fieldupdate.ID)
+		Return New Libraries.ReturnItem(fieldupdate.ID > 0, "", fieldupdate.ID)
 	End Function
-	Public Function DeleteFieldUpdate(ByVal fieldupdateID As Integer) As Core.Libraries.ReturnItem
+	Public Function DeleteFieldUpdate(ByVal fieldupdateID As Integer) As Libraries.ReturnItem
 		Dim sql As String = "spDeleteFieldUpdate"
 		_connection.Open() : Dim command As New SqlCommand(sql, _connection) : command.CommandTimeout = _sqlCommandTimeout
 		command.CommandType = CommandType.StoredProcedure
@@ -250,7 +250,7 @@ Public Class FieldUpdates
 		command.Parameters.AddWithValue("@userID", _currentuserID)
 		Dim returnvalue As Integer = command.ExecuteScalar
 		_connection.Close()
-		Return New Core.Libraries.ReturnItem(returnvalue > 0, "", returnvalue)
+		Return New Libraries.ReturnItem(returnvalue > 0, "", returnvalue)
 	End Function
 
 End Class

@@ -8,7 +8,7 @@ Imports Core.Data
 ''' names read from that same row, and they are read-only.
 ''' </summary>
 Public Class FieldValue
-	Inherits Core.Libraries.BaseBal
+	Inherits Libraries.BaseBal
 
 	'Private Variables
 	Private _connection As New SqlConnection

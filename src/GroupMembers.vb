@@ -71,7 +71,7 @@ Public Class GroupMembers
     ''' </summary>
     Public Function GetGroupMembers(Optional ByVal selectString As String = "*", Optional ByVal whereString As String = "", Optional ByVal whereParams As Hashtable = Nothing, _
                                    Optional ByVal orderbystring As String = "", Optional ByVal startRowNumber As Int32 = 0, Optional ByVal endRowNumber As Int32 = 0) As DataTable
-        Dim objectsBal As Core.Bals.Objects = New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim objectsBal As Bals.Objects = New Bals.Objects(_connectionString, _currentuserID)
         Return objectsBal.GetObjectRecords("GroupMember", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
     ''' <summary>

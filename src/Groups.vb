@@ -52,7 +52,7 @@ Public Class Groups
     ''' </summary>
     Public Function GetGroups(Optional selectString As String = "*", Optional whereString As String = "", Optional ByVal whereParams As Hashtable = Nothing, Optional ByVal orderbystring As String = "", Optional ByVal startRowNumber As Integer = 0, Optional ByVal endRowNumber As Integer = 0) As DataTable
 
-        Dim bll As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim bll As New Bals.Objects(_connectionString, _currentuserID)
         Return bll.GetObjectRecords("Group", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
 
     End Function
@@ -180,7 +180,7 @@ Public Class Groups
     ''' is greater than 0.
     ''' </summary>
     Public Function InsertGroup(ByVal group As Group) As Libraries.ReturnItem
-        Dim bll As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim bll As New Bals.Objects(_connectionString, _currentuserID)
         ' The object ID is looked up first because the history calls after the insert need it.
         Dim objectID As Integer = bll.GetIdByName("Group")
 
@@ -218,7 +218,7 @@ Public Class Groups
     ''' group.ID, then records field history by comparing the row before and after the update.
     ''' </summary>
     Public Function UpdateGroup(ByVal group As Group) As Libraries.ReturnItem
-        Dim bll As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim bll As New Bals.Objects(_connectionString, _currentuserID)
         Dim objectID As Integer = bll.GetIdByName("Group")
 
         ' This snapshot must be read before the UPDATE runs. Read afterwards, it would already

@@ -186,7 +186,7 @@ Public Class Language
     ''' </summary>
     Private Sub OnLoad()
         Dim dr As DataRow
-        Dim myLanguages As New Core.Bals.Languages(_connectionString, _currentuserID)
+        Dim myLanguages As New Bals.Languages(_connectionString, _currentuserID)
 
         dr = myLanguages.GetLanguage(_ID)
         If dr IsNot Nothing Then
@@ -250,10 +250,10 @@ Public Class Language
             _translatedLabel = _label
             Dim myObjectIDs As New List(Of Integer)
             myObjectIDs.Add(_ID)
-            Dim myTranslations As New Core.Bals.Translations(_connectionString, _currentuserID)
+            Dim myTranslations As New Bals.Translations(_connectionString, _currentuserID)
             ' Asks only for this one record's ID under the object name "Language". The returned
             ' dictionary is keyed by record ID, which is why _ID is then tested with ContainsKey.
-            Dim myTranslationLabels As Dictionary(Of Integer, Core.Bals.Translations.TranslationLabel) = myTranslations.GetTranslationDictionaryByObjectName(translateToLanguageID, "Language", myObjectIDs)
+            Dim myTranslationLabels As Dictionary(Of Integer, Bals.Translations.TranslationLabel) = myTranslations.GetTranslationDictionaryByObjectName(translateToLanguageID, "Language", myObjectIDs)
             If myTranslationLabels.ContainsKey(_ID) = True Then
                 _translatedLabel = myTranslationLabels(_ID).Label
             End If

@@ -59,7 +59,7 @@ Public Class Languages
     End Sub
 
     Public Function GetLanguages(Optional selectString As String = "*", Optional whereString As String = "", Optional whereParams As Hashtable = Nothing, Optional orderbystring As String = "", Optional startRowNumber As Integer = 0, Optional endRowNumber As Integer = 0) As DataTable
-        Dim myObjects As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim myObjects As New Bals.Objects(_connectionString, _currentuserID)
         Return myObjects.GetObjectRecords("Language", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
 
     End Function
@@ -139,7 +139,7 @@ Public Class Languages
     ''' ignored. isActive and the dates are not supplied by this statement.
     ''' </summary>
     Public Function InsertLanguage(language As Language) As Libraries.ReturnItem
-        Dim myObjects As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim myObjects As New Bals.Objects(_connectionString, _currentuserID)
         Dim objectID As Integer = myObjects.GetIdByName("Language")
         Dim newID As Integer
         Dim mySQL As String
@@ -166,19 +166,19 @@ Public Class Languages
         ' After the insert, reads back the stored field values and logs them as history with
         ' Nothing as the earlier data, since the record has no previous state. The history result
         ' is not used; success depends only on newID > 0.
-        Dim myFieldValues As List(Of Core.Bals.Objects.RecordFieldValue) = myObjects.GetRecordFieldValue(objectID, newID)
+        Dim myFieldValues As List(Of Bals.Objects.RecordFieldValue) = myObjects.GetRecordFieldValue(objectID, newID)
         Dim myReturnItem_ObjectRecordFieldHistory As Libraries.ReturnItem = myObjects.InsertObjectRecordFieldHistories(myFieldValues, Nothing)
         Return New Libraries.ReturnItem(newID > 0, "", newID)
 
     End Function
 
-    Public Function UpdateLanguage(language As Core.Bals.Language) As Libraries.ReturnItem
-        Dim myObjects As New Core.Bals.Objects(_connectionString, _currentuserID)
+    Public Function UpdateLanguage(language As Bals.Language) As Libraries.ReturnItem
+        Dim myObjects As New Bals.Objects(_connectionString, _currentuserID)
         Dim objectID As Integer = myObjects.GetIdByName("Language")
-        Dim myFieldValues As List(Of Core.Bals.Objects.RecordFieldValue)
+        Dim myFieldValues As List(Of Bals.Objects.RecordFieldValue)
         ' This snapshot is taken before the update runs, so that the history written afterwards
         ' can compare old values with new ones.
-        Dim myRecordObjectDatas As List(Of Core.Bals.Objects.RecordObjectData) = myObjects.GetRecordObjectData(objectID, language.ID)
+        Dim myRecordObjectDatas As List(Of Bals.Objects.RecordObjectData) = myObjects.GetRecordObjectData(objectID, language.ID)
 
         Dim mySQL As String
 

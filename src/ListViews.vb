@@ -12,7 +12,7 @@ Imports Core.Enums
 ''' history, while access checks combine a permission test with ownership, public visibility and
 ''' group membership.
 ''' </summary>
-Public Class ListViews : Inherits Core.Libraries.BaseBal
+Public Class ListViews : Inherits Libraries.BaseBal
 
 #Region "Constructors"
     ''' <summary>
@@ -78,7 +78,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
     ''' part of the SQL text.
     ''' </summary>
     Public Function GetListViews(Optional ByVal selectString As String = "*", Optional ByVal whereString As String = "", Optional ByVal whereParams As Hashtable = Nothing, Optional ByVal orderbystring As String = "", Optional ByVal startRowNumber As Integer = 0, Optional ByVal endRowNumber As Integer = 0) As DataTable
-        Dim myObjectsBal As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim myObjectsBal As New Bals.Objects(_connectionString, _currentuserID)
         Return myObjectsBal.GetObjectRecords("ListView", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
     ''' <summary>
@@ -137,7 +137,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
     ''' user ID when no query ran or nothing matched. Callers must therefore inspect the object
     ''' rather than test for Nothing.
     ''' </summary>
-    Public Function GetComponentListViewByObjectName(ByVal componentID As Integer, ByVal objectName As String) As Core.Bals.ListView
+    Public Function GetComponentListViewByObjectName(ByVal componentID As Integer, ByVal objectName As String) As Bals.ListView
         Dim myCmd As SqlCommand
         Dim myAdapter As SqlDataAdapter
         Dim myTable As DataTable
@@ -159,14 +159,14 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
             _connection.Close()
             If myTable.Rows.Count > 0 Then Return New ListView(CType(myTable.Rows(0)("myid"), Integer), _connectionString, _currentuserID)
         End If
-        Return New Core.Bals.ListView(_connectionString, _currentuserID)
+        Return New Bals.ListView(_connectionString, _currentuserID)
     End Function
     ''' <summary>
     ''' Picks one active system list view for the object. Because Top 1 has no Order By, which view
     ''' comes back when several qualify is left to SQL Server. An objectID of 0 or below skips the
     ''' query and returns an unloaded ListView.
     ''' </summary>
-    Public Function GetLookupListView(ByVal objectID As Integer) As Core.Bals.ListView
+    Public Function GetLookupListView(ByVal objectID As Integer) As Bals.ListView
         Dim myCmd As SqlCommand
         Dim myAdapter As SqlDataAdapter
         Dim myTable As DataTable
@@ -185,7 +185,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
             _connection.Close()
             If myTable.Rows.Count > 0 Then Return New ListView(CType(myTable.Rows(0)("myid"), Integer), _connectionString, _currentuserID)
         End If
-        Return New Core.Bals.ListView(_connectionString, _currentuserID)
+        Return New Bals.ListView(_connectionString, _currentuserID)
     End Function
     ''' <summary>
     ''' Returns the other list views of the same object that have exactly the same name, leaving out
@@ -237,7 +237,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
         myAdapter.Fill(myTable)
         _connection.Close()
         If myTable.Rows.Count > 0 Then Return New ListView(CType(myTable.Rows(0)("myid"), Integer), _connectionString, _currentuserID)
-        Return New Core.Bals.ListView(_connectionString, _currentuserID)
+        Return New Bals.ListView(_connectionString, _currentuserID)
     End Function
     ''' <summary>
     ''' Hands the view's CriteriaID to Criterias.GetEvaluatedCriteria and returns that method's
@@ -258,11 +258,11 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
         Dim myCmd As SqlCommand
         Dim myReturn As ReturnItem
         Dim myRecordID As Integer
-        Dim myObjectsBal As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim myObjectsBal As New Bals.Objects(_connectionString, _currentuserID)
         ' The ListView object's own ID in the Objects catalogue is found by name. It is needed to
         ' read back the saved record's field values for history.
         Dim myNewObjectID As Integer = myObjectsBal.GetIdByName("ListView")
-        Dim myNewRecordFieldValues As List(Of Core.Bals.Objects.RecordFieldValue)
+        Dim myNewRecordFieldValues As List(Of Bals.Objects.RecordFieldValue)
 
         Dim mySql As String = "Insert Into [ListView] " _
         & "(name,[description],ownerID,createdByID,lastModifiedByID,objectID,criteriaID,componentID,componentCallCenterID,label,isdefault,issystem,ispublic,recordPerPage,orderByFieldID,orderByArrangement) " _
@@ -305,7 +305,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
         myReturn = myObjectsBal.InsertObjectRecordFieldHistories(myNewRecordFieldValues, Nothing)
         ' Success means the insert produced an ID above zero, and that ID is carried in the
         ' returned item.
-        Return New Core.Libraries.ReturnItem(myRecordID > 0, "", myRecordID)
+        Return New Libraries.ReturnItem(myRecordID > 0, "", myRecordID)
     End Function
     ''' <summary>
     ''' Rewrites every column from the passed object, sets lastModifiedDate to the current UTC time
@@ -316,12 +316,12 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
     Public Function UpdateListView(ByVal listview As ListView) As Libraries.ReturnItem
         Dim myCmd As SqlCommand
         Dim myReturn As ReturnItem
-        Dim myObjectsBal As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim myObjectsBal As New Bals.Objects(_connectionString, _currentuserID)
         Dim myOldObjectID As Integer = myObjectsBal.GetIdByName("ListView")
-        Dim myNewRecordFieldValues As List(Of Core.Bals.Objects.RecordFieldValue)
+        Dim myNewRecordFieldValues As List(Of Bals.Objects.RecordFieldValue)
         ' Must run before the Update below, because it captures the values the Update is about to
         ' overwrite.
-        Dim myOldRecordObjectData As List(Of Core.Bals.Objects.RecordObjectData) = myObjectsBal.GetRecordObjectData(myOldObjectID, listview.ID)
+        Dim myOldRecordObjectData As List(Of Bals.Objects.RecordObjectData) = myObjectsBal.GetRecordObjectData(myOldObjectID, listview.ID)
 
         Dim mySql As String = "Update [ListView] Set " _
         & "name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID," _
@@ -362,7 +362,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
         myReturn = myObjectsBal.InsertObjectRecordFieldHistories(myNewRecordFieldValues, myOldRecordObjectData)
 
         ' The success flag depends only on the passed ID being above zero.
-        Return New Core.Libraries.ReturnItem(listview.ID > 0, "", listview.ID)
+        Return New Libraries.ReturnItem(listview.ID > 0, "", listview.ID)
     End Function
     ''' <summary>
     ''' Deletion is done by the spDeleteListView stored procedure, which receives the view ID and
@@ -384,7 +384,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
         myNewRowsAffected = CType(myCmd.ExecuteScalar, Integer)
         _connection.Close()
 
-        Return New Core.Libraries.ReturnItem(myNewRowsAffected > 0, "", myNewRowsAffected)
+        Return New Libraries.ReturnItem(myNewRowsAffected > 0, "", myNewRowsAffected)
     End Function
     Public Function InsertAccesses(ByVal listviewID As Integer, ByVal accesses As List(Of AccessibleTo)) As Libraries.ReturnItem
         Dim myReturn As Boolean = True
@@ -393,7 +393,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
         If Not accesses Is Nothing Then
             Dim myTotalCountingEach As Integer = 0
             Dim mySql As String = ""
-            For Each i As Core.Bals.ListViews.AccessibleTo In accesses
+            For Each i As Bals.ListViews.AccessibleTo In accesses
                 myTotalCountingEach = myTotalCountingEach + 1
                 ' Selecting from vwGroup means a group ID with no row there inserts nothing. The
                 ' Not In test skips groups already linked to the view, and because statements run
@@ -428,14 +428,14 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
                 myReturn = False
             End Try
         End If
-        Return New Core.Libraries.ReturnItem(myReturn, myMessage)
+        Return New Libraries.ReturnItem(myReturn, myMessage)
     End Function
     ''' <summary>
     ''' Removes every group link of the view. InsertAccesses only adds links that are missing, so
     ''' replacing a view's group set means calling this first and then inserting the new list. A
     ''' view with no links is not an error: the delete simply affects no rows.
     ''' </summary>
-    Public Function DeleteAllAccesses(ByVal listviewID As Integer) As Core.Libraries.ReturnItem
+    Public Function DeleteAllAccesses(ByVal listviewID As Integer) As Libraries.ReturnItem
         Dim myReturn As Boolean = True
         Dim myMessage As String = ""
         Dim mySql As String = "Delete From [ListViewAccess] Where listviewID=@listviewID;"
@@ -452,7 +452,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
             If _connection.State = ConnectionState.Open Then _connection.Close()
             myReturn = False
         End Try
-        Return New Core.Libraries.ReturnItem(myReturn, myMessage)
+        Return New Libraries.ReturnItem(myReturn, myMessage)
     End Function
     Public Function InsertFields(ByVal listviewID As Integer, ByVal fields As List(Of FieldAssignment)) As Libraries.ReturnItem
         Dim myReturn As Boolean = True
@@ -461,7 +461,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
         If Not fields Is Nothing Then
             Dim myTotalCountingEach As Integer = 0
             Dim mySql As String = ""
-            For Each i As Core.Bals.ListViews.FieldAssignment In fields
+            For Each i As Bals.ListViews.FieldAssignment In fields
                 myTotalCountingEach = myTotalCountingEach + 1
                 mySql = mySql & "Insert Into [ListViewFieldAssignment] (createdByID,lastModifiedByID,listviewID,[order],fieldID) Select @createdByID,@lastModifiedByID,@listviewID,@order" & myTotalCountingEach & ",ID From vwField " _
                 & "Where ID In (@fieldID" & myTotalCountingEach & ") And ID Not In (Select fieldID From vwListViewFieldAssignment Where listviewID=@listviewID);"
@@ -492,13 +492,13 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
                 myReturn = False
             End Try
         End If
-        Return New Core.Libraries.ReturnItem(myReturn, myMessage)
+        Return New Libraries.ReturnItem(myReturn, myMessage)
     End Function
     ''' <summary>
     ''' Clears every field assignment of the view. A following InsertFields call then writes the
     ''' whole list with its new orders, instead of skipping fields that were already assigned.
     ''' </summary>
-    Public Function DeleteAllFelds(ByVal listviewID As Integer) As Core.Libraries.ReturnItem
+    Public Function DeleteAllFelds(ByVal listviewID As Integer) As Libraries.ReturnItem
         Dim myReturn As Boolean = True
         Dim myMessage As String = ""
         Dim mySql As String = "Delete From [ListViewFieldAssignment] Where listviewID=@listviewID;"
@@ -515,7 +515,7 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
             If _connection.State = ConnectionState.Open Then _connection.Close()
             myReturn = False
         End Try
-        Return New Core.Libraries.ReturnItem(myReturn, myMessage)
+        Return New Libraries.ReturnItem(myReturn, myMessage)
     End Function
     ''' <summary>
     ''' Two Updates in one batch make the given view the default and clear IsDefault on every other
@@ -555,12 +555,12 @@ Public Class ListViews : Inherits Core.Libraries.BaseBal
     Public Function HasListViewAccess(ByVal listviewID As Integer) As Boolean
         Dim myReturn As Boolean = False
         If _currentuserID > 0 Then
-            Dim currentUser = New Core.Bals.User(_currentuserID, _connectionString, _currentuserID)
+            Dim currentUser = New Bals.User(_currentuserID, _connectionString, _currentuserID)
             If currentUser.HasPermission(Enums.Permissions.ManageListView) Then
                 myReturn = True
             Else
                 Dim myListGroupIDs As New List(Of String)
-                Dim myUsersBal As New Core.Bals.Users(_connectionString, _currentuserID)
+                Dim myUsersBal As New Bals.Users(_connectionString, _currentuserID)
                 Dim myAssociatedGroups As DataTable = myUsersBal.GetAssociatedGroups(_currentuserID)
                 For Each dr As DataRow In myAssociatedGroups.Rows
                     ' Rows with a null GroupID are skipped, and the IDs are kept as strings to be

@@ -40,7 +40,7 @@ Public Class [Object]
     ''' <summary>
     ''' Stays Standard when the objectTypeID column is not numeric, for example when it is DBNull.
     ''' </summary>
-    Private _objectTypeID As ObjectTypes.Types = Enums.ObjectTypes.Types.Standard
+    Private _objectTypeID As ObjectTypes.Types = ObjectTypes.Types.Standard
     Private _label As String = ""
     Private _pluralLabel As String = ""
     Private _isSetup As Boolean = False

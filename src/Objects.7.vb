@@ -22,7 +22,7 @@ Partial Public Class Objects
   ''' the scalar from the last batch run; errors while building statements are only logged, and
   ''' any batches built before the error still run.
   ''' </summary>
-  Public Function InsertObjectRecordFieldHistories(ByVal recordfieldvalues As List(Of Objects.RecordFieldValue), ByVal oldrecordobjectdata As List(Of Objects.RecordObjectData)) As Core.Libraries.ReturnItem
+  Public Function InsertObjectRecordFieldHistories(ByVal recordfieldvalues As List(Of Objects.RecordFieldValue), ByVal oldrecordobjectdata As List(Of Objects.RecordObjectData)) As Libraries.ReturnItem
     ' Maps each RecordID to the value of its "ID" field, keeping the first non-Nothing one;
     ' values of records with no such entry are skipped by the grouping below, so they get no
     ' history.
@@ -374,13 +374,13 @@ Partial Public Class Objects
             _connection.Close()
           End If
 
-          Return New Core.Libraries.ReturnItem(False, ex.ToString(), 0)
+          Return New Libraries.ReturnItem(False, ex.ToString(), 0)
 
         End Try
       End If
     Next
     ' With no batches run, the value returned is 0.
-    Return New Core.Libraries.ReturnItem(True, "Success", affectedrows)
+    Return New Libraries.ReturnItem(True, "Success", affectedrows)
   End Function
 
 End Class

@@ -17,7 +17,7 @@ Partial Public Class Objects
     ''' 200 records. It returns a success item holding one Record per inserted row, or a failure
     ''' item with the exception text from the first batch that throws.
     ''' </summary>
-    Private Function InsertObjectRecordFieldValues(recordfieldvalues As List(Of RecordFieldValue)) As Core.Libraries.ReturnItem
+    Private Function InsertObjectRecordFieldValues(recordfieldvalues As List(Of RecordFieldValue)) As Libraries.ReturnItem
         Dim rtnItem As New Libraries.ReturnItem(True)
         Dim objectfieldvalues As New Hashtable, objectrecords As Hashtable
         Dim objectID As Integer
@@ -187,7 +187,7 @@ Partial Public Class Objects
                     For Each dr As DataRow In dt.Rows
                         ' RecordID in the result holds the new identity rather than the caller's
                         ' record ID, which is kept in InsertedGroupID.
-                        Dim record As New Core.Libraries.ReturnItem.Record(CInt(dr("RecordID")), CInt(dr("ObjectID")), dr("Message").ToString, True, CBool(dr("IsSuccess")))
+                        Dim record As New Libraries.ReturnItem.Record(CInt(dr("RecordID")), CInt(dr("ObjectID")), dr("Message").ToString, True, CBool(dr("IsSuccess")))
                         record.InsertedGroupID = CInt(dr("InsertedGroupID"))
                         rtnItem.AddRecord(record)
 
@@ -206,7 +206,7 @@ Partial Public Class Objects
                     ' A failure returns at once, so later batches are never run. Batches that
                     ' already ran stay in the database, and their records are not included in the
                     ' returned item.
-                    Return New Core.Libraries.ReturnItem(False, ex.ToString, 0)
+                    Return New Libraries.ReturnItem(False, ex.ToString, 0)
                 End Try
             End If
         Next

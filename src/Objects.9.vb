@@ -221,7 +221,7 @@ Partial Public Class Objects
     Public Class RecordFieldValue
         Private _recordID As Integer = 0
         Private _recordField As Field = Nothing
-        Private _recordFieldValue As Object = Nothing
+        Friend _value As Object = Nothing
         Public Property RecordID() As Integer
             Get
                 Return _recordID
@@ -240,10 +240,18 @@ Partial Public Class Objects
         End Property
         Public Property RecordFieldValue() As Object
             Get
-                Return _recordFieldValue
+                Return _value
             End Get
             Set(ByVal value As Object)
-                _recordFieldValue = value
+                _value = value
+            End Set
+        End Property
+        Public Property Value() As Object
+            Get
+                Return _value
+            End Get
+            Set(ByVal value As Object)
+                _value = value
             End Set
         End Property
         Public Sub New()
@@ -251,7 +259,7 @@ Partial Public Class Objects
         Public Sub New(ByVal recordID As Integer, ByVal recordField As Field, ByVal recordFieldValue As Object)
             _recordID = recordID
             _recordField = recordField
-            _recordFieldValue = recordFieldValue
+            _value = recordFieldValue
         End Sub
     End Class
     Public Class RecordFieldMessage

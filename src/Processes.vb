@@ -144,7 +144,7 @@ Public Class Processes
     ''' so whereString must use the names that are keys in whereParams.
     ''' </summary>
     Public Function GetProcesses(Optional selectString As String = "*", Optional whereString As String = "", Optional whereParams As Hashtable = Nothing, Optional orderbystring As String = "", Optional startRowNumber As Int32 = 0, Optional endRowNumber As Int32 = 0) As DataTable
-        Dim boObjects As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim boObjects As New Bals.Objects(_connectionString, _currentuserID)
         Return boObjects.GetObjectRecords("Process", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
 
@@ -317,8 +317,8 @@ Public Class Processes
     ''' Inserts a process, reads the new identity, then writes the field history of the new
     ''' record through the Objects helper. Returns success only when a positive ID came back.
     ''' </summary>
-    Public Function InsertProcess(ByVal process As Core.Bals.Process) As Libraries.ReturnItem
-        Dim boObjects As New Core.Bals.Objects(_connectionString, _currentuserID)
+    Public Function InsertProcess(ByVal process As Bals.Process) As Libraries.ReturnItem
+        Dim boObjects As New Bals.Objects(_connectionString, _currentuserID)
         ' The table ID is looked up before the insert because the history calls after the
         ' insert need it to read the record's field values.
         Dim tableID = boObjects.GetIdByName("Process")
@@ -386,8 +386,8 @@ Public Class Processes
     ''' comparing the new values against that snapshot. Returns the process's own ID as the
     ''' result.
     ''' </summary>
-    Public Function UpdateProcess(ByVal process As Core.Bals.Process) As Libraries.ReturnItem
-        Dim boObjects As New Core.Bals.Objects(_connectionString, _currentuserID)
+    Public Function UpdateProcess(ByVal process As Bals.Process) As Libraries.ReturnItem
+        Dim boObjects As New Bals.Objects(_connectionString, _currentuserID)
         Dim tableID = boObjects.GetIdByName("Process")
         ' This snapshot must be taken before the Update runs. Taken afterwards, the history
         ' would compare the new values with themselves.

@@ -5,7 +5,6 @@ Imports System.Web
 Imports System.Web.Caching
 Imports System.Data
 Imports System.Data.sqlClient
-Imports System.String
 
 Imports Core.Libraries
 
@@ -76,7 +75,7 @@ Public Class ReportViewChartFieldAssignments
     ''' range are passed on unchanged.
     ''' </summary>
     Public Function GetReportViewChartFieldAssignments(Optional selectString As String = "*", Optional whereString As String = "", Optional whereParams As Hashtable = Nothing, Optional orderbystring As String = "", Optional startRowNumber As Integer = 0, Optional endRowNumber As Integer = 0) As DataTable
-        Dim _objects As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim _objects As New Bals.Objects(_connectionString, _currentuserID)
         Return _objects.GetObjectRecords("ReportViewChartFieldAssignment", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
 

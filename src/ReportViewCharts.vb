@@ -6,7 +6,6 @@ Imports System.Web
 Imports System.Web.Caching
 Imports System.Data
 Imports System.Data.sqlclient
-Imports System.String
 Imports System.Xml.XPath
 
 Imports Core.Libraries
@@ -78,7 +77,7 @@ Public Class ReportViewCharts
     ''' the filter, parameters, ordering and row range through unchanged.
     ''' </summary>
     Public Function GetReportViewCharts(Optional selectString As String = "*", Optional whereString As String = "", Optional whereParams As Hashtable = Nothing, Optional orderbystring As String = "", Optional startRowNumber As Integer = 0, Optional endRowNumber As Integer = 0) As DataTable
-        Dim _objects As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim _objects As New Bals.Objects(_connectionString, _currentuserID)
         Return _objects.GetObjectRecords("ReportViewChart", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
 
@@ -152,7 +151,7 @@ Public Class ReportViewCharts
     ''' are always the current user, whatever the passed object holds.
     ''' </summary>
     Public Function InsertReportViewChart(reportviewchart As ReportViewChart) As Libraries.ReturnItem
-        Dim _objects As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim _objects As New Bals.Objects(_connectionString, _currentuserID)
         ' The object ID for "ReportViewChart" is looked up first because the history step needs it
         ' to read the new row's field values.
         Dim _objectID As Integer = _objects.GetIdByName("ReportViewChart")
@@ -188,7 +187,7 @@ Public Class ReportViewCharts
     ''' UPDATE, then write history from the snapshot and the new values.
     ''' </summary>
     Public Function UpdateReportViewChart(reportviewchart As ReportViewChart) As Libraries.ReturnItem
-        Dim _objects As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim _objects As New Bals.Objects(_connectionString, _currentuserID)
         Dim _objectID As Integer = _objects.GetIdByName("ReportViewChart")
         ''------------------------------------------------------------------------------------------
         Dim objectrecorddata As List(Of Objects.RecordObjectData) = _objects.GetRecordObjectData(_objectID, reportviewchart.ID)

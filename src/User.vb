@@ -638,6 +638,29 @@ Public Class User
 
 #Region "Methods"
 
+    Public Sub New(ByVal ID As Integer, ByVal connectionString As String, ByVal currentuserID As Integer)
+        _connection = New SqlConnection(connectionString)
+        _connectionString = connectionString
+        _currentuserID = currentuserID
+        _ID = ID
+
+        _callcenterAccesses = New List(Of Users.CallCenterAccess)
+        _callcenterIDs = New List(Of Integer)
+        _appGrants = New List(Of Users.AppGrant)
+        _appGrantHash = New Hashtable
+        _appGrantNameHash = New Hashtable
+        _tabGrants = New List(Of Users.TabGrant)
+        _tabGrantHash = New Hashtable
+        _tabGrantNameHash = New Hashtable
+        _permissionGrants = New List(Of Users.PermissionGrant)
+        _permissionIDs = New List(Of Integer)
+        _objectGrants = New List(Of Users.ObjectGrant)
+        _objectGrantHash = New Hashtable
+        _objectGrantNameHash = New Hashtable
+
+        OnLoad()
+    End Sub
+
     ''' <summary>
     ''' Loads the full profile in a fixed order. LoadDataRow first sets _ID and _languageID, and the
     ''' grant and label loaders then query by that ID and language. _connectionString,
@@ -964,7 +987,7 @@ Public Class User
     ''' <summary>
     ''' Converts the enum to its Integer value and checks it against the loaded permission ID set.
     ''' </summary>
-    Public Function HasPermission(ByVal permissionName As Permissions) As Boolean
+    Public Function HasPermission(ByVal permissionName As Enums.Permissions) As Boolean
         Return HasPermission(CInt(permissionName))
     End Function
 
@@ -1045,7 +1068,7 @@ Public Class User
     ''' </summary>
     Public Function HasRecordAccess(ByVal rec As Record, ByVal mode As Users.RecordAccessModes) As Boolean
         Dim access As Boolean = False
-        If HasPermission(Permissions.FullControl) Then
+        If HasPermission(Enums.Permissions.FullControl) Then
             'Everything
             access = True
 

@@ -72,7 +72,7 @@ Public Class UserTypes
         ' All reads go through the generic object-record query under the object name
         ' "UserType"; whereString must use the same placeholder names as the keys of
         ' whereParams, and the row-number range is passed through unchanged for paging.
-        Dim _objectBal As New Core.Bals.Objects(_connectionString, _currentuserID)
+        Dim _objectBal As New Bals.Objects(_connectionString, _currentuserID)
         Return _objectBal.GetObjectRecords("UserType", selectString, whereString, whereParams, orderbystring, startRowNumber, endRowNumber, "", "")
     End Function
 

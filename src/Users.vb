@@ -1808,13 +1808,13 @@ Public Class Users
                 returnValue = True
             Else
                 ' FullControl grants edit access to every user, so no target lookup is made.
-                If userbo.HasPermission(Permissions.FullControl) Then
+                If userbo.HasPermission(Enums.Permissions.FullControl) Then
                     returnValue = True
                 Else
                     ' ManageUser allows editing users whose type is the editor's own type, or
                     ' a type linked to it in vwUserTypeParentHierarchyLink. The target must
                     ' also pass the call-centre limit below.
-                    If userbo.HasPermission(Permissions.ManageUser) Then
+                    If userbo.HasPermission(Enums.Permissions.ManageUser) Then
                         Dim conditionList As New List(Of String)()
                         Dim conditionParams As New Hashtable()
                         conditionList.Add("ID=@userID")
@@ -1823,7 +1823,7 @@ Public Class Users
                         conditionParams.Add("@usertypeID", userbo.UserTypeID)
                         ' Without ManageCallCenter, the editor is limited to users in their
                         ' own call centre plus those in CallCenterAccesses.
-                        If Not userbo.HasPermission(Permissions.ManageCallCenter) Then
+                        If Not userbo.HasPermission(Enums.Permissions.ManageCallCenter) Then
                             Dim calLCenterList As New List(Of String)()
                             ' The editor's own CallCenterID is always added, even when it is
                             ' 0, so the list is never empty and the condition is always

@@ -20,6 +20,10 @@ Namespace Global.Core.Libraries
             Decimal2 = 6
             ShortTime = 7
             UTCDateTime = 8
+            [String] = None
+            Number = Decimal2
+            Time = ShortTime
+            Fulldate = UTCDateTime
         End Enum
 
         Private _fieldName As String
