@@ -198,6 +198,20 @@ Public Class Announcement
         End Get
     End Property
 
+    Public Sub New(ByVal connectionString As String, ByVal currentuserID As Integer)
+        _connection = New SqlConnection(connectionString)
+        _connectionString = connectionString
+        _currentuserID = currentuserID
+    End Sub
+
+    Public Sub New(ByVal ID As Integer, ByVal connectionString As String, ByVal currentuserID As Integer)
+        _connection = New SqlConnection(connectionString)
+        _connectionString = connectionString
+        _currentuserID = currentuserID
+        _ID = ID
+        OnLoad()
+    End Sub
+
     ''' <summary>
     ''' Reads the row for the current _ID through Announcements.GetAnnouncement, so _ID must be set
     ''' before this runs. Text columns become trimmed strings, with DBNull giving an empty string.

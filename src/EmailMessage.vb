@@ -50,8 +50,8 @@ Public Class EmailMessage
     Private _hasAttachment As Boolean
     Private _isInbound As Boolean
     Private _isViewed As Boolean
-    Private _deliveredDate As Date
-    Private _receivedDate As Date
+    Private _deliveredDate As Date = New DateTime(1900, 1, 1)
+    Private _receivedDate As Date = New DateTime(1900, 1, 1)
     Private _status As String
     Private _owner__Name As String
     Private _createdBy__Name As String

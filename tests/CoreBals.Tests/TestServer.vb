@@ -56,7 +56,6 @@ Public NotInheritable Class TestServer
         listener.Start()
         SmtpPort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
         listener.Stop()
-        Directory.CreateDirectory(MailDir)
         Watched("/usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:" & SmtpPort & " -c aiosmtpd.handlers.Mailbox """ & MailDir & """ >/dev/null 2>&1")
         For i As Integer = 1 To 100
             Try

@@ -352,8 +352,12 @@ Namespace Global.Core.Libraries
                 SmtpMail.Credentials = New System.Net.NetworkCredential(_smtpClientUsername, _smtpClientPassword)
             End If
 
-            SmtpMail.ServicePoint.MaxIdleTime = _sendEmailMaxIdleTime
-            SmtpMail.ServicePoint.ConnectionLimit = _sendEmailConnectionLimit
+            Try
+                SmtpMail.ServicePoint.MaxIdleTime = _sendEmailMaxIdleTime
+                SmtpMail.ServicePoint.ConnectionLimit = _sendEmailConnectionLimit
+            Catch ex As NotImplementedException
+                ' Mono's SmtpClient has no ServicePoint; it opens a connection for each message.
+            End Try
 
             ' With maxtry 3, failures on tries 1 and 2 are absorbed and the loop moves on at once
             ' with no delay. A failure on try 3 triggers the extra Send in the Catch, and if that
