@@ -140,10 +140,10 @@ Public Class Announcement
     End Property
 	
 	''' <summary>
-	''' With no initializer this starts as Date.MinValue, and a null startdate column leaves it
-	''' there.
+	''' Starts as the not-set date 1900-01-01 (stored as NULL), and a null startdate column leaves
+	''' it there.
 	''' </summary>
-	Private _startdate As Date
+	Private _startdate As Date = New DateTime(1900, 1, 1)
     Public Property StartDate() As Date
         Get
             Return _startdate
@@ -154,9 +154,9 @@ Public Class Announcement
     End Property
 	
 	''' <summary>
-	''' Like StartDate, this stays Date.MinValue when the enddate column is null.
+	''' Like StartDate, this stays 1900-01-01 when the enddate column is null.
 	''' </summary>
-	Private _enddate As Date
+	Private _enddate As Date = New DateTime(1900, 1, 1)
     Public Property EndDate() As Date
         Get
             Return _enddate
@@ -237,7 +237,7 @@ Public Class Announcement
 			
 			If IsNumeric(data("order")) Then _order = CInt(data("order"))
 			_category = Trim(data("category").ToString)
-			' A null start or end date keeps Date.MinValue rather than raising an error.
+			' A null start or end date keeps 1900-01-01 rather than raising an error.
 			If Not IsDBNull(data("startdate")) Then _startdate = data("startdate")
 			If Not IsDBNull(data("enddate")) Then _enddate = data("enddate")
 			If Not IsDBNull(data("isPublic")) Then _isPublic = data("isPublic")

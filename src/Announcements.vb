@@ -298,8 +298,9 @@ Public Class Announcements
 		If validationItem.GetMessages.Count = 0 Then iID = cmd.ExecuteScalar()
 		_connection.Close()
 
-		' Runs after the connection is closed, whatever the validation outcome was.
-		Call objectsBal.EvaluateTransactionProcess(transactionID, tableID, announcement.ID, transactionDatasets)
+		' Runs after the connection is closed, whatever the validation outcome was, with the new ID
+		' (0 when nothing was inserted).
+		Call objectsBal.EvaluateTransactionProcess(transactionID, tableID, iID, transactionDatasets)
 		' The row's stored field values are read back using the new ID, so history records
 		' what the database actually holds.
 		Dim recordfieldvalues As List(Of Objects.RecordFieldValue) = objectsBal.GetRecordFieldValue(tableID, iID)

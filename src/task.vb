@@ -28,13 +28,21 @@ Public Class Task
     Private _currentuserID As Int32 = 0
 
     ''' <summary>
-    ''' Only stores settings: no row is read here, so every field keeps its type default until
+    ''' Only stores settings: no row is read here, so every field keeps its initial value until
     ''' OnLoad or a setter fills it.
     ''' </summary>
     Public Sub New(ByVal connectionString As String, ByVal currentuserID As Int32)
         _connection = New SqlConnection(connectionString)
         _connectionString = connectionString
         _currentuserID = currentuserID
+    End Sub
+
+    Public Sub New(ByVal ID As Int32, ByVal connectionString As String, ByVal currentuserID As Int32)
+        _connection = New SqlConnection(connectionString)
+        _connectionString = connectionString
+        _currentuserID = currentuserID
+        _ID = ID
+        OnLoad()
     End Sub
 #End Region
 
@@ -61,9 +69,9 @@ Public Class Task
     Private _isReminderSet As Boolean
     Private _subject As String
     Private _body As String
-    Private _starttime As DateTime
-    Private _endtime As DateTime
-    Private _reminderdatetime As DateTime
+    Private _starttime As DateTime = New DateTime(1900, 1, 1)
+    Private _endtime As DateTime = New DateTime(1900, 1, 1)
+    Private _reminderdatetime As DateTime = New DateTime(1900, 1, 1)
     Private _status As String
     Private _type As String
     Private _priority As String
