@@ -1197,7 +1197,7 @@ Public Class User
         datestring = mydate.ToString(_locale__DateFormat) & " " & mydate.ToString(_locale__TimeFormat)
         If Len(Trim(_locale__CultureName)) > 0 Then
             Try
-                datestring = mydate.ToString(_locale__DateFormat) & " " & mydate.ToString(_locale__TimeFormat, CultureInfo.CreateSpecificCulture(_locale__CultureName))
+                datestring = mydate.ToString(_locale__DateFormat, CultureInfo.CreateSpecificCulture(_locale__CultureName)) & " " & mydate.ToString(_locale__TimeFormat, CultureInfo.CreateSpecificCulture(_locale__CultureName))
             Catch ex As Exception
 
             End Try
