@@ -216,7 +216,7 @@ Public Class ReportViewFieldAssignment
     ''' </summary>
     Private Sub OnLoad()
         'Retrieve the record
-        Dim dr As DataRow = (New ReportViewChartFieldAssignments(_connectionString, _currentuserID)).GetReportViewChartFieldAssignment(_ID)
+        Dim dr As DataRow = (New ReportViewFieldAssignments(_connectionString, _currentuserID)).GetReportViewFieldAssignment(_ID)
 
         'If found, load the properties
         If dr IsNot Nothing Then
