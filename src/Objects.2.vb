@@ -75,7 +75,7 @@ Partial Public Class Objects
             For Each processrow As DataRow In dtprocess.Rows
                 Dim excludedprocessreasons As New List(Of String)
                 Dim criteriapropertyhashtable As New Hashtable
-                Dim criteriaID As Integer = htprocesscriteria(processrow("ID").ToString)
+                Dim criteriaID As Integer = Val(htprocesscriteria(processrow("ID").ToString))
                 Dim criteriafilterassignments As New List(Of Bals.Criterias.FilterAssignment)
                 For Each filterrow As DataRow In dtcriteriafilterassignment.Rows
                     If filterrow("CriteriaID").ToString = criteriaID Then
@@ -190,7 +190,7 @@ Partial Public Class Objects
             For Each processrow As DataRow In dtprocess.Rows
                 Dim criteriadescriptions As New List(Of String)
                 Dim criteriapropertyhashtable As New Hashtable
-                Dim criteriaID As Integer = htprocesscriteria(processrow("ID").ToString)
+                Dim criteriaID As Integer = Val(htprocesscriteria(processrow("ID").ToString))
                 Dim criteriafilterassignments As New List(Of Bals.Criterias.FilterAssignment)
                 For Each filterrow As DataRow In dtcriteriafilterassignment.Rows
                     If filterrow("CriteriaID").ToString = criteriaID Then

@@ -85,9 +85,9 @@ Partial Public Class Objects
                     End If
                 Next
 
-                Dim recordFieldValueList As New List(Of RecordFieldValue)
                 Dim recordIDObjectParentID As New Hashtable
                 For Each dr As DataRow In dtFieldUpdateJobAssignments.Rows
+                    Dim recordFieldValueList As New List(Of RecordFieldValue)
                     Dim o As New [Object](dr("ParentObjectID"), _connectionString, _currentuserID)
                     Dim recordObjectDataList As List(Of RecordObjectData) = GetRecordObjectData(o.ID, dr("ParentID"))
 

@@ -337,6 +337,8 @@ Namespace Global.Core.Libraries
                 Dim a As New System.Net.Mail.Attachment(ma.FilePath)
                 If Len(Trim(ma.FileAlias)) > 0 Then
                     a.ContentDisposition.FileName = ma.FileAlias
+                    ' Mono's SmtpClient writes the attachment's Name over the disposition's file name.
+                    a.Name = ma.FileAlias
                 End If
                 m.Attachments.Add(a)
             Next
