@@ -903,7 +903,7 @@ Public Class Users
         ' vwUserRoleParentHierarchyLink. Because the sources are Or-ed conditions on one
         ' table, each access row appears at most once even when several sources match it.
         ' @userID is declared once and reused in every subquery.
-        Dim sSql As String = "Select xyz.* From vwCallCenterAccess xyz Where ( xyz.groupID In (Select associatedGroupID From vwUser Where ID=@userID) Or xyz.groupID In (Select associatedGroupID From vwUserRole Where ID In (Select userroleID From vwUser Where ID=@userID)) Or xyz.groupID In (Select Distinct associatedGroupID From vwUserRole Where ID In (Select Distinct LinkID From vwUserRoleParentHierarchyLink Where RecordID In (Select associatedGroupID From vwUserRole Where ID In (Select userroleID From vwUser Where ID=@userID))))) And xyz.isActive In (@isActive);"
+        Dim sSql As String = "Select xyz.* From vwCallCenterAccess xyz Where ( xyz.groupID In (Select associatedGroupID From vwUser Where ID=@userID) Or xyz.groupID In (Select associatedGroupID From vwUserRole Where ID In (Select userroleID From vwUser Where ID=@userID)) Or xyz.groupID In (Select Distinct associatedGroupID From vwUserRole Where ID In (Select Distinct LinkID From vwUserRoleParentHierarchyLink Where RecordID In (Select userroleID From vwUser Where ID=@userID)))) And xyz.isActive In (@isActive);"
         _connection.Open()
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
@@ -1386,13 +1386,15 @@ Public Class Users
         Dim recordfieldvalues As New List(Of Objects.RecordFieldValue)()
         Dim objectitem As New [Object](objectID, _connectionString, _currentuserID)
         ' History is recorded for the "Password" field only, with the encrypted text as the
-        ' new value.
+        ' new value; the ID field is passed too, as history is written only for values whose
+        ' record carries it.
         Dim objectfielditem As Field = objectitem.GetField("Password")
         Dim recordfieldvalue As New Objects.RecordFieldValue()
         recordfieldvalue.RecordID = userID
         recordfieldvalue.RecordField = objectfielditem
         recordfieldvalue.Value = encryptedpassword
         recordfieldvalues.Add(recordfieldvalue)
+        recordfieldvalues.Add(New Objects.RecordFieldValue(userID, objectitem.GetField("ID"), userID))
         Dim result As ReturnItem = objectbo.InsertObjectRecordFieldHistories(recordfieldvalues, objectdata)
         ' Success depends only on userID being positive, not on whether a row was updated.
         Return (New ReturnItem(userID > 0, "", userID))
@@ -1492,6 +1494,7 @@ Public Class Users
         ' whether the user was locked before.
         recordfieldvalue.Value = 0
         recordfieldvalues.Add(recordfieldvalue)
+        recordfieldvalues.Add(New Objects.RecordFieldValue(userID, objectitem.GetField("ID"), userID))
         Dim result As ReturnItem = objectbo.InsertObjectRecordFieldHistories(recordfieldvalues, objectdata)
         Return (New ReturnItem(userID > 0, "", userID))
     End Function
