@@ -138,7 +138,7 @@ Public Class SecurityTests
         Assert.Equal("416-555-0123", New User(id, cs, 1).Phone)
         ' A taken or a missing username is refused.
         Dim dup As New User(0, cs, 1)
-        dup.Firstname = "Dup" : dup.Lastname = "" : dup.UserName = "manage1" : dup.Email = "" : dup.Phone = "" : dup.Description = ""
+        dup.Firstname = "Dup" : dup.Lastname = "" : dup.UserName = "manage1" : dup.Email = ""
         Assert.True(users.GetDuplicateUsers(0, "manage1").Rows.Count = 1)
         Dim r As ReturnItem = users.InsertUser(0, dup)
         Assert.False(r.Value)
