@@ -609,6 +609,7 @@ Partial Public Class Objects
         Dim externalIDToSystemIDMap As New Hashtable()
         Dim externalIDTointernalIDValueHash As New Hashtable
         Dim externalToSystemIDSinceCleanupTsql As String = "Declare @IDTable Table([ID] int, [ExternalID] nvarchar(4000));"
+        Dim i As Integer = 0
         For Each externalIDMap As RecordExternalFieldIDMap In externalIDMaps
             Dim obj As New [Object](externalIDMap.ObjectID, _connectionString, _currentuserID)
             ' Maps whose object cannot be loaded (ID not above 0) are passed over without error.
@@ -617,7 +618,6 @@ Partial Public Class Objects
                 ' A field that is missing or not flagged IsExternalID throws "Invalid External
                 ' ID". This happens before the query's Try, so the exception reaches the caller.
                 If externalfield.ID > 0 And externalfield.IsExternalID Then
-                    Dim i As Integer = 0
                     For Each fieldValue As RecordFieldValue In recordfieldvalues
                         ' Only values of this map's external field that are not blank are looked
                         ' up.

@@ -71,8 +71,9 @@ Partial Public Class Objects
 
     ''' <summary>
     ''' Validates the whole list with the Insert event first; any message fails the call and nothing
-    ''' is written. InsertObjectRecordFieldValues returns one RecordID. That ID is written onto
-    ''' every value and into the ID field value, so the history rows refer to the new record.
+    ''' is written. InsertObjectRecordFieldValues returns one record per inserted record, carrying
+    ''' the RecordID the values were grouped by as InsertedGroupID. Each value gets its record's new
+    ''' ID, also written into the ID field value, so the history rows refer to the new records.
     ''' </summary>
     Public Function InsertObjectRecords(ByVal recordfieldvalues As List(Of RecordFieldValue)) As ReturnItem
         Dim returnItem As ReturnItem
@@ -89,13 +90,17 @@ Partial Public Class Objects
             returnItem = InsertObjectRecordFieldValues(recordfieldvalues)
             If returnItem.Value Then
                 For Each recordfieldvalue As RecordFieldValue In recordfieldvalues
-                    ' Every value receives the same RecordID, so all values in the list are tied
-                    ' to the single ID that was returned.
-                    recordfieldvalue.RecordID = returnItem.RecordID
+                    ' Each value receives the new ID of the record it was grouped into.
+                    For Each record As ReturnItem.Record In returnItem.GetRecords
+                        If record.InsertedGroupID = recordfieldvalue.RecordID And record.ObjectID = recordfieldvalue.RecordField.ObjectID Then
+                            recordfieldvalue.RecordID = record.ID
+                            Exit For
+                        End If
+                    Next
                 Next
                 For Each recordfieldvalue As RecordFieldValue In recordfieldvalues
                     If recordfieldvalue.RecordField.Name.Equals("ID", StringComparison.OrdinalIgnoreCase) Then
-                        recordfieldvalue.Value = returnItem.RecordID
+                        recordfieldvalue.Value = recordfieldvalue.RecordID
                     End If
                 Next
                 ' Nothing is passed as prior data because a new record has no earlier state to
