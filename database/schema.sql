@@ -3828,8 +3828,8 @@ INSERT INTO [Label] ([name], [label], [isSystem]) VALUES
     ('Core__Message__IsNotAValidDate', '{#PARAM01#} is not a valid date.', 1),
     ('Core__Message__IsNotAValidDateTime', '{#PARAM01#} is not a valid date and time.', 1),
     ('Core__Message__IsNotAValidEmail', '{#PARAM01#} is not a valid e-mail address.', 1),
-    ('Core__Message__InvalidNumericInput', '{#PARAM01#} is not a valid number.', 1),
-    ('Core__Message__InvalidDateInput', '{#PARAM01#} is not a valid date.', 1);
+    ('Core__Message__InvalidNumericInput', 'The value is not a valid number.', 1),
+    ('Core__Message__InvalidDateInput', 'The value is not a valid date.', 1);
 
 -- One Object row for every table: Name = table name = view suffix.
 INSERT INTO [Object] ([name], [label], [pluralLabel], [coreID], [objectTypeID], [isSetup], [isPublic], [isTranslatable], [isProcessSetupable],

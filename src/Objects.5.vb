@@ -19,7 +19,7 @@ Partial Public Class Objects
         ' messages from matching validation rules, then the text of any exception raised while
         ' running them.
         Dim errors As New List(Of String)
-        Dim fieldvalues As New Hashtable 'Key/Value - Store the fieldvalues pass it to the DB/validation in the comparison
+        Dim fieldvalues As New Hashtable(StringComparer.OrdinalIgnoreCase) 'Key/Value - Store the fieldvalues pass it to the DB/validation in the comparison
 
         ' Maps an object ID, as a string, to its loaded [Object] definition, with one entry
         ' per distinct object in the batch. It is read later to find sibling fields and to get

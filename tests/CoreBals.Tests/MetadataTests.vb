@@ -113,6 +113,7 @@ Public Class MetadataTests
         Dim userID As Integer = Insert("User", "ID", 0, "firstname", "Rita", "lastname", "Reader", "username", "rita", "usertypeID", typeID, "associatedGroupID", groupID, "languageID", 1)
         Dim reader As New Objects(cs, userID)
         Assert.True(reader.GetIsAccessEnforcedByName("Organization", userID))
+        Assert.False(reader.GetIsAccessEnforceableByName("Field"))
         Assert.False(o.GetIsAccessEnforcedByName("Organization", 1))
         Assert.Empty(Names(reader.GetObjectRecords("Organization", "*", "name Like @n", p)))
         Assert.Null(reader.GetObjectRecordByID(orgID, ids(2)))
@@ -142,6 +143,14 @@ Public Class MetadataTests
         ' On update the stored values fill in what was not sent.
         Assert.False(o.ValidateRecordFieldValues(Values("Organization", okID, "ID", okID, "code", "REFUSED"), Objects.ActionEvents.Update).Value)
         Assert.True(o.ValidateRecordFieldValues(Values("Organization", okID, "ID", okID, "name", "Still fine"), Objects.ActionEvents.Update).Value)
+        Assert.True(New Validations(cs, 1).DeleteValidation(ruleID).Value)
+
+        ' A rule may test a field of the record a lookup points at: tasks of the administrator.
+        Dim taskID As Integer = ObjectID("Task")
+        Dim parentRule As New Validation(cs, 1) With {.Name = "NotAdmin", .ObjectID = taskID, .CriteriaID = SaveCriteria(taskID, "Admin tasks", "user__Name", "equals", "System Administrator"), .Create = True, .Message = "Not for the administrator.", .IsActive = True}
+        ruleID = New Validations(cs, 1).InsertValidation(parentRule).RecordID
+        Assert.Equal({"Not for the administrator."}, o.ValidateRecordFieldValues(Values("Task", 0, "name", "T", "userID", 1), Objects.ActionEvents.Insert).GetMessages())
+        Assert.True(o.ValidateRecordFieldValues(Values("Task", 0, "name", "T"), Objects.ActionEvents.Insert).Value)
         Assert.True(New Validations(cs, 1).DeleteValidation(ruleID).Value)
 
         ' Messages come in the user's language.
@@ -417,7 +426,7 @@ Public Class MetadataTests
         Assert.Equal({"Crit Alpha", "Crit_Gamma"}, Names(New Objects(cs, 1).GetObjectRecords("Organization", "*", String.Join(" And ", wheres), params, "name")))
 
         Dim admin As New User(1, cs, 1)
-        Assert.Equal({" is not a valid number."}, c.ValidateCondition(admin, Core.Enums.FieldTypes.Number, "abc", False).GetMessages().Select(Function(m) m.Replace("{#PARAM01#}", "")).ToArray())
+        Assert.Equal({"The value is not a valid number."}, c.ValidateCondition(admin, Core.Enums.FieldTypes.Number, "abc", False).GetMessages())
         Assert.True(c.ValidateCondition(admin, Core.Enums.FieldTypes.Date, "{#TODAY#}+2", True).Value)
         Assert.False(c.ValidateCondition(admin, Core.Enums.FieldTypes.Date, "{#TODAY#}+2", False).Value)
         Assert.True(c.ValidateCondition(admin, Core.Enums.FieldTypes.DateTime, "", False).Value)
