@@ -439,7 +439,7 @@ Partial Public Class Objects
                                 'fieldvalues is a shortcut to the value in the table(s)
                                 'Check on adding records
                                 For Each _recordfieldvalue As RecordFieldValue In recordfieldvalues_
-                                    If _recordfieldvalue.RecordField.FieldTypeID <> Enums.FieldTypes.LookupName Then 'we don't accept lookupnames (values)
+                                    If _recordfieldvalue.RecordField.FieldTypeID <> Enums.FieldTypes.LookupName And _recordfieldvalue.RecordField.FieldTypeID <> Enums.FieldTypes.Boolean Then 'we don't accept lookupnames (values); booleans are bound below
                                         c_ += 1 'parameter repetitivity
 
                                         Dim fieldname_ As String = _recordfieldvalue.RecordField.Name

@@ -152,6 +152,12 @@ Public Class MetadataTests
         Assert.Equal({"Not for the administrator."}, o.ValidateRecordFieldValues(Values("Task", 0, "name", "T", "userID", 1), Objects.ActionEvents.Insert).GetMessages())
         Assert.True(o.ValidateRecordFieldValues(Values("Task", 0, "name", "T"), Objects.ActionEvents.Insert).Value)
         Assert.True(New Validations(cs, 1).DeleteValidation(ruleID).Value)
+        ' A checkbox is compared as True/False, whatever form the value was sent in.
+        Dim closedRule As New Validation(cs, 1) With {.Name = "OnlyOpen", .ObjectID = taskID, .CriteriaID = SaveCriteria(taskID, "Closed", "isClosed", "equals", "True"), .Create = True, .Message = "Only open tasks.", .IsActive = True}
+        ruleID = New Validations(cs, 1).InsertValidation(closedRule).RecordID
+        Assert.Equal({"Only open tasks."}, o.ValidateRecordFieldValues(Values("Task", 0, "name", "T", "isClosed", "1"), Objects.ActionEvents.Insert).GetMessages())
+        Assert.True(o.ValidateRecordFieldValues(Values("Task", 0, "name", "T", "isClosed", "false"), Objects.ActionEvents.Insert).Value)
+        Assert.True(New Validations(cs, 1).DeleteValidation(ruleID).Value)
 
         ' Messages come in the user's language.
         Dim langID As Integer = Insert("Language", "ID", 0, "name", "Deutsch", "label", "Deutsch", "code", "de")
