@@ -173,8 +173,8 @@ Public Class Components
 		Dim oObjects As New Objects(_connectionString, _currentuserID)
 		Dim objectID As Integer = oObjects.GetIdByName("Component")
 
-		Dim sql As String = "Insert Into [Component] (name,[description],ownerID,createdByID,lastModifiedByID)" & _
-			" Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID);"
+		Dim sql As String = "Insert Into [Component] (name,[description],ownerID,createdByID,lastModifiedByID,label)" & _
+			" Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@label);"
 		_connection.Open()
 		Dim oSqlCommand As New SqlClient.SqlCommand(sql, _connection)
 		oSqlCommand.CommandTimeout = _sqlCommandTimeout
@@ -184,6 +184,7 @@ Public Class Components
 		oSqlCommand.Parameters.AddWithValue("@ownerID", _currentuserID)
 		oSqlCommand.Parameters.AddWithValue("@createdByID", _currentuserID)
 		oSqlCommand.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+		oSqlCommand.Parameters.AddWithValue("@label", component.Label)
 		' SCOPE_IDENTITY in the same batch returns the identity created by this insert, not one
 		' created by a trigger.
 		oSqlCommand.CommandText &= "Select SCOPE_IDENTITY();"
@@ -206,7 +207,7 @@ Public Class Components
 		' compare old against new.
 		Dim oldRecordFieldValues As List(Of Objects.RecordObjectData) = oObjects.GetRecordObjectData(objectID, component.ID)
 
-		Dim sql As String = "Update [Component] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,isActive=@isActive Where ID=@ID;"
+		Dim sql As String = "Update [Component] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,isActive=@isActive Where ID=@ID;"
 		_connection.Open()
 		Dim oSqlCommand As New SqlClient.SqlCommand(sql, _connection)
 		oSqlCommand.CommandTimeout = _sqlCommandTimeout
@@ -218,6 +219,7 @@ Public Class Components
 		oSqlCommand.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
 		' The modified date is always the current UTC time, not a value from the component.
 		oSqlCommand.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
+		oSqlCommand.Parameters.AddWithValue("@label", component.Label)
 		' IIf returns an Object holding 1 or 0 for the isActive column.
 		oSqlCommand.Parameters.AddWithValue("@isActive", IIf(component.IsActive, 1, 0))
 		oSqlCommand.ExecuteNonQuery()

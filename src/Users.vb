@@ -1583,10 +1583,10 @@ Public Class Users
             ' ArgumentException if two criteria produce the same parameter name. That happens
             ' outside the Try, so the exception reaches the caller.
             Dim recordcountvariables As New Hashtable
-            ' The batch starts with a delete of this user's count rows whose ID is not in the
-            ' list, limited to list views that belong to componentID. Per-list-view statements
+            ' The batch starts with a delete of this user's count rows whose list view is not in
+            ' the list, limited to list views that belong to componentID. Per-list-view statements
             ' are appended after it.
-            Dim sSql As String = "Delete From [ListViewRecordCountUsage] Where userID=@userID And ID Not In (" & String.Join(",", listviewlist.ToArray()) & ") And listviewID In (Select ID From vwListView Where componentID=@componentID);"
+            Dim sSql As String = "Delete From [ListViewRecordCountUsage] Where userID=@userID And listviewID Not In (" & String.Join(",", listviewlist.ToArray()) & ") And listviewID In (Select ID From vwListView Where componentID=@componentID);"
             For Each item As ListViewRecordCountUsage In listviewrecordcountusage
                 Dim criteriaevaluatewhereconditions As New List(Of String)()
                 Dim criteriaevaluatewhereparams As New Hashtable
@@ -1594,9 +1594,9 @@ Public Class Users
                 ' listviewrow is Nothing and the next line throws NullReferenceException
                 ' outside the Try.
                 Dim listviewrow As DataRow = listviewdata(item.ListViewID.ToString())
-                ' criteriaID goes through text to Integer. The comparison below then matches
-                ' each assignment's CriteriaID text against it.
-                Dim criteriaID As Integer = listviewrow("criteriaID").ToString()
+                ' criteriaID goes through text to Integer (a view without criteria gives 0). The
+                ' comparison below then matches each assignment's CriteriaID text against it.
+                Dim criteriaID As Integer = Val(listviewrow("criteriaID").ToString())
                 Dim criteriafilterassignments As New List(Of Criterias.FilterAssignment)()
                 For Each row As DataRow In criteriafilterassignmentdt.Rows
                     If row("CriteriaID").ToString() = criteriaID Then
