@@ -49,7 +49,7 @@ Public Class ConfigurationTests
         Assert.Equal("Core Deutsch", config.Languages(lang))
         Assert.Equal("Name is required.", config.GetLabel(1, "core__message__isrequired", isRequired))
         Assert.Equal("Name ist erforderlich.", config.GetLabel(lang, "Core__Message__IsRequired", isRequired))
-        Assert.Equal("{#PARAM01#} is not a valid number.", config.GetLabel(lang, "Core__Message__InvalidNumericInput"))
+        Assert.Equal("The value is not a valid number.", config.GetLabel(lang, "Core__Message__InvalidNumericInput"))
         Assert.Equal("No_Such_Label", config.GetLabel(lang, "No_Such_Label"))
         Assert.Equal("Kern", config.GetTranslatedLabel(lang))
         Assert.Equal("Core", config.GetTranslatedLabel(1))
