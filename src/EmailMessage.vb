@@ -22,8 +22,8 @@ Public Class EmailMessage
     ''' </summary>
     Private _ID As Integer
     Private _guID As String
-    Private _name As String
-    Private _description As String
+    Private _name As String = ""
+    Private _description As String = ""
     Private _ownerID As Integer
     Private _createdByID As Integer
     Private _lastModifiedByID As Integer
@@ -40,7 +40,7 @@ Public Class EmailMessage
     ''' </summary>
     Private _subject As String
     Private _body As String
-    Private _headers As String
+    Private _headers As String = ""
     Private _fromName As String
     Private _fromAddress As String
     Private _toAddress As String

@@ -220,7 +220,7 @@ Public Class Batch
             inner.Run(If(ToText(Scalar(s, 2, MatchParen(s, 1))), ""))
         Else
             Dim k = 1
-            While s(k + 1).IsOp(".") : k += 2 : End While
+            While k + 1 < s.Count AndAlso s(k + 1).IsOp(".") : k += 2 : End While
             Dim args As New List(Of RpcParam)
             For Each item In SplitCommas(s, k + 1, s.Count)
                 Dim n = item.FindLastIndex(Function(t) Not t.IsWord("OUTPUT", "OUT")) + 1
@@ -420,7 +420,7 @@ Public Class Batch
             Dim f = line.Split(vbTab)
             VarTypes(f(0)) = f(1)
             Dim arg = args.FirstOrDefault(Function(x) String.Equals(x.Name, f(0), StringComparison.OrdinalIgnoreCase))
-            If arg IsNot Nothing Then
+            If arg IsNot Nothing AndAlso Not arg.IsDefault Then
                 Assign(f(0), arg.Value)
             ElseIf f(2) = "1" Then
                 Assign(f(0), Eval(f(3)))

@@ -9,6 +9,7 @@ Public Class RpcParam
     Public Name As String
     Public Value As Object
     Public IsOutput As Boolean
+    Public IsDefault As Boolean   ' sent without a value (a parameter whose Value is Nothing)
 End Class
 
 Public Class TdsConnection
@@ -172,11 +173,13 @@ Public Class TdsConnection
         While r.BaseStream.Position < msg.Length AndAlso msg(CInt(r.BaseStream.Position)) < &H80
             Dim name = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2))
             Dim status = r.ReadByte()
-            args.Add(New RpcParam With {.Name = name, .IsOutput = (status And 1) <> 0, .Value = Functions.Normalize(ReadValue(r))})
+            args.Add(New RpcParam With {.Name = name, .IsOutput = (status And 1) <> 0, .IsDefault = (status And 2) <> 0, .Value = Functions.Normalize(ReadValue(r))})
         End While
         If proc.EndsWith("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
             Dim text = CStr(args(0).Value)
+            Dim missing = args.Skip(2).FirstOrDefault(Function(a) a.IsDefault)
             Execute(True, Sub(b)
+                              If missing IsNot Nothing Then Throw New SqlError("The parameterized query '(" & CStr(args(1).Value) & ")" & text & "' expects the parameter '" & missing.Name & "', which was not supplied.", 8178)
                               For Each a In args.Skip(2)
                                   b.Vars(a.Name) = a.Value
                               Next

@@ -192,6 +192,7 @@ Public Class AutomationTests
         Dim objects As New Objects(cs, 1)
         Dim tx As Integer = objects.BeginTransaction("insert user")
         Dim user As New User(0, cs, 1)
+        user.Description = "" : user.Phone = ""
         user.Firstname = "Rita" : user.Lastname = "R50" : user.UserName = "rita50" : user.Email = "rita50@example.com"
         user.UserTypeID = 1 : user.UserRoleID = roleID : user.LanguageID = 1 : user.LocaleID = 1 : user.TimeZoneID = 1
         Dim inserted As ReturnItem = New Users(cs, 1).InsertUser(tx, user)
@@ -397,7 +398,7 @@ Public Class AutomationTests
     Public Sub EmailMessagesAreLoggedAndDeleted()
         Dim messages As New EmailMessages(cs, 1)
         Dim m As New EmailMessage(cs, 1)
-        m.Name = "M58" : m.Subject = "Subject 58" : m.Body = "Body" : m.ToAddress = "a@example.com;b@example.com"
+        m.FromName = "" : m.CCAddress = "" : m.BccAddress = "" : m.Name = "M58" : m.Subject = "Subject 58" : m.Body = "Body" : m.ToAddress = "a@example.com;b@example.com"
         m.FromAddress = "noreply@localhost" : m.Status = EmailMessages.Statuses.[New].ToString() : m.IsInbound = True : m.IsActive = True
         Dim id As Integer = messages.InsertEmailMessage(m).RecordID
         m = New EmailMessage(cs, 1, id)

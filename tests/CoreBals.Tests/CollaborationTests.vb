@@ -36,7 +36,7 @@ Public Class CollaborationTests
     ' A user without FullControl (no user type) whose own group is a new group.
     Private Shared Function AddPlainUser(ByVal username As String) As User
         Dim groupID As Integer = New Groups(cs, 1).InsertGroup(New Group(cs, 1) With {.Name = username, .Type = "User"}).RecordID
-        Dim u As New User(0, cs, 1) With {.Firstname = username, .Lastname = "Plain", .UserName = username, .Email = username & "@example.com"}
+        Dim u As New User(0, cs, 1) With {.Description = "", .Phone = "", .Firstname = username, .Lastname = "Plain", .UserName = username, .Email = username & "@example.com"}
         Dim userID As Integer = New Users(cs, 1).InsertUser(0, u).RecordID
         Dim saved As New User(userID, cs, 1)
         saved.AssociatedGroupID = groupID
@@ -97,7 +97,7 @@ Public Class CollaborationTests
         ' The administrator (FullControl) reads both.
         Assert.True(New Announcements(cs, 1).GetAnnouncements().Rows.Count >= 2)
         ' Tasks queue their owner's access on insert as well.
-        Dim ownTask As ReturnItem = New Tasks(cs, plain.ID).InsertTask(0, New Task(cs, plain.ID) With {.Name = "My task", .Subject = "Mine"})
+        Dim ownTask As ReturnItem = New Tasks(cs, plain.ID).InsertTask(0, New Task(cs, plain.ID) With {.Description = "", .Body = "", .Priority = "", .Status = "", .Type = "", .Name = "My task", .Subject = "Mine"})
         Assert.Equal("My task", New Task(ownTask.RecordID, cs, plain.ID).Name)
         Assert.Equal(0, New Tasks(cs, plain.ID).GetTasks("*", "name<>'My task'").Rows.Count)
 
@@ -152,9 +152,9 @@ Public Class CollaborationTests
         AddFieldUpdateProcess("Task", "status", "Open", True, False)
         Dim orgObjectID As Integer = New Objects(cs, 1).GetIdByName("Organization")
         Dim bal As New Tasks(cs, 1)
-        Dim call1 As ReturnItem = InTransaction(Function(tx) bal.InsertTask(tx, New Task(cs, 1) With {.Name = "Call back", .Subject = "Call the client", .Type = "Call", .ParentObjectID = orgObjectID, .ParentID = 7, .StartTime = New Date(2030, 5, 1, 9, 0, 0)}))
+        Dim call1 As ReturnItem = InTransaction(Function(tx) bal.InsertTask(tx, New Task(cs, 1) With {.Description = "", .Body = "", .Priority = "", .Status = "", .Name = "Call back", .Subject = "Call the client", .Type = "Call", .ParentObjectID = orgObjectID, .ParentID = 7, .StartTime = New Date(2030, 5, 1, 9, 0, 0)}))
         Assert.True(call1.Value, String.Join(";", call1.GetMessages()))
-        Dim mail1 As ReturnItem = bal.InsertTask(0, New Task(cs, 1) With {.Name = "Write", .Subject = "Write to the client", .Type = "Email", .ParentObjectID = orgObjectID, .ParentID = 7})
+        Dim mail1 As ReturnItem = bal.InsertTask(0, New Task(cs, 1) With {.Description = "", .Body = "", .Priority = "", .Status = "", .Name = "Write", .Subject = "Write to the client", .Type = "Email", .ParentObjectID = orgObjectID, .ParentID = 7})
         Assert.True(mail1.Value)
         Dim calls As DataTable = bal.GetTasksByParentAndType(orgObjectID, 7, "Call")
         Assert.Equal({call1.RecordID}, calls.Rows.Cast(Of DataRow)().Select(Function(r) CInt(r("ID"))).ToArray())

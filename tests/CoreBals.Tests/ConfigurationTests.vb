@@ -276,6 +276,7 @@ Public Class ConfigurationTests
         Dim lang As Integer = NewLanguage("Deutsch")
         Translate("Label", LabelID("Core__Message__IsRequired"), lang, "{#PARAM01#} ist erforderlich.")
         Dim u As New User(0, cs, 1)
+        u.Description = "" : u.Phone = ""
         u.Firstname = "Anna"
         u.Lastname = "Schmidt"
         u.UserName = "anna"

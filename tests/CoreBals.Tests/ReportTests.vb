@@ -30,6 +30,7 @@ Public Class ReportTests
         g.Name = username & "Group" : g.Type = "User"
         Dim groupID As Integer = New Groups(cs, 1).InsertGroup(g).RecordID
         Dim u As New User(0, cs, 1)
+        u.Description = "" : u.Phone = ""
         u.Firstname = username : u.Lastname = "Test" : u.UserName = username : u.Email = username & "@example.com"
         u.UserTypeID = typeID : u.LanguageID = 1 : u.LocaleID = If(localeID > 0, localeID, 1) : u.TimeZoneID = If(timeZoneID > 0, timeZoneID, 1)
         Dim users As New Users(cs, 1)

@@ -11,6 +11,7 @@ Public Class SecurityTests
     ' Makes a user through the library (as the administrator); a group is given through UpdateUser.
     Private Shared Function NewUser(ByVal username As String, Optional ByVal usertypeID As Integer = 0, Optional ByVal groupID As Integer = 0, Optional ByVal roleID As Integer = 0, Optional ByVal callcenterID As Integer = 0) As Integer
         Dim u As New User(0, cs, 1)
+        u.Description = "" : u.Phone = ""
         u.Firstname = username : u.Lastname = "Test" : u.UserName = username : u.Email = username & "@example.com"
         u.UserTypeID = usertypeID : u.UserRoleID = roleID : u.CallCenterID = callcenterID : u.IsActive = True
         Dim users As New Users(cs, 1)
@@ -138,6 +139,7 @@ Public Class SecurityTests
         Assert.Equal("416-555-0123", New User(id, cs, 1).Phone)
         ' A taken or a missing username is refused.
         Dim dup As New User(0, cs, 1)
+        dup.Description = "" : dup.Phone = ""
         dup.Firstname = "Dup" : dup.Lastname = "" : dup.UserName = "manage1" : dup.Email = ""
         Assert.True(users.GetDuplicateUsers(0, "manage1").Rows.Count = 1)
         Dim r As ReturnItem = users.InsertUser(0, dup)

@@ -59,6 +59,7 @@ Public Class UiMetadataTests
         cc.Name = username & " centre"
         callCenterID = New CallCenters(cs, 1).InsertCallCenter(0, cc).RecordID
         Dim u As New User(0, cs, 1)
+        u.Description = "" : u.Phone = ""
         u.Firstname = "Agent" : u.Lastname = username : u.UserName = username : u.Email = username & "@example.com"
         u.UserTypeID = 1 : u.UserRoleID = roleID : u.CallCenterID = callCenterID
         Dim userID As Integer = New Users(cs, 1).InsertUser(0, u).RecordID
