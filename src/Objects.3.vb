@@ -62,9 +62,10 @@ Partial Public Class Objects
                     If Not dictEmailTemplate.ContainsKey(dr("ID")) Then
                         Dim e As New EmailTemplate(dr("EmailTemplateID"), _connectionString, _currentuserID)
                         e.AddObjectFieldParameters(dr("ParentObjectID"), dr("ParentID"), "")
+                        Dim parentRecord As DataRow = GetObjectRecordByID(dr("ParentObjectID"), dr("ParentID"))
                         For Each f As Field In CType(objectFieldHT(dr("ParentObjectID").ToString), List(Of Field))
                             If f.FieldTypeID = Enums.FieldTypes.Lookup Then
-                                e.AddObjectFieldParameters(f.Parent__ObjectID, f.ParentID, "")
+                                e.AddObjectFieldParameters(f.Parent__ObjectID, Val(parentRecord(f.Name).ToString), "")
                             End If
                         Next
                         dictEmailTemplate.Add(dr("ID"), e)

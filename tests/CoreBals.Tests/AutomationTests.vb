@@ -39,7 +39,7 @@ Public Class AutomationTests
         Dim template As New EmailTemplate(cs, 1)
         template.Name = "Notice " & code : template.IsActive = True
         template.Subject = "Notice {#" & objectName & ".Name#} " & code
-        template.Body = "Code {#" & objectName & "." & field & "#} at {#" & objectName & ".DetailViewURL#}"
+        template.Body = "Code {#" & objectName & "." & field & "#} at {#" & objectName & ".DetailViewURL#} by {#User.username#}"
         Dim templateID As Integer = New EmailTemplates(cs, 1).InsertEmailTemplate(0, template).RecordID
 
         If recipients Is Nothing Then
@@ -106,6 +106,7 @@ Public Class AutomationTests
         Assert.Contains(mails, Function(m) m.Contains("routeP50@example.com"))
         Assert.Contains(mails, Function(m) m.Contains("admin@localhost"))
         Assert.Contains("Code P50 at http://localhost/pages/detailview.aspx?obj=", mails(0))
+        Assert.Contains(" by admin", mails(0))
         Dim record As New Organization(inserted.RecordID, cs, 1)
         Assert.Equal("set by process P50", record.Description)
         Assert.Equal(1, New APIJobs(cs, 1).GetAPIJobs("*", "recordID=" & inserted.RecordID).Rows.Count)
