@@ -62,6 +62,13 @@ Public Class LibraryTests
         Assert.Equal(New Date(1900, 1, 1), Tools.GetParsedDateTime("not a date"))
         Assert.False(Tools.IsValidDate("31/31/2020"))
         Assert.Equal(1, Tools.GetCurrentQuarterStartDate().Day)
+        ' Date-aware sorting: dates and times compare chronologically, anything else as text.
+        Dim times As New List(Of String) From {"10:00 AM", "9:00 AM", "1/2/2020"}
+        times.Sort(New Tools.CustomStringComparer())
+        Assert.Equal({"1/2/2020", "9:00 AM", "10:00 AM"}, times.ToArray())
+        Dim items As New List(Of TextValueItem) From {New TextValueItem("beta", "2"), New TextValueItem("alpha", "1")}
+        items.Sort(New Tools.CustomListItemComparer())
+        Assert.Equal("alpha", items(0).Text)
     End Sub
 
 End Class
