@@ -3965,4 +3965,19 @@ UPDATE [Field] SET [isExternalID] = 1 WHERE [name] = 'code' AND [objectID] IN (S
 -- The administrator's user type may do everything with every object.
 INSERT INTO [ObjectGrant] ([usertypeID], [objectID], [create], [read], [update], [delete], [createdByID], [lastModifiedByID])
 SELECT 1, [ID], 1, 1, 1, 1, 1, 1 FROM [Object];
+
+-- Seeded rows are owned, created and last modified by the administrator, as the library's own inserts would give them.
+UPDATE [FieldType] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [ObjectType] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [ReportType] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [ChartType] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [AggregateFunction] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [CriteriaOperator] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [Permission] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [Language] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [Locale] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [TimeZone] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [PermissionGrant] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [Label] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
+UPDATE [ObjectGrant] SET [ownerID] = 1, [createdByID] = 1, [lastModifiedByID] = 1;
 GO

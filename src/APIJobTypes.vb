@@ -146,7 +146,7 @@ End Function
 		' The object ID for APIJobType is looked up before the insert because the history step
 		' needs it afterwards.
 		Dim apiJobTypeObjectID As Integer = objects.GetIdByName("APIJobType")
-		Dim sql As String = "Insert Into [APIJobType] (name,[description],ownerID,createdByID,lastModifiedByID,sourceObjectID,destinationObjectName,destinationObjectExternalFieldName) Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@sourceObjectID,@destinationObjectName,@destinationObjectExternalFieldName);"
+		Dim sql As String = "Insert Into [APIJobType] (name,[description],ownerID,createdByID,lastModifiedByID,label,sourceObjectID,destinationObjectName,destinationObjectExternalFieldName) Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@label,@sourceObjectID,@destinationObjectName,@destinationObjectExternalFieldName);"
 		_connection.Open()
 		Dim command As New SqlClient.SqlCommand(sql, _connection)
 		command.CommandTimeout = _sqlCommandTimeout
@@ -156,6 +156,7 @@ End Function
 		command.Parameters.AddWithValue("@ownerID", _currentuserID)
 		command.Parameters.AddWithValue("@createdByID", _currentuserID)
 		command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+		command.Parameters.AddWithValue("@label", apiJobType.Label)
 		' A SourceObjectID of 0 or below is stored as NULL.
 		If apiJobType.SourceObjectID > 0 Then
 			command.Parameters.AddWithValue("@sourceObjectID", apiJobType.SourceObjectID)
@@ -189,7 +190,7 @@ End Function
 		' from before and after the change. If it were moved below the update, it would hold
 		' the already changed values.
 		Dim originalObject As List(Of Objects.RecordObjectData) = objects.GetRecordObjectData(apiJobTypeObjectID, apiJobType.ID)
-		Dim sql As String = "Update [APIJobType] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,sourceObjectID=@sourceObjectID,destinationObjectName=@destinationObjectName,destinationObjectExternalFieldName=@destinationObjectExternalFieldName,isActive=@isActive Where ID=@ID;"
+		Dim sql As String = "Update [APIJobType] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,sourceObjectID=@sourceObjectID,destinationObjectName=@destinationObjectName,destinationObjectExternalFieldName=@destinationObjectExternalFieldName,isActive=@isActive Where ID=@ID;"
 		_connection.Open()
 		Dim command As New SqlClient.SqlCommand(sql, _connection)
 		command.CommandTimeout = _sqlCommandTimeout
@@ -201,6 +202,7 @@ End Function
 		command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
 		' lastModifiedDate comes from the application clock in UTC, not from the database.
 		command.Parameters.AddWithValue("@lastModifiedDate", Date.UtcNow)
+		command.Parameters.AddWithValue("@label", apiJobType.Label)
 		If apiJobType.SourceObjectID > 0 Then
 			command.Parameters.AddWithValue("@sourceObjectID", apiJobType.SourceObjectID)
 		Else

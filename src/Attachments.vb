@@ -427,6 +427,7 @@ Public Class Attachments
         retXresults.AddMessages(retXprocess.GetMessages)
         Dim objFieldValues As List(Of Objects.RecordFieldValue) = objObjects.GetRecordFieldValue(objectID, id)
         Dim retXhistories = objObjects.InsertObjectRecordFieldHistories(objFieldValues, Nothing)
+        Call objObjects.InsertSystemJobRecordAccess(objectID, id, True)
 
         ' The item reports success only when a row was inserted, and carries the new ID as its
         ' value.
@@ -495,6 +496,7 @@ Public Class Attachments
         retXresults.AddMessages(retXprocess.GetMessages)
         Dim objFieldValues As List(Of Objects.RecordFieldValue) = objObjects.GetRecordFieldValue(objectID, id)
         Dim retXhistories = objObjects.InsertObjectRecordFieldHistories(objFieldValues, datapriors)
+        Call objObjects.InsertSystemJobRecordAccess(objectID, id, False)
 
         Return New ReturnItem(id > 0, retXresults.GetMessages, id)
     End Function

@@ -233,6 +233,7 @@ Public Class CallCenters
         ' Nothing is passed as the original values because a new record has no earlier state to
         ' compare against.
         ri2 = objectsBal.InsertObjectRecordFieldHistories(rfvs, Nothing)
+        Call objectsBal.InsertSystemJobRecordAccess(objectID, ID, True)
 
         ' Success means a row ID was obtained. The messages from validation and transaction
         ' evaluation travel back together with the new ID.
@@ -293,6 +294,7 @@ Public Class CallCenters
         Dim ri2 As ReturnItem
         ' The post-update values are paired with the snapshot taken before the transaction began.
         ri2 = objectsBal.InsertObjectRecordFieldHistories(rfvs, rfvsOriginal)
+        Call objectsBal.InsertSystemJobRecordAccess(objectID, ID, False)
 
         Return New ReturnItem(ID > 0, ri.GetMessages, ID)
 

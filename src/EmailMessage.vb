@@ -38,21 +38,21 @@ Public Class EmailMessage
     ''' display names read from the row's owner__Name, createdBy__Name and lastModifiedBy__Name
     ''' columns.
     ''' </summary>
-    Private _subject As String
-    Private _body As String
+    Private _subject As String = ""
+    Private _body As String = ""
     Private _headers As String = ""
-    Private _fromName As String
-    Private _fromAddress As String
-    Private _toAddress As String
-    Private _CCAddress As String
-    Private _BccAddress As String
+    Private _fromName As String = ""
+    Private _fromAddress As String = ""
+    Private _toAddress As String = ""
+    Private _CCAddress As String = ""
+    Private _BccAddress As String = ""
     Private _isHTMLBody As Boolean
     Private _hasAttachment As Boolean
     Private _isInbound As Boolean
     Private _isViewed As Boolean
     Private _deliveredDate As Date = New DateTime(1900, 1, 1)
     Private _receivedDate As Date = New DateTime(1900, 1, 1)
-    Private _status As String
+    Private _status As String = ""
     Private _owner__Name As String
     Private _createdBy__Name As String
     Private _lastModifiedBy__Name As String

@@ -233,6 +233,7 @@ Public Class EmailMessages
 			'track history
 			Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, id)
 			Dim rst2 As ReturnItem = objects.InsertObjectRecordFieldHistories(recordFieldValues, Nothing)
+			Call objects.InsertSystemJobRecordAccess(objectID, id, True)
 			
 			Return New ReturnItem(id > 0, "", id)
 		End Function
@@ -306,6 +307,7 @@ Public Class EmailMessages
 			'track history
 			Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, emailmessage.ID)
 			Dim rst2 As ReturnItem = objects.InsertObjectRecordFieldHistories(recordFieldValues, recordobjectdatas)
+			Call objects.InsertSystemJobRecordAccess(objectID, emailmessage.ID, False)
 			
 			Return New ReturnItem(emailmessage.ID > 0, "", emailmessage.ID)
 		End Function

@@ -100,8 +100,8 @@ Partial Public Class Objects
                 criteriabal.EvaluateCriteria(criteriaID, criteriafilterassignments, excludedprocessreasons, criteriapropertyhashtable, currentrecordtable)
                 For Each key As String In criteriapropertyhashtable.Keys
                     ' Every process's parameters go into one table for the single command.
-                    ' Hashtable.Add throws if two criteria produce the same parameter name.
-                    parameterhashtable.Add(key, criteriapropertyhashtable(key))
+                    ' Processes sharing a criteria produce the same names and values, added once.
+                    If Not parameterhashtable.ContainsKey(key) Then parameterhashtable.Add(key, criteriapropertyhashtable(key))
                 Next
                 ' Any Criteria__Condition other than "and" or "or" (ignoring case and spaces)
                 ' falls back to AND. For example, "or" is kept as written, while an empty
@@ -212,7 +212,7 @@ Partial Public Class Objects
                 ' the CURRENTRECORD snapshot taken by InitiateTransactionProcess.
                 criteriabal.EvaluateCriteria(criteriaID, criteriafilterassignments, criteriadescriptions, criteriapropertyhashtable, dtcurrentrecord)
                 For Each key As String In criteriapropertyhashtable.Keys
-                    parameterhashtable.Add(key, criteriapropertyhashtable(key))
+                    If Not parameterhashtable.ContainsKey(key) Then parameterhashtable.Add(key, criteriapropertyhashtable(key))
                 Next
                 Dim condition As String = IIf(LCase(Trim(processrow("Criteria__Condition").ToString)) <> "and" And LCase(Trim(processrow("Criteria__Condition").ToString)) <> "or", "AND", processrow("Criteria__Condition").ToString)
 

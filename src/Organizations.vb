@@ -204,6 +204,7 @@ Public Class Organizations
         ' Nothing is passed here where UpdateOrganization passes the snapshot taken before its
         ' write. The returned item is not checked.
         Dim histories As ReturnItem = objectsBal.InsertObjectRecordFieldHistories(recordFieldValues, Nothing)
+        Call objectsBal.InsertSystemJobRecordAccess(objectID, ID, True)
 
         ' Success is ID > 0. Example: if validation passes and the identity is 42, the result
         ' is (True, messages, 42); any validation message gives (False, messages, 0).
@@ -255,6 +256,7 @@ Public Class Organizations
         Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objectsBal.GetRecordFieldValue(objectID, ID)
         ' The snapshot from before the write goes in alongside the new field values.
         Dim histories As ReturnItem = objectsBal.InsertObjectRecordFieldHistories(recordFieldValues, recordObjectData)
+        Call objectsBal.InsertSystemJobRecordAccess(objectID, ID, False)
 
         Return New ReturnItem((ID > 0), validateResult.GetMessages(), ID)
     End Function

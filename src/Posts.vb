@@ -303,6 +303,7 @@ Public Class Posts
         ' pre-update values. The result of the history write is not added to the returned
         ' messages.
         Dim postReturnItem As ReturnItem = objectsBal.InsertObjectRecordFieldHistories(rfvs, Nothing)
+        Call objectsBal.InsertSystemJobRecordAccess(objectID, newID, True)
 
         Return New ReturnItem(newID > 0, returnValue.GetMessages, newID)
 #End Region
@@ -371,6 +372,7 @@ Public Class Posts
         ' the post.
         Dim rfvs As List(Of Objects.RecordFieldValue) = objectsBal.GetRecordFieldValue(objectID, newID)
         Dim postReturnItem As ReturnItem = objectsBal.InsertObjectRecordFieldHistories(rfvs, ror)
+        Call objectsBal.InsertSystemJobRecordAccess(objectID, newID, False)
 
         Return New ReturnItem(newID > 0, returnValue.GetMessages, newID)
 #End Region

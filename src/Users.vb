@@ -1582,9 +1582,8 @@ Public Class Users
             Dim criteriafilterassignmentdt As DataTable = criteriafilterassignmentbo.GetCriteriaFilterAssignments("*", "criteriaID In (Select Distinct criteriaID From vwListView Where ID In (" & String.Join(",", listviewlist.ToArray()) & "))")
             Dim criteriaevaluateinputvariables As New Criterias(_connectionString, _currentuserID)
             ' Collects the SQL parameters produced by every list view's criteria so they can
-            ' be attached to the single batched command. Hashtable.Add throws
-            ' ArgumentException if two criteria produce the same parameter name. That happens
-            ' outside the Try, so the exception reaches the caller.
+            ' be attached to the single batched command. List views sharing a criteria
+            ' produce the same parameter names and values, which are added once.
             Dim recordcountvariables As New Hashtable
             ' The batch starts with a delete of this user's count rows whose list view is not in
             ' the list, limited to list views that belong to componentID. Per-list-view statements
@@ -1632,7 +1631,7 @@ Public Class Users
                 ' conditions and their parameter values.
                 criteriaevaluateinputvariables.EvaluateCriteria(criteriaID, criteriafilterassignments, criteriaevaluatewhereconditions, criteriaevaluatewhereparams, Nothing)
                 For Each varname As String In criteriaevaluatewhereparams.Keys
-                    recordcountvariables.Add(varname, criteriaevaluatewhereparams(varname))
+                    If Not recordcountvariables.ContainsKey(varname) Then recordcountvariables.Add(varname, criteriaevaluatewhereparams(varname))
                 Next
 
                 ' The joiner between conditions falls back to AND unless the stored value is

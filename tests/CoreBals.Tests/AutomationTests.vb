@@ -83,10 +83,17 @@ Public Class AutomationTests
         Return processID
     End Function
 
-    ' Job 50: inserting and updating an organization runs the pipeline of an active process.
+    ' Job 50: inserting an organization runs the pipeline of an active process, and of a second
+    ' process on the same saved criteria that queues the same API job.
     <Fact>
     Public Sub PipelineSendsMailUpdatesFieldsAndQueuesJobs()
-        SetupProcess("Organization", "code", "P50", True)
+        Dim processID As Integer = SetupProcess("Organization", "code", "P50", True)
+        Dim processes As New Processes(cs, 1)
+        Dim second As New Process(processID, cs, 1)
+        second.Name = "Also on code P50"
+        Dim secondID As Integer = processes.InsertProcess(second).RecordID
+        Dim setupID As Integer = CInt(processes.GetAPIJobSetups(processID).Rows(0)("ID"))
+        Assert.True(processes.InsertAPIJobSetups(secondID, New List(Of Processes.APIJobSetupAssignment) From {New Processes.APIJobSetupAssignment(0, setupID, 1)}).Value)
         Dim objects As New Objects(cs, 1)
         Dim organizations As New Organizations(cs, 1)
 
@@ -97,7 +104,7 @@ Public Class AutomationTests
         Dim transactions As New Transactions(cs, 1)
         Assert.Equal(3, transactions.GetEmailNotificationJobAssignments(tx).Rows.Count)
         Assert.Equal(1, transactions.GetFieldUpdateJobAssignments(tx).Rows.Count)
-        Assert.Equal(1, transactions.GetAPIJobSetupJobAssignments(tx).Rows.Count)
+        Assert.Equal(2, transactions.GetAPIJobSetupJobAssignments(tx).Rows.Count)
         Dim ended As ReturnItem = objects.EndTransaction(tx)
         Assert.True(ended.Value, String.Join(";", ended.GetMessages()))
 
@@ -109,7 +116,7 @@ Public Class AutomationTests
         Assert.Contains(" by admin", mails(0))
         Dim record As New Organization(inserted.RecordID, cs, 1)
         Assert.Equal("set by process P50", record.Description)
-        Assert.Equal(1, New APIJobs(cs, 1).GetAPIJobs("*", "recordID=" & inserted.RecordID).Rows.Count)
+        Assert.Equal(2, New APIJobs(cs, 1).GetAPIJobs("*", "recordID=" & inserted.RecordID).Rows.Count)
         Dim done As New Transaction(tx, cs, 1)
         Assert.True(done.IsCompleted)
         Assert.False(done.IsError)
@@ -394,15 +401,16 @@ Public Class AutomationTests
         Assert.Equal(0, addresses.GetSelectorEmailServiceAddresses("Sales57").Rows.Count)
     End Sub
 
-    ' Job 58: a message is logged, read, marked replied and deleted.
+    ' Job 58: a message is logged by a user without FullControl, read back, marked replied and deleted.
     <Fact>
     Public Sub EmailMessagesAreLoggedAndDeleted()
-        Dim messages As New EmailMessages(cs, 1)
-        Dim m As New EmailMessage(cs, 1)
-        m.FromName = "" : m.CCAddress = "" : m.BccAddress = "" : m.Name = "M58" : m.Subject = "Subject 58" : m.Body = "Body" : m.ToAddress = "a@example.com;b@example.com"
+        Dim userID As Integer = TestServer.AddPlainUser(cs, "mail.clerk").ID
+        Dim messages As New EmailMessages(cs, userID)
+        Dim m As New EmailMessage(cs, userID)
+        m.Name = "M58" : m.Subject = "Subject 58" : m.Body = "Body" : m.ToAddress = "a@example.com;b@example.com"
         m.FromAddress = "noreply@localhost" : m.Status = EmailMessages.Statuses.[New].ToString() : m.IsInbound = True : m.IsActive = True
         Dim id As Integer = messages.InsertEmailMessage(m).RecordID
-        m = New EmailMessage(cs, 1, id)
+        m = New EmailMessage(cs, userID, id)
         Assert.Equal("Subject 58", m.Subject)
         Assert.Equal("New", m.Status)
         Assert.True(m.IsInbound)
@@ -427,12 +435,14 @@ Public Class AutomationTests
         Dim typeID As Integer = types.InsertAPIJobType(jobType).RecordID
         jobType = New APIJobType(typeID, cs, 1)
         Assert.Equal("Account", jobType.DestinationObjectName)
+        Assert.Equal("Type 59", jobType.Label)
         Assert.Equal(typeID, types.GetIdByGuID(jobType.GuID))
         Assert.Equal(1, types.GetDuplicateAPIJobTypes(0, "Type59").Rows.Count)
         Assert.Equal("Organization", types.GetAPIJobType(typeID)("sourceObject__Name"))
-        jobType.DestinationObjectExternalFieldName = "Code__c"
+        jobType.DestinationObjectExternalFieldName = "Code__c" : jobType.Label = "Orders 59"
         Assert.True(types.UpdateAPIJobType(jobType).Value)
         Assert.Equal("Code__c", New APIJobType(typeID, cs, 1).DestinationObjectExternalFieldName)
+        Assert.Equal("Orders 59", New APIJobType(typeID, cs, 1).Label)
 
         Dim setups As New APIJobSetups(cs, 1)
         Dim setup As New APIJobSetup(cs, 1)

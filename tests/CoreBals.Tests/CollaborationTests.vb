@@ -33,17 +33,6 @@ Public Class CollaborationTests
         Return result
     End Function
 
-    ' A user without FullControl (no user type) whose own group is a new group.
-    Private Shared Function AddPlainUser(ByVal username As String) As User
-        Dim groupID As Integer = New Groups(cs, 1).InsertGroup(New Group(cs, 1) With {.Name = username, .Type = "User"}).RecordID
-        Dim u As New User(0, cs, 1) With {.Description = "", .Phone = "", .Firstname = username, .Lastname = "Plain", .UserName = username, .Email = username & "@example.com"}
-        Dim userID As Integer = New Users(cs, 1).InsertUser(0, u).RecordID
-        Dim saved As New User(userID, cs, 1)
-        saved.AssociatedGroupID = groupID
-        Assert.True(New Users(cs, 1).UpdateUser(0, saved).Value)
-        Return New User(userID, cs, 1)
-    End Function
-
     <Fact>
     Public Sub AnnouncementsAreWrittenReadAndDeleted()
         Dim bal As New Announcements(cs, 1)
@@ -87,7 +76,7 @@ Public Class CollaborationTests
     <Fact>
     Public Sub AnnouncementsAreReadOnlyWhereTheirAccessReachesTheUsersGroups()
         Dim adminID As Integer = New Announcements(cs, 1).InsertAnnouncement(0, New Announcement(cs, 1) With {.Name = "For admins"}).RecordID
-        Dim plain As User = AddPlainUser("ann.reader")
+        Dim plain As User = TestServer.AddPlainUser(cs, "ann.reader")
         Dim own As ReturnItem = New Announcements(cs, plain.ID).InsertAnnouncement(0, New Announcement(cs, plain.ID) With {.Name = "Mine"})
         Assert.True(own.Value)
         Dim seen As DataTable = New Announcements(cs, plain.ID).GetAnnouncements()
@@ -145,6 +134,11 @@ Public Class CollaborationTests
 
         Assert.True(bal.DeletePost(0, ins.RecordID).Value)
         Assert.Null(bal.GetPost(ins.RecordID))
+
+        ' A user without FullControl reads back the post they wrote.
+        Dim plain As User = TestServer.AddPlainUser(cs, "post.writer")
+        Dim own As ReturnItem = New Posts(cs, plain.ID).InsertPost(0, New Post(cs, plain.ID) With {.Name = "Mine"})
+        Assert.Equal(own.RecordID, New Post(own.RecordID, cs, plain.ID).ID)
     End Sub
 
     <Fact>
@@ -197,6 +191,11 @@ Public Class CollaborationTests
         Assert.Equal(1, bal.GetSelectorAttachments().Rows.Count)
         Assert.True(bal.DeleteAttachment(0, ins.RecordID).Value)
         Assert.Equal(0, New Attachment(ins.RecordID, cs, 1).ID)
+
+        ' A user without FullControl reads back the attachment they wrote.
+        Dim plain As User = TestServer.AddPlainUser(cs, "attachment.writer")
+        Dim own As ReturnItem = New Attachments(cs, plain.ID).InsertAttachment(0, New Attachment(cs, plain.ID) With {.Name = "mine.txt", .Filename = "mine.txt", .ContentType = "text/plain"})
+        Assert.Equal(own.RecordID, New Attachment(own.RecordID, cs, plain.ID).ID)
     End Sub
 
     <Fact>
@@ -235,6 +234,11 @@ Public Class CollaborationTests
 
         Assert.True(bal.DeleteCallCenter(0, ins.RecordID).Value)
         Assert.Equal(0, New CallCenter(ins.RecordID, cs, 1).ID)
+
+        ' A user without FullControl reads back the call centre they wrote.
+        Dim plain As User = TestServer.AddPlainUser(cs, "callcenter.writer")
+        Dim own As ReturnItem = New CallCenters(cs, plain.ID).InsertCallCenter(0, New CallCenter(cs, plain.ID) With {.Name = "Mine", .Label = "Mine", .Code = "MIN"})
+        Assert.Equal(own.RecordID, New CallCenter(own.RecordID, cs, plain.ID).ID)
     End Sub
 
     <Fact>
@@ -299,6 +303,11 @@ Public Class CollaborationTests
         Assert.Equal("Customer", New Organization(ins.RecordID, cs, 1).Description)
         Assert.True(bal.DeleteOrganizations(0, New List(Of Integer)({ins.RecordID})).Value)
         Assert.Equal(0, bal.GetOrganizations().Rows.Count)
+
+        ' A user without FullControl reads back the organization they wrote.
+        Dim plain As User = TestServer.AddPlainUser(cs, "organization.writer")
+        Dim own As ReturnItem = New Organizations(cs, plain.ID).InsertOrganization(0, New Organization(cs, plain.ID) With {.Name = "Mine", .Code = "MINE"})
+        Assert.Equal(own.RecordID, New Organization(own.RecordID, cs, plain.ID).ID)
     End Sub
 
     <Fact>

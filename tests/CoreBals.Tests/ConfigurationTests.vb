@@ -87,6 +87,12 @@ Public Class ConfigurationTests
         Assert.True(languages.DeleteLanguage(id).Value)
         Assert.Null(languages.GetLanguage(id))
         Assert.Equal(0, New Language(id, cs, 1).ID)
+
+        ' The seeded language is owned by the administrator like the rows the library writes.
+        Dim english As New Language(1, cs, 1)
+        english.Description = "Seeded"
+        Assert.True(languages.UpdateLanguage(english).Value)
+        Assert.Equal("Seeded", New Language(1, cs, 1).Description)
     End Sub
 
     <Fact>
@@ -211,6 +217,12 @@ Public Class ConfigurationTests
         Assert.Equal(id, zones.GetOrganizationTimeZoneIDByArea("ACME", 416))
         Assert.Equal(0, zones.GetOrganizationTimeZoneIDByArea("ACME", 905))
         Assert.Equal(0, zones.GetOrganizationTimeZoneIDByArea("", 416))
+        Dim london As New Core.Bals.TimeZone(cs, 1)
+        london.Name = "London"
+        london.OrganizationID = orgID
+        Dim londonID As Integer = zones.InsertTimeZone(london).RecordID
+        TestServer.Execute(cs, "Insert Into [Area] (name,organizationID,codeNumber,timezoneoffset) Values ('London'," & orgID & ",20,0);")
+        Assert.Equal(londonID, zones.GetOrganizationTimeZoneIDByArea("ACME", 20))
 
         TestServer.Execute(cs, "Insert Into [DaylightSavingTime] (name,timezoneID,startDate,endDate,isActive) Values ('2024'," & id & ",'2024-03-10','2024-11-03',1),('2023'," & id & ",'2023-03-12','2023-11-05',0);")
         Dim dst As DataTable = zones.GetDaylightSavingTimes(id)
@@ -224,6 +236,11 @@ Public Class ConfigurationTests
         Assert.DoesNotContain(zones.GetSelectorTimeZones().Rows.Cast(Of DataRow), Function(r) CInt(r("ID")) = id)
         Assert.True(zones.DeleteTimeZone(id).Value)
         Assert.Null(zones.GetTimeZone(id))
+
+        Dim utc As New Core.Bals.TimeZone(1, cs, 1)
+        utc.Description = "Seeded"
+        Assert.True(zones.UpdateTimeZone(utc).Value)
+        Assert.Equal(1, CInt(TestServer.Execute(cs, "Select Count(*) From [TimeZone] Where ID=1 And offset=0 And [description]='Seeded'")))
     End Sub
 
     <Fact>

@@ -349,6 +349,11 @@ Public Class SecurityTests
         Return r.RecordID
     End Function
 
+    ' An organization written straight to the table, so that no access is queued for it.
+    Private Shared Function UnqueuedOrganization(ByVal userID As Integer, ByVal name As String) As Integer
+        Return CInt(TestServer.Execute(cs, "Insert Into [Organization] (name,ownerID,createdByID,lastModifiedByID) Values ('" & name & "'," & userID & "," & userID & "," & userID & ");Select SCOPE_IDENTITY();"))
+    End Function
+
     ' The names of the organizations starting with prefix that the user can read.
     Private Shared Function Readable(ByVal userID As Integer, ByVal prefix As String) As String
         Dim p As New Hashtable From {{"@prefix", prefix & "%"}}
@@ -408,9 +413,9 @@ Public Class SecurityTests
         Assert.False(objects.GetIsAccessEnforceableByName("Group"))
         Assert.True(objects.GetIsAccessEnforcedByName("Organization", w.U1))
         Assert.False(objects.GetIsAccessEnforcedByName("Organization", 1))
-        Dim a As Integer = NewOrganization(1, "acc-A")
-        Dim b As Integer = NewOrganization(1, "acc-B")
-        NewOrganization(1, "acc-C")
+        Dim a As Integer = UnqueuedOrganization(1, "acc-A")
+        Dim b As Integer = UnqueuedOrganization(1, "acc-B")
+        UnqueuedOrganization(1, "acc-C")
         Assert.Equal("", Readable(w.U1, "acc-"))
         Assert.True(objects.InsertRecordAccess(w.OrgObject, a, w.Own1, False).Value)
         Assert.True(objects.InsertRecordAccess(w.OrgObject, a, w.Own1, False).Value)
@@ -429,14 +434,14 @@ Public Class SecurityTests
         Assert.Equal(w.U1, CInt(access.Rows(0)("UserID")))
         Assert.True(CBool(access.Rows(0)("IsWriteAllowed")))
         Assert.Equal(1, New Users(cs, 1).GetUserRecordAccesses(w.U1, w.OrgObject, b, "u2").Rows.Count)
-        ' A record the user owns may be changed without a grant; the administrator may do everything.
+        ' A record the user writes is his to read and change; the administrator may do everything.
         Dim own As Integer = NewOrganization(w.U1, "acc-D")
         Assert.True(u.HasRecordAccess(Rec(w, own), Users.RecordAccessModes.Update))
         Assert.True(New User(1, cs, 1).HasRecordAccess(Rec(w, b), Users.RecordAccessModes.Delete))
         ' Removing the grant takes the record away again.
         Dim raID As Integer = CInt(objects.GetObjectRecords("RecordAccess", "*", "recordID=" & a & " And objectID=" & w.OrgObject).Rows(0)("ID"))
         Assert.True(objects.DeleteRecordAccess(raID).Value)
-        Assert.Equal("acc-B", Readable(w.U1, "acc-"))
+        Assert.Equal("acc-B,acc-D", Readable(w.U1, "acc-"))
     End Sub
 
     ' Job 49
@@ -444,21 +449,21 @@ Public Class SecurityTests
     Public Sub QueuedAccessWorkGivesOwnersTheirRecords()
         Dim w As World = _world.Value
         Dim objects As New Objects(cs, w.U1)
-        Dim d As Integer = NewOrganization(w.U1, "queue-D")
+        Dim d As Integer = UnqueuedOrganization(w.U1, "queue-D")
         Assert.Equal("", Readable(w.U1, "queue-"))
         ' Queued to be processed at once: the trigger gives the owner's own and role groups the record.
         Assert.True(objects.InsertSystemJobRecordAccess(w.OrgObject, d, True).Value)
         Assert.Equal("queue-D", Readable(w.U1, "queue-"))
         Assert.Equal("", Readable(w.U2, "queue-"))
         ' Queued for later: nothing changes until the queue is worked.
-        Dim e As Integer = NewOrganization(w.U2, "queue-E")
+        Dim e As Integer = UnqueuedOrganization(w.U2, "queue-E")
         Assert.True(New Objects(cs, w.U2).InsertSystemJobRecordAccesses(w.OrgObject, New List(Of Integer) From {e, 0}, False).Value)
         Assert.Equal("", Readable(w.U2, "queue-"))
         WorkQueue()
         Assert.Equal("queue-E", Readable(w.U2, "queue-"))
         Assert.Equal("queue-D,queue-E", Readable(w.U1, "queue-"))
         ' Object-wide work, and no work for objects that are not Standard enforceable ones.
-        NewOrganization(w.U2, "queue-F")
+        UnqueuedOrganization(w.U2, "queue-F")
         Assert.True(objects.InsertSystemJobObjectRecordAccess(w.OrgObject).Value)
         WorkQueue()
         Assert.Equal("queue-E,queue-F", Readable(w.U2, "queue-"))

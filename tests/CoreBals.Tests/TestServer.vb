@@ -32,6 +32,17 @@ Public NotInheritable Class TestServer
         End Using
     End Function
 
+    ' A user without FullControl (no user type) whose own group is a new group.
+    Public Shared Function AddPlainUser(ByVal cs As String, ByVal username As String) As Core.Bals.User
+        Dim groupID As Integer = New Core.Bals.Groups(cs, 1).InsertGroup(New Core.Bals.Group(cs, 1) With {.Name = username, .Type = "User"}).RecordID
+        Dim u As New Core.Bals.User(0, cs, 1) With {.Description = "", .Phone = "", .Firstname = username, .Lastname = "Plain", .UserName = username, .Email = username & "@example.com"}
+        Dim userID As Integer = New Core.Bals.Users(cs, 1).InsertUser(0, u).RecordID
+        Dim saved As New Core.Bals.User(userID, cs, 1)
+        saved.AssociatedGroupID = groupID
+        Xunit.Assert.True(New Core.Bals.Users(cs, 1).UpdateUser(0, saved).Value)
+        Return New Core.Bals.User(userID, cs, 1)
+    End Function
+
     Public Shared Function RepositoryRoot() As String
         Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         While dir IsNot Nothing AndAlso Not File.Exists(Path.Combine(dir.FullName, "database", "schema.sql"))

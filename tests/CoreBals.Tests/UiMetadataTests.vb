@@ -360,9 +360,11 @@ Public Class UiMetadataTests
         Dim inactive As New ListView(NewListView("G inactive", "Component", home), cs, 1)
         inactive.IsActive = False : listViews.UpdateListView(inactive)
         Dim pumps As Integer = NewListView("A pumps", "Component", home, NewCriteria("Component", "name", "starts with", "CntPump"))
-        Dim valves As Integer = NewListView("B valves", "Component", home, NewCriteria("Component", "name", "contains", "Valve"), isPublic:=False)
+        Dim valvesCriteria As Integer = NewCriteria("Component", "name", "contains", "Valve")
+        Dim valves As Integer = NewListView("B valves", "Component", home, valvesCriteria, isPublic:=False)
         Assert.True(listViews.InsertAccesses(valves, New List(Of ListViews.AccessibleTo) From {New ListViews.AccessibleTo(0, groupID)}).Value)
-        Dim centre As Integer = NewListView("C centre", "Component", home, NewCriteria("Component", "name", "equals", "CntValve"), callCenterID:=centreID)
+        ' The centre's view reuses the valves' saved criteria.
+        Dim centre As Integer = NewListView("C centre", "Component", home, valvesCriteria, callCenterID:=centreID)
         ' A view without criteria counts every record of its object (the 20 seeded field types).
         Dim all As Integer = NewListView("H field types", "FieldType", home)
 
