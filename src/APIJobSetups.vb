@@ -193,7 +193,9 @@ Public Class APIJobSetups
         ' new row gets whatever the table supplies for them.
         sql = "Insert Into [APIJobSetup] (name,[description],ownerID,createdByID,lastModifiedByID,[label],apiJobTypeID) " & _
               "Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@label,@apiJobTypeID);"
+        Dim ID As Integer = 0
         _connection.Open()
+        Try
         Dim command As New SqlClient.SqlCommand(sql, _connection)
         command.CommandTimeout = _sqlCommandTimeout
         command.Parameters.Clear()
@@ -212,8 +214,10 @@ Public Class APIJobSetups
         ' this INSERT in this scope. ExecuteScalar reads it as a decimal, which is converted
         ' implicitly to Integer.
         command.CommandText &= "Select SCOPE_IDENTITY();"
-        Dim ID As Integer = command.ExecuteScalar()
-        _connection.Close()
+            ID = command.ExecuteScalar()
+        Finally
+            _connection.Close()
+        End Try
         ' History is built from the new row's values with Nothing as the prior data, because
         ' there were no earlier values. The history result is not checked.
         Dim recordfieldvalues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, ID)
@@ -241,9 +245,10 @@ Public Class APIJobSetups
         Dim recordobjectdatas As List(Of Objects.RecordObjectData) = objects.GetRecordObjectData(objectID, apiJobSetup.ID)
         ' guID, ownerless fields such as createdByID and createdDate, and isDeleted are not in
         ' the SET list, so they keep their stored values.
-        Dim sql As String = "Update [APIJobSetup] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID," & _
+        Dim sql As String = "Update [APIJobSetup] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID," & _
                             "lastModifiedDate=@lastModifiedDate,label=@label,apiJobTypeID=@apiJobTypeID,isActive=@isActive Where ID=@ID;"
         _connection.Open()
+        Try
         Dim command As New SqlClient.SqlCommand(sql, _connection)
         command.CommandTimeout = _sqlCommandTimeout
         command.Parameters.Clear()
@@ -252,8 +257,8 @@ Public Class APIJobSetups
         command.Parameters.AddWithValue("@ID", apiJobSetup.ID)
         command.Parameters.AddWithValue("@name", apiJobSetup.Name)
         command.Parameters.AddWithValue("@description", apiJobSetup.Description)
-        ' @ownerID is added only when OwnerID is above 0.
-        If apiJobSetup.OwnerID > 0 Then command.Parameters.AddWithValue("@ownerID", apiJobSetup.OwnerID)
+        ' @ownerID carries OwnerID only when it is above 0; otherwise it is NULL and the stored owner is kept.
+        If apiJobSetup.OwnerID > 0 Then command.Parameters.AddWithValue("@ownerID", apiJobSetup.OwnerID) Else command.Parameters.AddWithValue("@ownerID", DBNull.Value)
         command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The modification time comes from the application's UTC clock, matching the UTC
         ' defaults in APIJobSetup.
@@ -263,7 +268,9 @@ Public Class APIJobSetups
         ' IIf maps the Boolean flag to 1 or 0 for the bit column.
         command.Parameters.AddWithValue("@isActive", IIf(apiJobSetup.IsActive = True, 1, 0))
         command.ExecuteNonQuery()
-        _connection.Close()
+        Finally
+            _connection.Close()
+        End Try
         ' The field values are read again after the UPDATE, so history pairs the new values
         ' with the old data captured above.
         Dim recordfieldvalues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, apiJobSetup.ID)
