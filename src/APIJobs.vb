@@ -143,8 +143,11 @@ Public Class APIJobs
             Dim datatable As New DataTable
             Dim dataadapter As New SqlClient.SqlDataAdapter
             dataadapter.SelectCommand = command
-            dataadapter.Fill(datatable)
-            _connection.Close()
+            Try
+                dataadapter.Fill(datatable)
+            Finally
+                _connection.Close()
+            End Try
             If datatable.Rows.Count > 0 Then
                 ' If the view holds more than one row for the GUID, only the first row's id is
                 ' returned.
@@ -177,8 +180,11 @@ Public Class APIJobs
         Dim datatable As New DataTable
         Dim dataadapter As New SqlClient.SqlDataAdapter
         dataadapter.SelectCommand = command
-        dataadapter.Fill(datatable)
-        _connection.Close()
+        Try
+            dataadapter.Fill(datatable)
+        Finally
+            _connection.Close()
+        End Try
         Return datatable
     End Function
 
@@ -211,8 +217,12 @@ Public Class APIJobs
         command.Parameters.AddWithValue("@RecordID", recordID)
         ' ExecuteScalar returns the first column of the first row, which is converted
         ' implicitly to Integer.
-        Dim ID As Integer = command.ExecuteScalar()
-        _connection.Close()
+        Dim ID As Integer
+        Try
+            ID = command.ExecuteScalar()
+        Finally
+            _connection.Close()
+        End Try
         Dim recordfieldvalues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, ID)
         ' History is written from the new job's values with Nothing as the prior data, because
         ' the record did not exist before. The history ReturnItem is not checked, so the
