@@ -199,7 +199,6 @@ Public Class AgentTypes
         ' it.
         sql = "Insert Into [AgentType] (name,label,[description],ownerID,createdByID,lastModifiedByID) Values (@name,@label,@description,@ownerID,@createdByID,@lastModifiedByID);"
 
-        _connection.Open()
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeOut
         cmd.Parameters.Clear()
@@ -218,8 +217,14 @@ Public Class AgentTypes
 		Dim rtnValidate As ReturnItem = ValidateAgentType(agenttype, Objects.ActionEvents.Insert)
         ' When validation returns any message, _ID stays 0, and the evaluation and history steps
         ' below still run with record ID 0.
-        If rtnValidate.GetMessages.Count = 0 Then _ID = CInt(cmd.ExecuteScalar())
-        _connection.Close()
+        If rtnValidate.GetMessages.Count = 0 Then
+            _connection.Open()
+            Try
+                _ID = CInt(cmd.ExecuteScalar())
+            Finally
+                _connection.Close()
+            End Try
+        End If
 
         Dim rtn As ReturnItem = bo.EvaluateTransactionProcess(transactionID, _objectID, _ID, dsTransactionProcess)
         ' Validation messages and transaction evaluation messages are merged into one list.
@@ -248,9 +253,8 @@ Public Class AgentTypes
         Dim dsTransactionProcess As DataSet = bo.InitiateTransactionProcess(transactionID, _objectID, agenttype.ID, Objects.ActionEvents.Update)
 
         Dim sql As String
-        sql = "Update [AgentType] Set name=@name,label=@label,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,isActive=@isActive Where ID=@ID;"
+        sql = "Update [AgentType] Set name=@name,label=@label,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,isActive=@isActive Where ID=@ID;"
 
-        _connection.Open()
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeOut = _sqlCommandTimeOut
         cmd.Parameters.Clear()
@@ -258,7 +262,7 @@ Public Class AgentTypes
         cmd.Parameters.AddWithValue("@name", agenttype.Name)
         cmd.Parameters.AddWithValue("@label", agenttype.Label)
         cmd.Parameters.AddWithValue("@description", agenttype.Description)
-		If agenttype.OwnerID > 0 Then cmd.Parameters.AddWithValue("@ownerID", agenttype.OwnerID)
+		If agenttype.OwnerID > 0 Then cmd.Parameters.AddWithValue("@ownerID", agenttype.OwnerID) Else cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The time is stored in UTC, matching the UtcNow defaults on the loaded record classes.
         cmd.Parameters.AddWithValue("@lastModifiedDate", Date.UtcNow())
@@ -271,9 +275,13 @@ Public Class AgentTypes
             ' _ID is set only when validation passed, so a rejected update returns False with ID
             ' 0.
             _ID = agenttype.ID
-            cmd.ExecuteNonQuery()
+            _connection.Open()
+            Try
+                cmd.ExecuteNonQuery()
+            Finally
+                _connection.Close()
+            End Try
         End If
-        _connection.Close()
 
         ' Evaluation receives the passed ID whatever the validation outcome.
         Dim rtn As ReturnItem = bo.EvaluateTransactionProcess(transactionID, _objectID, agenttype.ID, dsTransactionProcess)
