@@ -116,8 +116,11 @@ Public Class AggregateFunctions
             Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
-            da.Fill(dt)
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 Return CInt(dt.Rows(0)("myid"))
@@ -144,8 +147,11 @@ Public Class AggregateFunctions
         Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
-        da.Fill(dt)
-        _connection.Close()
+        Try
+            da.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
 
         Return dt
     End Function
