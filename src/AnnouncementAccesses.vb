@@ -139,19 +139,22 @@ Public Class AnnouncementAccesses
 		' an empty string, so Len gives 0.
 		If Len(Trim(guID)) > 0 Then
 			Dim strSQL As String = "Select id as myid From vwAnnouncementAccess Where guID=@guID;"
+			Dim resultTable As New DataTable
 			_connection.Open()
+			Try
 			Dim cmd As SqlCommand = New SqlCommand(strSQL, _connection)
 			cmd.CommandTimeout = _sqlCommandTimeout
 			cmd.Parameters.Clear()
 			cmd.Parameters.AddWithValue("@guID", guID)
 
-			Dim resultTable As New DataTable
 			Dim adapter As New SqlDataAdapter
 			adapter.SelectCommand = cmd
 			' Fill runs the query on the connection that is already open and leaves it open,
 			' so it is closed explicitly just after.
 			adapter.Fill(resultTable)
-			_connection.Close()
+			Finally
+				_connection.Close()
+			End Try
 
 			If resultTable.Rows.Count > 0 Then
 				' The myid value is converted implicitly to Integer on return; if several rows
