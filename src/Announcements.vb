@@ -159,8 +159,11 @@ Public Class Announcements
 			Dim resultTable As New DataTable
 			Dim adapter As New SqlDataAdapter
 			adapter.SelectCommand = cmd
-			adapter.Fill(resultTable)
-			_connection.Close()
+			Try
+				adapter.Fill(resultTable)
+			Finally
+				_connection.Close()
+			End Try
 
 			If resultTable.Rows.Count > 0 Then
 				' The first row's myid is converted implicitly to Integer; no match falls
@@ -191,11 +194,14 @@ Public Class Announcements
 		Dim resultTable As New DataTable
 		Dim adapter As New SqlDataAdapter
 		adapter.SelectCommand = cmd
-		adapter.Fill(resultTable)
+		Try
+			adapter.Fill(resultTable)
 		
 		' The whole result set is returned so callers can inspect the clashing rows, not just
 		' count them.
-		_connection.Close()
+		Finally
+			_connection.Close()
+		End Try
 		Return resultTable
 	End Function
 ''' <summary>
@@ -291,12 +297,16 @@ Public Class Announcements
 		' it is converted implicitly to Integer.
 		cmd.CommandText &= "Select SCOPE_IDENTITY();"
 		Dim iID As Integer = 0
-		' Validation runs while the connection is open, but it works through its own Objects
-		' bal, not through _connection.
-		Dim validationItem As ReturnItem = ValidateAnnouncement(announcement, Objects.ActionEvents.Insert)
-		' The insert runs only when validation produced no messages; otherwise iID stays 0.
-		If validationItem.GetMessages.Count = 0 Then iID = cmd.ExecuteScalar()
-		_connection.Close()
+		Dim validationItem As ReturnItem = Nothing
+		Try
+			' Validation runs while the connection is open, but it works through its own Objects
+			' bal, not through _connection.
+			validationItem = ValidateAnnouncement(announcement, Objects.ActionEvents.Insert)
+			' The insert runs only when validation produced no messages; otherwise iID stays 0.
+			If validationItem.GetMessages.Count = 0 Then iID = cmd.ExecuteScalar()
+		Finally
+			_connection.Close()
+		End Try
 
 		' Runs after the connection is closed, whatever the validation outcome was, with the new ID
 		' (0 when nothing was inserted).
@@ -331,7 +341,7 @@ Public Class Announcements
 		Dim transactionDatasets As DataSet = objectsBal.InitiateTransactionProcess(transactionID, tableID, announcement.ID, Objects.ActionEvents.Update)
 		' Unlike the insert, this sets isActive and lastModifiedDate, and leaves createdByID
 		' unchanged.
-		Dim strSQL As String = "Update [Announcement] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,[order]=@order,category=@category,startdate=@startdate,enddate=@enddate,ispublic=@ispublic,isActive=@isActive Where ID=@ID;"
+		Dim strSQL As String = "Update [Announcement] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,[order]=@order,category=@category,startdate=@startdate,enddate=@enddate,ispublic=@ispublic,isActive=@isActive Where ID=@ID;"
 		_connection.Open()
 		Dim cmd As SqlCommand = New SqlCommand(strSQL, _connection)
 		cmd.CommandTimeout = _sqlCommandTimeout
@@ -339,7 +349,7 @@ Public Class Announcements
 		cmd.Parameters.AddWithValue("@ID", announcement.ID)
 		cmd.Parameters.AddWithValue("@name",announcement.Name)
 		cmd.Parameters.AddWithValue("@description",announcement.Description)
-		If announcement.OwnerID > 0 Then cmd.Parameters.AddWithValue("@ownerID",announcement.OwnerID)
+		If announcement.OwnerID > 0 Then cmd.Parameters.AddWithValue("@ownerID",announcement.OwnerID) Else cmd.Parameters.Add("@ownerID", SqlDbType.Int).Value = DBNull.Value
 		cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
 		' The modification time is stored in UTC.
 		cmd.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
