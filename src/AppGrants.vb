@@ -79,16 +79,19 @@ Public Class AppGrants
 	Public Function GetIdByGuID(ByVal guID As String) As Integer
 		If Len(Trim(guID)) > 0 Then
 			Dim sql As String = "Select id as myid From vwAppGrant Where guID=@guID;"
-			_connection.Open()
-			Dim command As New SqlClient.SqlCommand(sql, _connection)
-			command.CommandTimeout = _sqlCommandTimeout
-			command.Parameters.Clear()
-			command.Parameters.AddWithValue("@guID", guID)
 			Dim dt As New DataTable
-			Dim da As New SqlClient.SqlDataAdapter
-			da.SelectCommand = command
-			da.Fill(dt)
-			_connection.Close()
+			_connection.Open()
+			Try
+				Dim command As New SqlClient.SqlCommand(sql, _connection)
+				command.CommandTimeout = _sqlCommandTimeout
+				command.Parameters.Clear()
+				command.Parameters.AddWithValue("@guID", guID)
+				Dim da As New SqlClient.SqlDataAdapter
+				da.SelectCommand = command
+				da.Fill(dt)
+			Finally
+				_connection.Close()
+			End Try
 			If dt.Rows.Count > 0 Then
 				' If the GUID is not unique, the first row returned is used.
 				Return dt.Rows(0)("myid")
