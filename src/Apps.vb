@@ -107,9 +107,11 @@ Public Class Apps
             Dim dt = New DataTable()
             Dim sda = New SqlDataAdapter
             sda.SelectCommand = command
-            sda.Fill(dt)
-
-            _connection.Close()
+            Try
+                sda.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return dt.Rows(0)("myid")
             End If
@@ -134,9 +136,11 @@ Public Class Apps
         Dim dt = New DataTable()
         Dim sda = New SqlDataAdapter
         sda.SelectCommand = command
-        sda.Fill(dt)
-
-        _connection.Close()
+        Try
+            sda.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
 
         Return dt
     End Function
