@@ -288,9 +288,11 @@ Public Class Attachments
             Dim dt = New DataTable()
             Dim sda = New SqlDataAdapter
             sda.SelectCommand = command
-            sda.Fill(dt)
-
-            _connection.Close()
+            Try
+                sda.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return dt.Rows(0)("myid")
             End If
@@ -314,9 +316,11 @@ Public Class Attachments
         Dim dt = New DataTable()
         Dim sda = New SqlDataAdapter
         sda.SelectCommand = command
-        sda.Fill(dt)
-
-        _connection.Close()
+        Try
+            sda.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
 
         Return dt
     End Function
@@ -388,10 +392,10 @@ Public Class Attachments
         command.Parameters.AddWithValue("@name", attachment.Name)
         command.Parameters.AddWithValue("@description", attachment.Description)
         ' Owner, creator and last modifier all come from the current user. When that ID is 0,
-        ' these placeholders have no parameters.
-        If _currentuserID > 0 Then command.Parameters.AddWithValue("@ownerID", _currentuserID)
-        If _currentuserID > 0 Then command.Parameters.AddWithValue("@createdByID", _currentuserID)
-        If _currentuserID > 0 Then command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+        ' these placeholders are sent as NULL.
+        If _currentuserID > 0 Then command.Parameters.AddWithValue("@ownerID", _currentuserID) Else command.Parameters.AddWithValue("@ownerID", DBNull.Value)
+        If _currentuserID > 0 Then command.Parameters.AddWithValue("@createdByID", _currentuserID) Else command.Parameters.AddWithValue("@createdByID", DBNull.Value)
+        If _currentuserID > 0 Then command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID) Else command.Parameters.AddWithValue("@lastModifiedByID", DBNull.Value)
         ' A zero parent reference is stored as NULL rather than 0.
         If attachment.ParentObjectID > 0 Then
             command.Parameters.AddWithValue("@parentObjectID", attachment.ParentObjectID)
@@ -415,11 +419,15 @@ Public Class Attachments
 
         ' Validation runs while the connection is already open. Any message skips the insert
         ' and leaves id at 0.
-        Dim retXresults = ValidateAttachment(attachment, Objects.ActionEvents.Insert)
-        If retXresults.GetMessages.Count = 0 Then
-            id = command.ExecuteScalar
-        End If
-        _connection.Close()
+        Dim retXresults As ReturnItem = Nothing
+        Try
+            retXresults = ValidateAttachment(attachment, Objects.ActionEvents.Insert)
+            If retXresults.GetMessages.Count = 0 Then
+                id = command.ExecuteScalar
+            End If
+        Finally
+            _connection.Close()
+        End Try
 
         ' Transaction evaluation and history recording run even when the insert was skipped,
         ' with id 0. Messages from the evaluation are merged into the validation messages.
@@ -460,8 +468,8 @@ Public Class Attachments
         command.Parameters.AddWithValue("@description", attachment.Description)
         ' Unlike the insert, the owner comes from the attachment's OwnerID; the last modifier
         ' is still the current user.
-        If _currentuserID > 0 Then command.Parameters.AddWithValue("@ownerID", attachment.OwnerID)
-        If _currentuserID > 0 Then command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+        command.Parameters.AddWithValue("@ownerID", attachment.OwnerID)
+        If _currentuserID > 0 Then command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID) Else command.Parameters.AddWithValue("@lastModifiedByID", DBNull.Value)
         ' The modification time is set to UTC now on every update. createdByID and createdDate
         ' are absent from the SET list, so they keep their stored values.
         command.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
@@ -484,12 +492,16 @@ Public Class Attachments
         ' id becomes the attachment's ID only when validation passes. Otherwise the item
         ' reports failure and the field values below are read for id 0.
         Dim id As Integer = 0
-        Dim retXresults = ValidateAttachment(attachment, Objects.ActionEvents.Update)
-        If retXresults.GetMessages.Count = 0 Then
-            id = attachment.ID
-            command.ExecuteNonQuery()
-        End If
-        _connection.Close()
+        Dim retXresults As ReturnItem = Nothing
+        Try
+            retXresults = ValidateAttachment(attachment, Objects.ActionEvents.Update)
+            If retXresults.GetMessages.Count = 0 Then
+                id = attachment.ID
+                command.ExecuteNonQuery()
+            End If
+        Finally
+            _connection.Close()
+        End Try
 
         ' Evaluation always uses attachment.ID, even when validation blocked the update.
         Dim retXprocess = objObjects.EvaluateTransactionProcess(transactionID, objectID, attachment.ID, ds)
