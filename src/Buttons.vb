@@ -312,7 +312,7 @@ Public Class Buttons
         Dim cmd As SqlClient.SqlCommand
         Dim str As String
         str = "Update [Button] Set " &
-        "name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,objectID=@objectID,[type]=@type,[url]=@url,[javascript]=@javascript,isActive=@isActive Where ID=@ID;"
+        "name=@name,[description]=@description,ownerID=ISNULL(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,objectID=@objectID,[type]=@type,[url]=@url,[javascript]=@javascript,isActive=@isActive Where ID=@ID;"
 
         _connection.Open()
         cmd = New SqlClient.SqlCommand(str, _connection)
@@ -324,6 +324,8 @@ Public Class Buttons
 
         If button.OwnerID > 0 Then
             cmd.Parameters.AddWithValue("@ownerID", button.OwnerID)
+        Else
+            cmd.Parameters.AddWithValue("@ownerID", System.DBNull.Value)
         End If
 
 
@@ -347,8 +349,11 @@ Public Class Buttons
 
         ' The boolean is bound as the integer 1 or 0.
         cmd.Parameters.AddWithValue("@isActive", IIf(button.IsActive, 1, 0))
-        cmd.ExecuteNonQuery()
-        _connection.Close()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
 
         ' Values read after the update are the new state, handed to the history together with
         ' oldObjectData.
