@@ -88,6 +88,7 @@ Public Class CallCenterAccesses
         If Len(Trim(guID)) > 0 Then
             Dim strSQL As String = "Select id as myid From vwCallCenterAccess Where guID=@guID;"
             _connection.Open()
+            Try
             Dim command As New SqlCommand(strSQL, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
@@ -96,10 +97,12 @@ Public Class CallCenterAccesses
             Dim da As New SqlDataAdapter
             da.SelectCommand = command
             da.Fill(dt)
-            _connection.Close()
             If dt.Rows.Count > 0 Then
                 Return CType(dt.Rows(0)("myid"), Integer)
             End If
+            Finally
+            _connection.Close()
+            End Try
         End If
         Return 0
     End Function
