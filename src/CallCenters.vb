@@ -252,7 +252,7 @@ Public Class CallCenters
 
         Dim ds As DataSet = objectsBal.InitiateTransactionProcess(transactionID, objectID, callcenter.ID, Objects.ActionEvents.Update)
 
-        Dim strSQL As String = "Update [CallCenter] Set name=@name,label=@label,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,code=@code,isActive=@isActive Where ID=@ID;"
+        Dim strSQL As String = "Update [CallCenter] Set name=@name,label=@label,[description]=@description,ownerID=IsNull(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,code=@code,isActive=@isActive Where ID=@ID;"
 
         _connection.Open()
         Dim command As New SqlCommand(strSQL, _connection)
@@ -264,6 +264,8 @@ Public Class CallCenters
         command.Parameters.AddWithValue("@description", callcenter.Description)
         If callcenter.OwnerID > 0 Then
             command.Parameters.AddWithValue("@ownerID", callcenter.OwnerID)
+        Else
+            command.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The modification time is recorded in UTC, which matches the UtcNow defaults that
@@ -273,14 +275,18 @@ Public Class CallCenters
         command.Parameters.AddWithValue("@isActive", IIf(callcenter.IsActive, 1, 0))
 
         Dim ID As Integer = 0
-        Dim ri As ReturnItem = ValidateCallCenter(callcenter, Objects.ActionEvents.Update)
+        Dim ri As ReturnItem = Nothing
+        Try
+        ri = ValidateCallCenter(callcenter, Objects.ActionEvents.Update)
         If ri.GetMessages.Count = 0 Then
             ' ID is set only when the Update actually runs. After a failed validation it stays 0,
             ' which makes the result report failure and makes the history read for record 0.
             ID = callcenter.ID
             command.ExecuteNonQuery()
         End If
+        Finally
         _connection.Close()
+        End Try
 
         Dim ri1 As ReturnItem
         ' Evaluation uses callcenter.ID rather than ID, so it always refers to the target record
