@@ -116,8 +116,11 @@ Public Class ChartTypes
             Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = command
-            da.Fill(dt)
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return CType(dt.Rows(0)("myid"), Integer)
             End If
@@ -140,8 +143,11 @@ Public Class ChartTypes
         Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = command
-        da.Fill(dt)
-        _connection.Close()
+        Try
+            da.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
         Return dt
     End Function
 
