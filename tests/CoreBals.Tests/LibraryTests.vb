@@ -20,8 +20,8 @@ Public Class LibraryTests
         Dim securekey As String = "dLci13DQXFUmw+RWDlwJTYPumJzF5krk+WdCwoYYRuk="
         Dim cipher As String = Encryptor.EncryptSecureText("pa55word", securekey)
         Assert.Equal(Encryptor.AESEncrypt("pa55word", "CoreDataKey_0001"), cipher)
-        ' A secure key that does not decrypt gives an empty string, not an exception.
-        Assert.Equal("", Encryptor.EncryptSecureText("pa55word", "not base64"))
+        ' A secure key that does not decrypt throws, so no empty password is stored or compared.
+        Assert.Throws(Of FormatException)(Function() Encryptor.EncryptSecureText("pa55word", "not base64"))
         Assert.Equal("", Encryptor.DecryptText("garbage"))
     End Sub
 

@@ -29,7 +29,7 @@ Namespace Global.Core.Libraries
 
         Public Shared Function DESEncrypt(ByVal plainText As String, ByVal strKey As String) As String
             '//get the byte representation of the string
-            Dim byteString As Byte() = System.Text.Encoding.ASCII.GetBytes(plainText)
+            Dim byteString As Byte() = System.Text.Encoding.UTF8.GetBytes(plainText)
 
             '//create a memory stream
             Dim ms As New MemoryStream
@@ -103,7 +103,12 @@ Namespace Global.Core.Libraries
             Dim decryptedData As Byte() = New Byte(data.Length - 1) {}
             Dim ms As New MemoryStream(data)
             Dim cs As New CryptoStream(ms, rijndaelAlg.CreateDecryptor(), CryptoStreamMode.Read)
-            Dim readBytes As Integer = cs.Read(decryptedData, 0, decryptedData.Length)
+            Dim readBytes As Integer = 0
+            Dim n As Integer
+            Do
+                n = cs.Read(decryptedData, readBytes, decryptedData.Length - readBytes)
+                readBytes += n
+            Loop While n > 0 AndAlso readBytes < decryptedData.Length
             cs.Close()
             ms.Close()
             Return System.Text.Encoding.UTF8.GetString(decryptedData, 0, readBytes)
@@ -128,7 +133,7 @@ Namespace Global.Core.Libraries
                 Dim key As String = AESDecrypt(securekey, _masterkey)
                 Return AESEncrypt(password, key)
             Catch ex As Exception
-                Return ""
+                Throw
             End Try
         End Function
     End Class
