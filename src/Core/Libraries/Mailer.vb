@@ -312,6 +312,7 @@ Namespace Global.Core.Libraries
             ' constructor rejects an empty sender or recipient, so both must be set even when
             ' AddTo supplies the other addresses.
             Dim m As New MailMessage(_sender, _recipient, _subject, _body)
+            Try
             ' Written as a raw header, and only when ReplyTo is not blank after trimming.
             If Len(Trim(ReplyTo)) > 0 Then
                 m.Headers.Add("Reply-To", ReplyTo)
@@ -388,6 +389,9 @@ Namespace Global.Core.Libraries
                 ' straight to the caller.
                 SmtpMail.Send(m)
             End If
+            Finally
+                m.Dispose()
+            End Try
 
         End Sub
     End Class
