@@ -542,7 +542,7 @@ Public Class AutomationTests
         Assert.Equal(1, logged.Rows.Count)
         Assert.Equal("Sent", logged.Rows(0)("status"))
         Assert.Equal("to71@example.com;to71b@example.com", logged.Rows(0)("toAddress"))
-        Assert.Equal("noreply@localhost", logged.Rows(0)("fromAddress"))
+        Assert.Equal("from71@example.com", logged.Rows(0)("fromAddress"))
         Assert.Equal(1, New Attachments(cs, 1).GetAttachments("*", "parentID=" & CInt(logged.Rows(0)("ID"))).Rows.Count)
 
         ' No recipient: the send fails, the message is still logged as undelivered.

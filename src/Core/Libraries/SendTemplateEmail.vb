@@ -242,7 +242,7 @@ Public Class SendTemplateEmail
         messageRecord.Body = emailobj.Body
         messageRecord.IsHTMLBody = emailobj.IsBodyHtml
         messageRecord.FromName = _emailtemplate.Core__SMTPEmailServiceName
-        messageRecord.FromAddress = _emailtemplate.Core__SMTPEmailServiceRoutingEmail__Name
+        messageRecord.FromAddress = emailobj.Sender
         ' All To addresses, the first included, are joined with semicolons, so a and b give "a;b"
         ' and an empty list gives an empty string.
         messageRecord.ToAddress = String.Join(";", _toList.ToArray())
