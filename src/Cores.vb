@@ -104,17 +104,20 @@ Public Class Cores : Inherits BaseBal
             ' Aliasing id as myid lets the result be read by a fixed column name below.
             Dim strSql As String = "Select id as myid From vwCore Where guID=@guID;"
             Me._connection.Open()
+            Dim datatable As New DataTable
+            Try
             Dim command As New SqlCommand(strSql, Me._connection)
             command.CommandTimeout = Me._sqlCommandTimeout
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@guID", guID)
-            Dim datatable As New DataTable
             Dim sqlDataAdapter As New SqlDataAdapter()
             sqlDataAdapter.SelectCommand = command
             sqlDataAdapter.Fill(datatable)
+            Finally
             ' Closing before the rows are read is fine because Fill has already copied them
             ' into the in-memory DataTable.
             Me._connection.Close()
+            End Try
             If datatable.Rows.Count > 0 Then
                 ' The Object column value is converted to Integer implicitly on return.
                 Return datatable.Rows(0)("myid")
@@ -131,16 +134,19 @@ Public Class Cores : Inherits BaseBal
     Public Function GetDuplicateCores(ByVal id As Integer, ByVal name As String) As DataTable
         Dim strSql As String = "Select * From vwCore Where id<>@id And name=@name;"
         Me._connection.Open()
+        Dim datatable As New DataTable
+        Try
         Dim command As New SqlCommand(strSql, Me._connection)
         command.CommandTimeout = Me._sqlCommandTimeout
         command.Parameters.Clear()
         command.Parameters.AddWithValue("@id", id)
         command.Parameters.AddWithValue("@name", name)
-        Dim datatable As New DataTable
         Dim sqlDataAdapter As New SqlDataAdapter()
         sqlDataAdapter.SelectCommand = command
         sqlDataAdapter.Fill(datatable)
+        Finally
         Me._connection.Close()
+        End Try
         Return datatable
     End Function
 #End Region
