@@ -90,6 +90,7 @@ Public Class CriteriaFilterAssignments : Inherits BaseBal
             ' The id is aliased to myid so it can be read by that name after Fill.
             Dim strSql As String = "Select id as myid From vwCriteriaFilterAssignment Where guID=@guID;"
             Me._connection.Open()
+            Try
             Dim command As New SqlCommand(strSql, Me._connection)
             command.CommandTimeout = Me._sqlCommandTimeout
             command.Parameters.Clear()
@@ -104,6 +105,9 @@ Public Class CriteriaFilterAssignments : Inherits BaseBal
             If datatable.Rows.Count > 0 Then
                 Return datatable.Rows(0)("myid")
             End If
+            Finally
+                Me._connection.Close()
+            End Try
         End If
         ' Reached for blank input or an unmatched guID. Either way, 0 signals that no record
         ' was found.
