@@ -89,18 +89,21 @@ Public Class CriteriaFilterGroups : Inherits BaseBal
         If Len(Trim(guID)) > 0 Then
             ' Aliasing id as myid gives a fixed column name to read from the result.
             Dim strSql As String = "Select id as myid From vwCriteriaFilterGroup Where guID=@guID;"
-            Me._connection.Open()
-            Dim command As New SqlCommand(strSql, Me._connection)
-            command.CommandTimeout = Me._sqlCommandTimeout
-            command.Parameters.Clear()
-            command.Parameters.AddWithValue("@guID", guID)
             Dim datatable As New DataTable
-            Dim sqlDataAdapter As New SqlDataAdapter()
-            sqlDataAdapter.SelectCommand = command
-            sqlDataAdapter.Fill(datatable)
-            ' The connection can be closed before the check because Fill has buffered the
-            ' rows.
-            Me._connection.Close()
+            Me._connection.Open()
+            Try
+                Dim command As New SqlCommand(strSql, Me._connection)
+                command.CommandTimeout = Me._sqlCommandTimeout
+                command.Parameters.Clear()
+                command.Parameters.AddWithValue("@guID", guID)
+                Dim sqlDataAdapter As New SqlDataAdapter()
+                sqlDataAdapter.SelectCommand = command
+                sqlDataAdapter.Fill(datatable)
+            Finally
+                ' The connection can be closed before the check because Fill has buffered the
+                ' rows.
+                Me._connection.Close()
+            End Try
             If datatable.Rows.Count > 0 Then
                 ' Converts the first row's id implicitly to Integer. Any further matching rows
                 ' are ignored.
