@@ -98,17 +98,20 @@ Public Class CriteriaOperators : Inherits BaseBal
             ' Reads the id under the alias myid so it can be taken from the result by name.
             Dim strSql As String = "Select id as myid From vwCriteriaOperator Where guID=@guID;"
             Me._connection.Open()
+            Dim datatable As New DataTable
+            Try
             Dim command As New SqlCommand(strSql, Me._connection)
             command.CommandTimeout = Me._sqlCommandTimeout
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@guID", guID)
-            Dim datatable As New DataTable
             Dim sqlDataAdapter As New SqlDataAdapter()
             sqlDataAdapter.SelectCommand = command
             sqlDataAdapter.Fill(datatable)
             ' Rows are already buffered in the DataTable, so closing before the check does not
             ' lose them.
-            Me._connection.Close()
+            Finally
+                Me._connection.Close()
+            End Try
             If datatable.Rows.Count > 0 Then
                 ' Returns the first match's id, converted implicitly to Integer.
                 Return datatable.Rows(0)("myid")
@@ -125,17 +128,20 @@ Public Class CriteriaOperators : Inherits BaseBal
     Public Function GetDuplicateCriteriaOperators(ByVal id As Integer, ByVal name As String) As DataTable
         Dim strSql As String = "Select * From vwCriteriaOperator Where id<>@id And name=@name;"
         Me._connection.Open()
+        Dim datatable As New DataTable
+        Try
         Dim command As New SqlCommand(strSql, Me._connection)
         command.CommandTimeout = Me._sqlCommandTimeout
         command.Parameters.Clear()
         command.Parameters.AddWithValue("@id", id)
         command.Parameters.AddWithValue("@name", name)
-        Dim datatable As New DataTable
         Dim sqlDataAdapter As New SqlDataAdapter()
         sqlDataAdapter.SelectCommand = command
         sqlDataAdapter.Fill(datatable)
         ' Closed before returning. The returned DataTable holds its own copy of the rows.
-        Me._connection.Close()
+        Finally
+            Me._connection.Close()
+        End Try
         Return datatable
     End Function
 #End Region
