@@ -486,9 +486,13 @@ Inherits BaseBal
                         If cntfound > 1 Then rst = False
                         ' The resolved Date is assigned back to the String value, so IsValidDate
                         ' below tests its string form. A bad offset such as "{#TODAY#}+x" makes
-                        ' ReplaceCriteriaDateTimeValue throw rather than produce an error message.
+                        ' ReplaceCriteriaDateTimeValue throw, which is reported as an invalid date.
                         If cntfound = 1 And rst = True Then
-                            value = Me.ReplaceCriteriaDateTimeValue(value)
+                            Try
+                                value = Me.ReplaceCriteriaDateTimeValue(value)
+                            Catch
+                                rst = False
+                            End Try
                         End If
                         ' Also covers the case where no literal was found: the value is unchanged,
                         ' so it fails again and rst becomes False.
@@ -846,6 +850,7 @@ Inherits BaseBal
 
         Dim sql As String = "Update [Criteria] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID,condition=@condition,isActive=@isActive Where ID=@ID;"
         _connection.Open()
+        Try
         Dim sqlComm As New SqlCommand(sql, _connection)
         sqlComm.CommandTimeout = _sqlCommandTimeout
         sqlComm.Parameters.Clear()
@@ -866,7 +871,9 @@ Inherits BaseBal
         ' Stored as 1 or 0.
         sqlComm.Parameters.AddWithValue("@isActive", IIf(criteria.IsActive, 1, 0))
         sqlComm.ExecuteNonQuery()
-        _connection.Close()
+        Finally
+            If _connection.State = Data.ConnectionState.Open Then _connection.Close()
+        End Try
 
         Dim objRecordFieldValues As List(Of Objects.RecordFieldValue) = objectBal.GetRecordFieldValue(objectID, criteria.ID)
         Dim historyItem As ReturnItem = objectBal.InsertObjectRecordFieldHistories(objRecordFieldValues, objRecordObjectData)
