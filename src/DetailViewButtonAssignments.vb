@@ -87,6 +87,7 @@ Public Class DetailViewButtonAssignments
             ' Uses the connection field shared by the whole instance and closes it after the fill,
             ' so each call opens it again.
             _connection.Open()
+            Try
             Dim command As New SqlClient.SqlCommand(statement, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
@@ -95,12 +96,14 @@ Public Class DetailViewButtonAssignments
             Dim adapter As New SqlClient.SqlDataAdapter
             adapter.SelectCommand = command
             adapter.Fill(table)
-            _connection.Close()
             If table.Rows.Count > 0 Then
                 ' The column is read under its alias myid and converted implicitly from Object to
                 ' Integer.
                 Return table.Rows(0).Item("myid")
             End If
+            Finally
+                _connection.Close()
+            End Try
         End If
         Return 0
     End Function
