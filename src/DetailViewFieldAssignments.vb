@@ -682,17 +682,22 @@ Public Class DetailViewFieldAssignments
             ' call can Open it again.
             _connection.Open()
 
-            Dim sqlCommand As New SqlCommand(sqlQuery, _connection)
-            sqlCommand.CommandTimeout = _sqlCommandTimeout
-            sqlCommand.Parameters.Clear()
-            ' The guID is bound as a parameter, so its text is never part of the SQL string.
-            sqlCommand.Parameters.AddWithValue("@guID", guID)
-
             Dim dt As New DataTable
-            Dim da As New SqlDataAdapter
-            da.SelectCommand = sqlCommand
-            da.Fill(dt)
-            _connection.Close()
+            Try
+                Using sqlCommand As New SqlCommand(sqlQuery, _connection)
+                    sqlCommand.CommandTimeout = _sqlCommandTimeout
+                    sqlCommand.Parameters.Clear()
+                    ' The guID is bound as a parameter, so its text is never part of the SQL string.
+                    sqlCommand.Parameters.AddWithValue("@guID", guID)
+
+                    Using da As New SqlDataAdapter
+                        da.SelectCommand = sqlCommand
+                        da.Fill(dt)
+                    End Using
+                End Using
+            Finally
+                _connection.Close()
+            End Try
 
             ' When no row matches, control falls through to Return Nothing, which gives 0.
             If dt.Rows.Count > 0 Then
