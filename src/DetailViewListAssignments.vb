@@ -116,10 +116,12 @@ Public Class DetailViewListAssignments : Inherits Libraries.BaseBal
             da.SelectCommand = myCommand
             ' Fill leaves an already-open connection open, which is why it is closed
             ' explicitly below.
-            da.Fill(dt)
-
-            'close connection
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                'close connection
+                _connection.Close()
+            End Try
 
             'return id value
             If dt.Rows.Count > 0 Then
