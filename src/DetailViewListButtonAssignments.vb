@@ -115,10 +115,12 @@ Public Class DetailViewListButtonAssignments : Inherits Libraries.BaseBal
             da.SelectCommand = myCommand
             ' Fill does not close a connection that was already open, so the explicit Close
             ' below is what releases it.
-            da.Fill(dt)
-
-            'close connection
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                'close connection
+                _connection.Close()
+            End Try
 
             'return id value
             If dt.Rows.Count > 0 Then
