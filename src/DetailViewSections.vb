@@ -183,6 +183,7 @@ Public Class DetailViewSections
         sql = "Insert Into [DetailViewSection] (name,[description],ownerID,createdByID,lastModifiedByID,label,detailViewID,[order],orderFlow,numberOfColumns,headerVisible) Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@label,@detailViewID,@order,@orderFlow,@numberOfColumns,@headerVisible);"
 
         _connection.Open()
+        Try
         cmd = New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -217,7 +218,9 @@ Public Class DetailViewSections
         ' insert's scope. ExecuteScalar's result is converted implicitly to Integer.
         cmd.CommandText += "Select SCOPE_IDENTITY();"
         _id = cmd.ExecuteScalar()
+        Finally
         _connection.Close()
+        End Try
 
         'Add RecordFieldHistory
         Dim objects_fieldvalues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, _id)
@@ -249,9 +252,10 @@ Public Class DetailViewSections
         Dim cmd As SqlCommand
 
         'UPDATE RECORD
-        sql = "Update [DetailViewSection] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,detailViewID=@detailViewID,[order]=@order,orderFlow=@orderFlow,numberOfColumns=@numberOfColumns,headerVisible=@headerVisible,isActive=@isActive Where ID=@ID;"
+        sql = "Update [DetailViewSection] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,detailViewID=@detailViewID,[order]=@order,orderFlow=@orderFlow,numberOfColumns=@numberOfColumns,headerVisible=@headerVisible,isActive=@isActive Where ID=@ID;"
 
         _connection.Open()
+        Try
         cmd = New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -260,6 +264,8 @@ Public Class DetailViewSections
         cmd.Parameters.AddWithValue("@description", detailviewsection.Description)
         If detailviewsection.OwnerID > 0 Then
             cmd.Parameters.AddWithValue("@ownerID", detailviewsection.OwnerID)
+        Else
+            cmd.Parameters.AddWithValue("@ownerID", System.DBNull.Value)
         End If
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The modification time is stamped in UTC on the application side, not by the database.
@@ -285,7 +291,9 @@ Public Class DetailViewSections
         cmd.Parameters.AddWithValue("@headerVisible", IIf(detailviewsection.HeaderVisible, 1, 0))
         cmd.Parameters.AddWithValue("@isActive", IIf(detailviewsection.IsActive, 1, 0))
         cmd.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
 
         'Add RecordFieldHistory
         Dim objects_fieldvalues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, detailviewsection.ID)
