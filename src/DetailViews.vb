@@ -124,8 +124,11 @@ Public Class DetailViews
             Dim _table As New DataTable
             Dim sqlAdapter As New SqlDataAdapter()
             sqlAdapter.SelectCommand = _sqlCommand
-            sqlAdapter.Fill(_table)
-            Me._connection.Close()
+            Try
+                sqlAdapter.Fill(_table)
+            Finally
+                Me._connection.Close()
+            End Try
 
             If _table.Rows.Count > 0 Then
                 ' The myid value is converted implicitly to Integer on return.
@@ -285,10 +288,13 @@ Public Class DetailViews
         ' the same round trip. ExecuteScalar yields it and it is converted to Integer: for
         ' example, if the row gets identity 42, _lastInsertedID becomes 42.
         _sqlCommand.CommandText += "Select SCOPE_IDENTITY();"
-        _lastInsertedID = _sqlCommand.ExecuteScalar()
-        ' The connection is closed before the audit calls, which run through the separate Objects
-        ' instance.
-        Me._connection.Close()
+        Try
+            _lastInsertedID = _sqlCommand.ExecuteScalar()
+        Finally
+            ' The connection is closed before the audit calls, which run through the separate Objects
+            ' instance.
+            Me._connection.Close()
+        End Try
 
         'insert audit trail
         Dim _objectrecordfieldvalues As List(Of Objects.RecordFieldValue) = _objects.GetRecordFieldValue(_objectID, _lastInsertedID)
@@ -313,7 +319,7 @@ Public Class DetailViews
         ' The prior-state snapshot taken just above must be read before this statement runs; read
         ' afterwards, it would already hold the new values.
         Dim _query As String = "Update [DetailView] Set " & _
-                            "name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID,componentID=@componentID,label=@label,isdefault=@isdefault,issystem=@issystem,isActive=@isActive Where ID=@ID;"
+                            "name=@name,[description]=@description,ownerID=Coalesce(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID,componentID=@componentID,label=@label,isdefault=@isdefault,issystem=@issystem,isActive=@isActive Where ID=@ID;"
         Me._connection.Open()
         Dim _sqlCommand As New SqlCommand(_query, Me._connection)
         _sqlCommand.CommandTimeout = Me._sqlCommandTimeout
@@ -323,6 +329,8 @@ Public Class DetailViews
         _sqlCommand.Parameters.AddWithValue("@description", detailview.Description)
         If detailview.OwnerID > 0 Then
             _sqlCommand.Parameters.AddWithValue("@ownerID", detailview.OwnerID)
+        Else
+            _sqlCommand.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         _sqlCommand.Parameters.AddWithValue("@lastModifiedByID", Me._currentuserID)
         ' lastModifiedDate comes from the application clock in UTC, not from the database.
@@ -342,8 +350,11 @@ Public Class DetailViews
         _sqlCommand.Parameters.AddWithValue("@issystem", IIf(detailview.IsSystem, 1, 0))
         ' IsActive is written as well, so an update can deactivate or reactivate a view.
         _sqlCommand.Parameters.AddWithValue("@isActive", IIf(detailview.IsActive, 1, 0))
-        _sqlCommand.ExecuteNonQuery()
-        Me._connection.Close()
+        Try
+            _sqlCommand.ExecuteNonQuery()
+        Finally
+            Me._connection.Close()
+        End Try
 
         'insert audit trail
         Dim _objectrecordfieldvalues As List(Of Objects.RecordFieldValue) = _objects.GetRecordFieldValue(_objectID, detailview.ID)
@@ -412,7 +423,7 @@ Public Class DetailViews
 
         Dim _parametervalues As New Hashtable
 
-        If Not fieldassignments Is Nothing Then
+        If Not fieldassignments Is Nothing AndAlso fieldassignments.Count > 0 Then
 
             Dim intCounter As Integer = 0
             Dim strFieldAssignmentQuery As String = ""
