@@ -23,7 +23,7 @@ Public Class EmailMessages
 	Private _connectionString As String = ""
 	''' <summary>
 	''' Written as createdByID and lastModifiedByID, and as ownerID on insert, and passed to
-	''' every Objects helper; a value of 0 or less skips adding those parameters.
+	''' every Objects helper; a value of 0 or less writes NULL for those user columns.
 	''' </summary>
 	Private _currentuserID As Integer = 0
 		''' <summary>
@@ -124,16 +124,19 @@ Public Class EmailMessages
 		Public Function GetIdByGuID(guID As String) As Integer
 			If Len(Trim(guID)) > 0 Then
 				Dim sql As String = "Select id as myid From vwEmailMessage Where guID=@guID;"
+				Dim dt As New DataTable
 				_connection.Open()
+				Try
 				Dim command As New SqlCommand(sql, _connection)
 				command.CommandTimeout = _sqlCommandTimeout
 				command.Parameters.Clear()
 				command.Parameters.AddWithValue("@guID", guID)
-				Dim dt As New DataTable
 				Dim sda As New SqlDataAdapter
 				sda.SelectCommand = command
 				sda.Fill(dt)
+				Finally
 				_connection.Close()
+				End Try
 				If dt.Rows.Count > 0 Then
 					' "myid" is the alias given in the query.
 					Return dt.Rows(0)("myid")
@@ -149,17 +152,20 @@ Public Class EmailMessages
 		''' </summary>
 		Public Function GetDuplicateEmailMessages(id As Integer, name As String) As DataTable
 			Dim sql As String = "Select * From vwEmailMessage Where id<>@id And name=@name;"
+			Dim dt As New DataTable
 			_connection.Open()
+			Try
 			Dim command As New SqlCommand(sql, _connection)
 			command.CommandTimeout = _sqlCommandTimeout
 			command.Parameters.Clear()
 			command.Parameters.AddWithValue("@id", id)
 			command.Parameters.AddWithValue("@name", name)
-			Dim dt As New DataTable
 			Dim sda As New SqlDataAdapter
 			sda.SelectCommand = command
 			sda.Fill(dt)
+			Finally
 			_connection.Close()
+			End Try
 			Return dt
 		End Function
 		
@@ -171,7 +177,9 @@ Public Class EmailMessages
 			Dim objects As New Objects(_connectionString, _currentuserID)
 			Dim objectID As Integer = objects.GetIdByName("EmailMessage")
 			Dim insertString As String = "Insert Into [EmailMessage] (name,[description],ownerID,createdByID,lastModifiedByID,parentObjectID,parentID,subject,body,headers,fromName,fromAddress,toAddress,ccAddress,bccAddress,isHTMLBody,hasAttachment,isInbound,isViewed,deliveredDate,receivedDate,status) Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@parentObjectID,@parentID,@subject,@body,@headers,@fromName,@fromAddress,@toAddress,@ccAddress,@bccAddress,@isHTMLBody,@hasAttachment,@isInbound,@isViewed,@deliveredDate,@receivedDate,@status);"
+			Dim id As Integer = 0
 			_connection.Open()
+			Try
 			Dim command As New SqlCommand(insertString, _connection)
 			command.CommandTimeout = _sqlCommandTimeout
 			command.Parameters.Clear()
@@ -181,12 +189,18 @@ Public Class EmailMessages
 			' message's own OwnerID is not read here.
 			If _currentuserID > 0 Then
 					command.Parameters.AddWithValue("@ownerID", _currentuserID)
+				Else
+					command.Parameters.AddWithValue("@ownerID", DBNull.Value)
 			End If
 			If _currentuserID > 0 Then
 					command.Parameters.AddWithValue("@createdByID", _currentuserID)
+				Else
+					command.Parameters.AddWithValue("@createdByID", DBNull.Value)
 			End If
 			If _currentuserID > 0 Then
 					command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+				Else
+					command.Parameters.AddWithValue("@lastModifiedByID", DBNull.Value)
 			End If
 			' Parent links of 0 or less are stored as NULL rather than 0.
 			If emailmessage.ParentObjectID > 0 Then
@@ -228,8 +242,10 @@ Public Class EmailMessages
 			' created by this insert in this scope, so triggers or other sessions cannot
 			' change it.
 			command.CommandText = command.CommandText & "Select SCOPE_IDENTITY();"
-			Dim id As Integer = command.ExecuteScalar
+			id = command.ExecuteScalar
+			Finally
 			_connection.Close()
+			End Try
 			'track history
 			Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, id)
 			Dim rst2 As ReturnItem = objects.InsertObjectRecordFieldHistories(recordFieldValues, Nothing)
@@ -250,19 +266,20 @@ Public Class EmailMessages
 			
 			Dim updateString As String = "Update [EmailMessage] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,parentObjectID=@parentObjectID,parentID=@parentID,subject=@subject,body=@body,headers=@headers,fromName=@fromName,fromAddress=@fromAddress,toAddress=@toAddress,ccAddress=@ccAddress,bccAddress=@bccAddress,isHTMLBody=@isHTMLBody,hasAttachment=@hasAttachment,isInbound=@isInbound,isViewed=@isViewed,deliveredDate=@deliveredDate,receivedDate=@receivedDate,status=@status,isActive=@isActive Where ID=@ID;"
 			_connection.Open()
+			Try
 			Dim command As New SqlCommand(updateString, _connection)
 			command.CommandTimeout = _sqlCommandTimeout
 			command.Parameters.Clear()
 			command.Parameters.AddWithValue("@ID", emailmessage.ID)
 			command.Parameters.AddWithValue("@name", emailmessage.Name)
 			command.Parameters.AddWithValue("@description", emailmessage.Description)
-			If _currentuserID > 0 Then
-					' Unlike insert, the owner comes from the message, so an update can
-					' reassign it; createdByID is never written.
-					command.Parameters.AddWithValue("@ownerID", emailmessage.OwnerID)
-			End If
+			' Unlike insert, the owner comes from the message, so an update can
+			' reassign it; createdByID is never written.
+			command.Parameters.AddWithValue("@ownerID", emailmessage.OwnerID)
 			If _currentuserID > 0 Then
 					command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+				Else
+					command.Parameters.AddWithValue("@lastModifiedByID", DBNull.Value)
 			End If
 			command.Parameters.AddWithValue("@lastModifiedDate", System.DateTime.UtcNow)
 			If emailmessage.ParentObjectID > 0 Then
@@ -302,7 +319,9 @@ Public Class EmailMessages
 			command.Parameters.AddWithValue("@isActive", IIf(emailmessage.IsActive, 1, 0))
 			
 			command.ExecuteNonQuery()
+			Finally
 			_connection.Close()
+			End Try
 			
 			'track history
 			Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, emailmessage.ID)
