@@ -134,9 +134,11 @@ Public Class EmailNotifications
             Dim myTable As New DataTable
             Dim myData As New SqlDataAdapter
             myData.SelectCommand = cmd
-            myData.Fill(myTable)
-
-            _connection.Close()
+            Try
+                myData.Fill(myTable)
+            Finally
+                _connection.Close()
+            End Try
 
             If myTable.Rows.Count > 0 Then
                 ' The id column is aliased myid in the query, and the returned Object is
@@ -163,9 +165,11 @@ Public Class EmailNotifications
         Dim myTable As New DataTable
         Dim myData As New SqlDataAdapter
         myData.SelectCommand = cmd
-        myData.Fill(myTable)
-
-        _connection.Close()
+        Try
+            myData.Fill(myTable)
+        Finally
+            _connection.Close()
+        End Try
 
         Return myTable
     End Function
@@ -237,8 +241,12 @@ Public Class EmailNotifications
         ' identity created by this insert. A separate batch would be a different scope.
         cmd.CommandText += "Select SCOPE_IDENTITY();"
         ' SCOPE_IDENTITY yields a decimal, which is narrowed to Integer here.
-        Dim intEmailNotificationID As Integer = cmd.ExecuteScalar()
-        _connection.Close()
+        Dim intEmailNotificationID As Integer
+        Try
+            intEmailNotificationID = cmd.ExecuteScalar()
+        Finally
+            _connection.Close()
+        End Try
 
 
         '' Get all the field values.
@@ -273,7 +281,7 @@ Public Class EmailNotifications
             "Update [EmailNotification] Set " & _
             "name=@name," & _
             "[description]=@description," & _
-            "ownerID=@ownerID," & _
+            "ownerID=ISNULL(@ownerID,ownerID)," & _
             "lastModifiedByID=@lastModifiedByID," & _
             "lastModifiedDate=@lastModifiedDate," & _
             "label=@label," & _
@@ -293,6 +301,8 @@ Public Class EmailNotifications
         cmd.Parameters.AddWithValue("@description", emailnotification.Description)
         If (emailnotification.OwnerID > 0) Then
             cmd.Parameters.AddWithValue("@ownerID", emailnotification.OwnerID)
+        Else
+            cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The timestamp is taken in UTC from this process's clock, not from the database
@@ -312,8 +322,11 @@ Public Class EmailNotifications
         cmd.Parameters.AddWithValue("@sendemailfromaddress", emailnotification.SendEmailFromAddress)
         cmd.Parameters.AddWithValue("@isSystem", IIf(emailnotification.IsSystem = True, 1, 0))
         cmd.Parameters.AddWithValue("@isActive", IIf(emailnotification.IsActive = True, 1, 0))
-        cmd.ExecuteNonQuery()
-        _connection.Close()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
 
         '' Get new field values.
         Dim rfv As List(Of Objects.RecordFieldValue) = objectsBAL.GetRecordFieldValue(objectID, emailnotification.ID)
@@ -344,8 +357,12 @@ Public Class EmailNotifications
         cmd.Parameters.AddWithValue("@emailnotificationID", emailnotificationID)
         cmd.Parameters.AddWithValue("@userID", _currentuserID)
 
-        Dim myResult As Integer = cmd.ExecuteScalar()
-        _connection.Close()
+        Dim myResult As Integer
+        Try
+            myResult = cmd.ExecuteScalar()
+        Finally
+            _connection.Close()
+        End Try
 
         Return New Libraries.ReturnItem(myResult > 0, "", myResult)
     End Function
