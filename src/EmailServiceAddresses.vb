@@ -142,6 +142,7 @@ Public Class EmailServiceAddresses
             sqlString = "Select id as myid From vwEmailServiceAddress Where guID=@guID;"
 
             _connection.Open()
+            Try
             Dim sqlComm As New SqlCommand(sqlString, _connection)
             sqlComm.CommandTimeout = _sqlCommandTimeout
             sqlComm.Parameters.Clear()
@@ -151,7 +152,9 @@ Public Class EmailServiceAddresses
             Dim sqlDa As New SqlDataAdapter()
             sqlDa.SelectCommand = sqlComm
             sqlDa.Fill(sourceData)
-            _connection.Close()
+            Finally
+                _connection.Close()
+            End Try
 
             If sourceData.Rows.Count > 0 Then
                 ' The "myid" alias is read as an Object and converted implicitly to the Integer
@@ -179,10 +182,13 @@ Public Class EmailServiceAddresses
         sqlComm.Parameters.AddWithValue("@name", name)
 
         Dim myDatatable As New DataTable
-        Dim sqlDa As New SqlDataAdapter()
-        sqlDa.SelectCommand = sqlComm
-        sqlDa.Fill(myDatatable)
-        _connection.Close()
+        Try
+            Dim sqlDa As New SqlDataAdapter()
+            sqlDa.SelectCommand = sqlComm
+            sqlDa.Fill(myDatatable)
+        Finally
+            _connection.Close()
+        End Try
 
         Return myDatatable
 
@@ -257,14 +263,18 @@ Public Class EmailServiceAddresses
         sqlComm.CommandText = sqlComm.CommandText & "Select SCOPE_IDENTITY();"
 
         Dim result As Integer = 0
-        ' Validation runs while the connection is already open. When it returns messages the
-        ' insert is skipped and result stays 0, but the connection is still closed below.
-        Dim myReturnItem As ReturnItem = ValidateEmailServiceAddress(emailserviceaddress, actionEvent)
+        Dim myReturnItem As ReturnItem = Nothing
+        Try
+            ' Validation runs while the connection is already open. When it returns messages the
+            ' insert is skipped and result stays 0, but the connection is still closed below.
+            myReturnItem = ValidateEmailServiceAddress(emailserviceaddress, actionEvent)
 
-        If myReturnItem.GetMessages.Count = 0 Then
-            result = sqlComm.ExecuteScalar
-        End If
-        _connection.Close()
+            If myReturnItem.GetMessages.Count = 0 Then
+                result = sqlComm.ExecuteScalar
+            End If
+        Finally
+            _connection.Close()
+        End Try
 
         ' The transaction is evaluated even when nothing was inserted, in which case it receives
         ' record id 0. Its messages are merged with the validation messages.
@@ -297,7 +307,7 @@ Public Class EmailServiceAddresses
 
         ' createdByID and the creation details are not in the SET list, so an update keeps the
         ' original creator.
-        sqlString = "Update [EmailServiceAddress] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,category=@category,routingemaillocal=@routingemaillocal,routingemaildomain=@routingemaildomain,isActive=@isActive Where ID=@ID;"
+        sqlString = "Update [EmailServiceAddress] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,category=@category,routingemaillocal=@routingemaillocal,routingemaildomain=@routingemaildomain,isActive=@isActive Where ID=@ID;"
 
         _connection.Open()
         Dim sqlComm As New SqlCommand(sqlString, _connection)
@@ -308,6 +318,8 @@ Public Class EmailServiceAddresses
         sqlComm.Parameters.AddWithValue("@description", emailserviceaddress.Description)
         If emailserviceaddress.OwnerID > 0 Then
             sqlComm.Parameters.AddWithValue("@ownerID", emailserviceaddress.OwnerID)
+        Else
+            sqlComm.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         sqlComm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The modification time is stored in UTC.
@@ -319,15 +331,19 @@ Public Class EmailServiceAddresses
         sqlComm.Parameters.AddWithValue("@isActive", IIf(emailserviceaddress.IsActive, 1, 0))
 
         Dim result As Integer = 0
-        Dim myReturnItem As ReturnItem = ValidateEmailServiceAddress(emailserviceaddress, actionEvent)
-        If myReturnItem.GetMessages.Count = 0 Then
-            ' result takes the existing ID only when validation passes, and success depends only
-            ' on that. The affected row count is not checked, so an ID that matches no row still
-            ' returns that ID.
-            result = emailserviceaddress.ID
-            sqlComm.ExecuteNonQuery()
-        End If
-        _connection.Close()
+        Dim myReturnItem As ReturnItem = Nothing
+        Try
+            myReturnItem = ValidateEmailServiceAddress(emailserviceaddress, actionEvent)
+            If myReturnItem.GetMessages.Count = 0 Then
+                ' result takes the existing ID only when validation passes, and success depends only
+                ' on that. The affected row count is not checked, so an ID that matches no row still
+                ' returns that ID.
+                result = emailserviceaddress.ID
+                sqlComm.ExecuteNonQuery()
+            End If
+        Finally
+            _connection.Close()
+        End Try
 
         ' The transaction is evaluated with the record's own ID whether or not the update ran.
         Dim myReturnItem1 = myObjectInteractor.EvaluateTransactionProcess(transactionID, objectID, emailserviceaddress.ID, myTransactionData)
