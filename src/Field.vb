@@ -523,10 +523,11 @@ Public Class Field
     End Sub
 
     ''' <summary>
-    ''' Stores the result of GetTranslatedLabel so that later calls return it without another
-    ''' lookup.
+    ''' Stores the result of GetTranslatedLabel so that later calls for the same language return it
+    ''' without another lookup.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLabelLanguageID As Integer = 0
     ''' <summary>
     ''' Starts from the untranslated label, asks Translations for a dictionary keyed by record ID
     ''' for the object name "Field" and this one ID, and replaces the label with the matching
@@ -534,12 +535,14 @@ Public Class Field
     ''' </summary>
     Public Function GetTranslatedLabel(translateToLanguageID As Integer) As String
 
-        ' The lookup runs only while the stored value is empty or blank: if _label is "Name" and
+        ' The lookup runs only while the stored value is empty or blank, or was stored for another
+        ' language: if _label is "Name" and
         ' there is no translation, "Name" is stored and returned from then on; if _label is also
         ' empty and no translation exists, the stored value stays empty and every call queries
         ' again.
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLabelLanguageID <> translateToLanguageID Then
             _translatedLabel = _label
+            _translatedLabelLanguageID = translateToLanguageID
 
             Dim objIds As List(Of Integer) = New List(Of Integer)
             ' The dictionary method takes a list of IDs, so the list holds just this field's ID.
