@@ -102,8 +102,11 @@ Public Class FieldHistories
             Dim tbl As New DataTable()
             Dim da As New SqlDataAdapter()
             da.SelectCommand = sqlComm
-            da.Fill(tbl)
-            Me._connection.Close()
+            Try
+                da.Fill(tbl)
+            Finally
+                Me._connection.Close()
+            End Try
 
             If tbl.Rows.Count > 0 Then
                 ' Returns the ID of the first matching row; 0 is returned when no row matches.
