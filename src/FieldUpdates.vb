@@ -157,7 +157,9 @@ Public Class FieldUpdates
 		' The creator, owner and last modifier are all set to the current user, and any
 		' OwnerID on the passed object is not used here, unlike in UpdateFieldUpdate.
 		Dim sql As String = "Insert Into [FieldUpdate] (name,[description],ownerID,createdByID,lastModifiedByID" & ",label,objectID,fieldID,value,isSystem) Values " & "(@name,@description,@ownerID,@createdByID,@lastModifiedByID" & ",@label,@objectID,@fieldID,@value,@isSystem);"
+		Dim newID As Integer = 0
 		_connection.Open() : Dim command As New SqlCommand(sql, _connection) : command.CommandTimeout = _sqlCommandTimeout
+		Try
 		command.Parameters.Clear()
 		command.Parameters.AddWithValue("@name", fieldupdate.Name)
 		command.Parameters.AddWithValue("@description", fieldupdate.Description)
@@ -182,8 +184,10 @@ Public Class FieldUpdates
 		' SCOPE_IDENTITY runs in the same batch and scope as the insert, so ExecuteScalar
 		' returns the new row's identity, which is converted to Integer on assignment.
 		command.CommandText += "Select SCOPE_IDENTITY();"
-		Dim newID As Integer = command.ExecuteScalar
-		_connection.Close()
+			newID = command.ExecuteScalar
+		Finally
+			_connection.Close()
+		End Try
 
 		'Next Insert the Field Value History for all fields with history turned on.
 		Dim fieldvalues As List(Of Objects.RecordFieldValue) = objectbal.GetRecordFieldValue(objectID, newID)
@@ -205,13 +209,14 @@ Public Class FieldUpdates
 		Dim currentvalues As List(Of Objects.RecordObjectData) = objectbal.GetRecordObjectData(objectID, fieldupdate.ID)
 		' The current values were read above, before this statement runs, so the history step
 		' can compare old with new; reading them after the update would find no differences.
-		Dim sql As String = "Update [FieldUpdate] Set name=@name,[description]=@description,ownerID=@ownerID" & ",lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate" & ",label=@label,objectID=@objectID,fieldID=@fieldID,value=@value,isSystem=@isSystem" & ",isActive=@isActive Where ID=@ID;"
+		Dim sql As String = "Update [FieldUpdate] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID)" & ",lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate" & ",label=@label,objectID=@objectID,fieldID=@fieldID,value=@value,isSystem=@isSystem" & ",isActive=@isActive Where ID=@ID;"
 		_connection.Open() : Dim command As New SqlCommand(sql, _connection) : command.CommandTimeout = _sqlCommandTimeout
+		Try
 		command.Parameters.Clear()
 		command.Parameters.AddWithValue("@ID", fieldupdate.ID)
 		command.Parameters.AddWithValue("@name", fieldupdate.Name)
 		command.Parameters.AddWithValue("@description", fieldupdate.Description)
-		If fieldupdate.OwnerID > 0 Then command.Parameters.AddWithValue("@ownerID", fieldupdate.OwnerID)
+		If fieldupdate.OwnerID > 0 Then command.Parameters.AddWithValue("@ownerID", fieldupdate.OwnerID) Else command.Parameters.AddWithValue("@ownerID", DBNull.Value)
 		command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
 		' The modification time comes from the application's clock in UTC, not from the
 		' database server.
@@ -230,8 +235,10 @@ Public Class FieldUpdates
 		command.Parameters.AddWithValue("@value", fieldupdate.Value)
 		command.Parameters.AddWithValue("@isSystem", IIf(fieldupdate.IsSystem, 1, 0))
 		command.Parameters.AddWithValue("@isActive", IIf(fieldupdate.IsActive, 1, 0))
-		command.ExecuteNonQuery()
-		_connection.Close()
+			command.ExecuteNonQuery()
+		Finally
+			_connection.Close()
+		End Try
 
 		'Next Insert the Field Value History for any changed field with history turned on.
 		Dim fieldvalues As List(Of Objects.RecordFieldValue) = objectbal.GetRecordFieldValue(objectID, fieldupdate.ID)
