@@ -203,7 +203,9 @@ Public Class FieldValues
         'Insert record
         Dim sql As String = "Insert Into [FieldValue] (name,[description],ownerID,createdByID,lastModifiedByID,[order],label,objectID,fieldID) " _
         & "Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@order,@label,@objectID,@fieldID);"
+        Dim newID As Integer = 0
         _connection.Open()
+        Try
         Dim cmd As SqlCommand = New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -231,8 +233,10 @@ Public Class FieldValues
         ' SCOPE_IDENTITY() is appended to the same batch so that it returns the identity this
         ' insert generated; ExecuteScalar returns that value, and it is converted to Integer.
         cmd.CommandText &= "Select SCOPE_IDENTITY();"
-        Dim newID As Integer = cmd.ExecuteScalar()
-        _connection.Close()
+            newID = cmd.ExecuteScalar()
+        Finally
+            _connection.Close()
+        End Try
 
 
         ' The new record is read back and passed with no previous data, so its history starts from
@@ -258,17 +262,20 @@ Public Class FieldValues
         'Get prev data-
         Dim prevRecords As List(Of Objects.RecordObjectData) = objectsBal.GetRecordObjectData(objectID, fieldvalue.ID)
 
-        Dim sql As String = "Update [FieldValue] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,[order]=@order,label=@label,objectID=@objectID,fieldID=@fieldID,isActive=@isActive Where ID=@ID;"
+        Dim sql As String = "Update [FieldValue] Set name=@name,[description]=@description,ownerID=ISNULL(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,[order]=@order,label=@label,objectID=@objectID,fieldID=@fieldID,isActive=@isActive Where ID=@ID;"
         _connection.Open()
+        Try
         Dim cmd As SqlCommand = New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@ID", fieldvalue.ID)
         cmd.Parameters.AddWithValue("@name", fieldvalue.Name)
         cmd.Parameters.AddWithValue("@description", fieldvalue.Description)
-        ' OwnerID is sent only when it is positive.
+        ' A positive OwnerID replaces the owner; otherwise NULL is sent and the stored owner is kept.
         If fieldvalue.OwnerID > 0 Then
             cmd.Parameters.AddWithValue("@ownerID", fieldvalue.OwnerID)
+        Else
+            cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         cmd.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
@@ -290,7 +297,9 @@ Public Class FieldValues
         ' IsActive is sent as 1 or 0.
         cmd.Parameters.AddWithValue("@isActive", IIf(fieldvalue.IsActive, 1, 0))
         cmd.ExecuteNonQuery()
-        _connection.Close()
+        Finally
+            _connection.Close()
+        End Try
 
         Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objectsBal.GetRecordFieldValue(objectID, fieldvalue.ID)
         Dim historiesResult As ReturnItem = objectsBal.InsertObjectRecordFieldHistories(recordFieldValues, prevRecords)
