@@ -266,8 +266,11 @@ Public Class Fields
             da.SelectCommand = command
             ' Fill leaves an already open connection open, so the explicit Close on the next
             ' line is what releases it.
-            da.Fill(dt)
-            Me._connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                Me._connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 ' Only the first matching row is used, read through the myid alias given in
@@ -297,8 +300,11 @@ Public Class Fields
         Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = command
-        da.Fill(dt)
-        Me._connection.Close()
+        Try
+            da.Fill(dt)
+        Finally
+            Me._connection.Close()
+        End Try
 
         Return dt
     End Function
@@ -368,8 +374,12 @@ Public Class Fields
         command.CommandText &= "Select SCOPE_IDENTITY();"
         ' SCOPE_IDENTITY comes back as a decimal, and the assignment relies on implicit
         ' conversion to Integer.
-        Dim id As Integer = command.ExecuteScalar()
-        Me._connection.Close()
+        Dim id As Integer = 0
+        Try
+            id = command.ExecuteScalar()
+        Finally
+            Me._connection.Close()
+        End Try
 
         'Insert the history records
         Dim fieldHistoryVals As List(Of Objects.RecordFieldValue) = objectBal.GetRecordFieldValue(objectID, id)
@@ -402,10 +412,10 @@ Public Class Fields
         ' writer would receive the new values as the old ones.
         Dim oldfieldValues As List(Of Objects.RecordObjectData) = bal.GetRecordObjectData(objectID, field.ID)
 
-        ' Every listed column is overwritten from the Field instance, including isActive,
+        ' Every listed column is overwritten from the Field instance (ownerID only when set), including isActive,
         ' which the insert does not set. A caller should therefore start from the loaded
         ' record to leave the other values as they were.
-        Dim sql As String = "Update [Field] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,[order]=@order,label=@label,objectID=@objectID,fieldTypeID=@fieldTypeID,parentID=@parentID,defaultValue=@defaultValue,helpInfo=@helpInfo,isRequired=@isRequired,isEditable=@isEditable,isSelectable=@isSelectable,isFilterable=@isFilterable,isAggregateable=@isAggregateable,IsExternalID=@IsExternalID,isActive=@isActive Where ID=@ID;"
+        Dim sql As String = "Update [Field] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,[order]=@order,label=@label,objectID=@objectID,fieldTypeID=@fieldTypeID,parentID=@parentID,defaultValue=@defaultValue,helpInfo=@helpInfo,isRequired=@isRequired,isEditable=@isEditable,isSelectable=@isSelectable,isFilterable=@isFilterable,isAggregateable=@isAggregateable,IsExternalID=@IsExternalID,isActive=@isActive Where ID=@ID;"
         Me._connection.Open()
         Dim command As New SqlCommand(sql, Me._connection)
         command.CommandTimeout = _sqlCommandTimeout
@@ -413,7 +423,11 @@ Public Class Fields
         command.Parameters.AddWithValue("@ID", field.ID)
         command.Parameters.AddWithValue("@name", field.Name)
         command.Parameters.AddWithValue("@description", field.Description)
-        If field.OwnerID > 0 Then command.Parameters.AddWithValue("@ownerID", field.OwnerID)
+        If field.OwnerID > 0 Then
+            command.Parameters.AddWithValue("@ownerID", field.OwnerID)
+        Else
+            command.Parameters.AddWithValue("@ownerID", DBNull.Value)
+        End If
         command.Parameters.AddWithValue("@lastModifiedByID", Me._currentuserID)
         ' Written in UTC, so the stored date does not depend on the server's time zone.
         command.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
@@ -444,8 +458,11 @@ Public Class Fields
         command.Parameters.AddWithValue("@isAggregateable", IIf(field.IsAggregateable = True, 1, 0))
         command.Parameters.AddWithValue("@IsExternalID", IIf(field.IsExternalID = True, 1, 0))
         command.Parameters.AddWithValue("@isActive", IIf(field.IsActive = True, 1, 0))
-        command.ExecuteNonQuery()
-        Me._connection.Close()
+        Try
+            command.ExecuteNonQuery()
+        Finally
+            Me._connection.Close()
+        End Try
 
         'Insert the history records
         Dim fieldHistoryVals As List(Of Objects.RecordFieldValue) = bal.GetRecordFieldValue(objectID, field.ID)
