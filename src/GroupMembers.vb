@@ -96,16 +96,19 @@ Public Class GroupMembers
     Public Function GetIdByGuID(ByVal guID As String) As Int32
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select id as myid From vwGroupMember Where guID=@guID;"
-            _connection.Open()
-            Dim cmd As SqlCommand = New SqlCommand(sql, _connection)
-            cmd.CommandTimeout = _sqlCommandTimeout
-            cmd.Parameters.Clear()
-            cmd.Parameters.AddWithValue("@guID", guID)
             Dim dt As DataTable = New DataTable()
-            Dim da As SqlDataAdapter = New SqlDataAdapter()
-            da.SelectCommand = cmd
-            da.Fill(dt)
-            _connection.Close()
+            _connection.Open()
+            Try
+                Dim cmd As SqlCommand = New SqlCommand(sql, _connection)
+                cmd.CommandTimeout = _sqlCommandTimeout
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@guID", guID)
+                Dim da As SqlDataAdapter = New SqlDataAdapter()
+                da.SelectCommand = cmd
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 Return dt.Rows(0)("myid")
@@ -147,7 +150,9 @@ Public Class GroupMembers
         'Insert record
         Dim sql As String = "Insert Into [GroupMember] (createdByID,lastModifiedByID,groupID,memberGroupID) " _
         & "Values (@createdByID,@lastModifiedByID,@groupID,@memberGroupID);"
+        Dim newID As Integer = 0
         _connection.Open()
+        Try
         Dim cmd As SqlCommand = New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -169,8 +174,10 @@ Public Class GroupMembers
         ' SCOPE_IDENTITY() in the same batch returns the identity this insert created, so newID is
         ' the new link's ID, and success requires it to be positive.
         cmd.CommandText &= "Select SCOPE_IDENTITY();"
-        Dim newID As Integer = cmd.ExecuteScalar()
-        _connection.Close()
+        newID = cmd.ExecuteScalar()
+        Finally
+            _connection.Close()
+        End Try
 
         Return New ReturnItem(newID > 0, "", newID)
     End Function
@@ -182,6 +189,7 @@ Public Class GroupMembers
 
         Dim sql As String = "Update [GroupMember] Set lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,groupId=@groupId,memberGroupID=@memberGroupID Where ID=@ID;"
         _connection.Open()
+        Try
         Dim cmd As SqlCommand = New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -202,7 +210,9 @@ Public Class GroupMembers
         End If
 
         cmd.ExecuteNonQuery()
-        _connection.Close()
+        Finally
+            _connection.Close()
+        End Try
 
 
         ' Success reflects only whether the ID is positive, not whether a row was updated.
