@@ -99,16 +99,19 @@ Public Class Groups
 
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select id as myid From vwGroup Where guID=@guID;"
-            _connection.Open()
-            Dim cmd As New SqlCommand(sql, _connection)
-            cmd.CommandTimeout = _sqlCommandTimeout
-            cmd.Parameters.Clear()
-            cmd.Parameters.AddWithValue("@guID", guID)
             Dim dt As New DataTable()
-            Dim da As New SqlDataAdapter
-            da.SelectCommand = cmd
-            da.Fill(dt)
-            _connection.Close()
+            _connection.Open()
+            Try
+                Dim cmd As New SqlCommand(sql, _connection)
+                cmd.CommandTimeout = _sqlCommandTimeout
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@guID", guID)
+                Dim da As New SqlDataAdapter
+                da.SelectCommand = cmd
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 ' The id is aliased as myid in the SQL, so the column must be read under that
                 ' name.
@@ -126,32 +129,38 @@ Public Class Groups
     ''' </summary>
     Public Function GetDuplicateGroups(id As Integer, name As String) As DataTable
         Dim sql As String = "Select * From vwGroup Where id<>@id And name=@name;"
-        _connection.Open()
-        Dim cmd As New SqlCommand(sql, _connection)
-        cmd.CommandTimeout = _sqlCommandTimeout
-        cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@id", id)
-        cmd.Parameters.AddWithValue("@name", name)
         Dim dt As New DataTable()
-        Dim da As New SqlDataAdapter
-        da.SelectCommand = cmd
-        da.Fill(dt)
-        _connection.Close()
+        _connection.Open()
+        Try
+            Dim cmd As New SqlCommand(sql, _connection)
+            cmd.CommandTimeout = _sqlCommandTimeout
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@id", id)
+            cmd.Parameters.AddWithValue("@name", name)
+            Dim da As New SqlDataAdapter
+            da.SelectCommand = cmd
+            da.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
         Return dt
     End Function
 
     Public Function GetGroupMembers(ByVal groupID As Integer) As DataTable
         Dim sql As String = "Select * From vwGroupMember Where groupID=@groupID;"
-        _connection.Open()
-        Dim cmd As New SqlCommand(sql, _connection)
-        cmd.CommandTimeout = _sqlCommandTimeout
-        cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@groupID", groupID)
         Dim dt As New DataTable()
-        Dim da As New SqlDataAdapter
-        da.SelectCommand = cmd
-        da.Fill(dt)
-        _connection.Close()
+        _connection.Open()
+        Try
+            Dim cmd As New SqlCommand(sql, _connection)
+            cmd.CommandTimeout = _sqlCommandTimeout
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@groupID", groupID)
+            Dim da As New SqlDataAdapter
+            da.SelectCommand = cmd
+            da.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
         Return dt
     End Function
 
@@ -161,16 +170,19 @@ Public Class Groups
     ''' </summary>
     Public Function GetGroupMemberHierachyParents(ByVal membergroupID As Integer) As DataTable
         Dim sql As String = "Select * From vwGroupMemberHierarchyLink Where LinkID=@membergroupID;"
-        _connection.Open()
-        Dim cmd As New SqlCommand(sql, _connection)
-        cmd.CommandTimeout = _sqlCommandTimeout
-        cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@membergroupID", membergroupID)
         Dim dt As New DataTable()
-        Dim da As New SqlDataAdapter
-        da.SelectCommand = cmd
-        da.Fill(dt)
-        _connection.Close()
+        _connection.Open()
+        Try
+            Dim cmd As New SqlCommand(sql, _connection)
+            cmd.CommandTimeout = _sqlCommandTimeout
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@membergroupID", membergroupID)
+            Dim da As New SqlDataAdapter
+            da.SelectCommand = cmd
+            da.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
         Return dt
     End Function
 
@@ -189,21 +201,25 @@ Public Class Groups
             "(name,[description],ownerID,createdByID,lastModifiedByID,[type]) " & _
             "Values " & _
             "(@name,@description,@ownerID,@createdByID,@lastModifiedByID,@type);"
+        Dim id As Integer = 0
         _connection.Open()
-        Dim cmd As New SqlCommand(sql, _connection)
-        cmd.CommandTimeout = _sqlCommandTimeout
-        cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@name", group.Name)
-        cmd.Parameters.AddWithValue("@description", group.Description)
-        cmd.Parameters.AddWithValue("@ownerID", _currentuserID)
-        cmd.Parameters.AddWithValue("@createdByID", _currentuserID)
-        cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
-        cmd.Parameters.AddWithValue("@type", group.Type)
-        ' Appending SCOPE_IDENTITY to the same batch makes ExecuteScalar return the identity value
-        ' created by this insert. CInt converts it to an Integer.
-        cmd.CommandText += "Select SCOPE_IDENTITY();"
-        Dim id As Integer = CInt(cmd.ExecuteScalar)
-        _connection.Close()
+        Try
+            Dim cmd As New SqlCommand(sql, _connection)
+            cmd.CommandTimeout = _sqlCommandTimeout
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@name", group.Name)
+            cmd.Parameters.AddWithValue("@description", group.Description)
+            cmd.Parameters.AddWithValue("@ownerID", _currentuserID)
+            cmd.Parameters.AddWithValue("@createdByID", _currentuserID)
+            cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+            cmd.Parameters.AddWithValue("@type", group.Type)
+            ' Appending SCOPE_IDENTITY to the same batch makes ExecuteScalar return the identity value
+            ' created by this insert. CInt converts it to an Integer.
+            cmd.CommandText += "Select SCOPE_IDENTITY();"
+            id = CInt(cmd.ExecuteScalar)
+        Finally
+            _connection.Close()
+        End Try
 
         ' The new record's values are read back after the insert and passed with Nothing as the
         ' earlier snapshot.
@@ -229,30 +245,35 @@ Public Class Groups
             "Update [Group] Set " & _
             "name=@name," & _
             "[description]=@description," & _
-            "ownerID=@ownerID," & _
+            "ownerID=COALESCE(@ownerID,ownerID)," & _
             "lastModifiedByID=@lastModifiedByID," & _
             "lastModifiedDate=@lastModifiedDate," & _
             "[type]=@type," & _
             "isActive=@isActive " & _
             "Where ID=@ID;"
         _connection.Open()
-        Dim cmd As New SqlCommand(sql, _connection)
-        cmd.CommandTimeout = _sqlCommandTimeout
-        cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@ID", group.ID)
-        cmd.Parameters.AddWithValue("@name", group.Name)
-        cmd.Parameters.AddWithValue("@description", group.Description)
-        If group.OwnerID > 0 Then
-            cmd.Parameters.AddWithValue("@ownerID", group.OwnerID)
-        End If
-        cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
-        ' The modified date is written in UTC.
-        cmd.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
-        cmd.Parameters.AddWithValue("@type", group.Type)
-        ' The Boolean is stored as 1 or 0.
-        cmd.Parameters.AddWithValue("@isActive", IIf(group.IsActive, 1, 0))
-        cmd.ExecuteNonQuery()
-        _connection.Close()
+        Try
+            Dim cmd As New SqlCommand(sql, _connection)
+            cmd.CommandTimeout = _sqlCommandTimeout
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@ID", group.ID)
+            cmd.Parameters.AddWithValue("@name", group.Name)
+            cmd.Parameters.AddWithValue("@description", group.Description)
+            If group.OwnerID > 0 Then
+                cmd.Parameters.AddWithValue("@ownerID", group.OwnerID)
+            Else
+                cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
+            End If
+            cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+            ' The modified date is written in UTC.
+            cmd.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
+            cmd.Parameters.AddWithValue("@type", group.Type)
+            ' The Boolean is stored as 1 or 0.
+            cmd.Parameters.AddWithValue("@isActive", IIf(group.IsActive, 1, 0))
+            cmd.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
 
         ' The values are read again after the update and passed together with the earlier
         ' snapshot.
