@@ -523,6 +523,8 @@ Public Class HelpArticlePublications
           "Update [HelpArticlePublication] Set [ViewCount]=[ViewCount]+1 Where [ID]=@helparticlepublicationID;" & _
           "Select @helparticlepublicationviewID;"
         Me._connection.Open()
+        Dim myID As Integer
+        Try
         Dim myCommand As New SqlClient.SqlCommand(strSQL, Me._connection)
         myCommand.CommandTimeout = Me._sqlCommandTimeout
         With myCommand.Parameters
@@ -535,8 +537,10 @@ Public Class HelpArticlePublications
         myCommand.CommandText = myCommand.CommandText
         ' ExecuteScalar takes the first column of the first row, and CInt turns the new view
         ' row's identity into an Integer.
-        Dim myID As Integer = CInt(myCommand.ExecuteScalar)
-        Me._connection.Close()
+        myID = CInt(myCommand.ExecuteScalar)
+        Finally
+            Me._connection.Close()
+        End Try
         ' Success is reported when the new id is above zero. The message is empty and the id
         ' is passed as the third argument.
         Return New ReturnItem(myID > 0, "", myID)
