@@ -146,6 +146,7 @@ Public Class Languages
 
         mySQL = "Insert Into [Language] (name,[description],ownerID,createdByID,lastModifiedByID,label)"
         mySQL += " Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@label);"
+        Try
         _connection.Open()
         Dim myCommand As New SqlCommand(mySQL, _connection)
         myCommand.CommandTimeout = _sqlCommandTimeout
@@ -162,7 +163,9 @@ Public Class Languages
         ' assignment.
         myCommand.CommandText &= "Select SCOPE_IDENTITY();"
         newID = myCommand.ExecuteScalar
+        Finally
         _connection.Close()
+        End Try
         ' After the insert, reads back the stored field values and logs them as history with
         ' Nothing as the earlier data, since the record has no previous state. The history result
         ' is not used; success depends only on newID > 0.
@@ -185,12 +188,13 @@ Public Class Languages
         mySQL = "Update [Language] Set" _
             & " name=@name," _
             & "[description]=@description," _
-            & "ownerID=@ownerID," _
+            & "ownerID=ISNULL(@ownerID,ownerID)," _
             & "lastModifiedByID=@lastModifiedByID," _
             & "lastModifiedDate=@lastModifiedDate," _
             & "label=@label," _
             & "isActive=@isActive" _
             & " Where ID=@ID;"
+        Try
         _connection.Open()
         Dim myCommand As New SqlCommand(mySQL, _connection)
         myCommand.CommandTimeout = _sqlCommandTimeout
@@ -200,6 +204,8 @@ Public Class Languages
         myCommand.Parameters.AddWithValue("@description", language.Description)
         If language.OwnerID > 0 Then
             myCommand.Parameters.AddWithValue("@ownerID", language.OwnerID)
+        Else
+            myCommand.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         myCommand.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The modification time comes from the application's clock in UTC, not from the database.
@@ -209,7 +215,9 @@ Public Class Languages
         myCommand.Parameters.AddWithValue("@isActive", IIf(language.IsActive, 1, 0))
 
         myCommand.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
         myFieldValues = myObjects.GetRecordFieldValue(objectID, language.ID)
         ' Passing the earlier snapshot along with the fresh values lets Objects record which
         ' fields changed.
@@ -272,6 +280,8 @@ Public Class Languages
     Public Function CleanUpTranslation(languageID As Integer) As Libraries.ReturnItem
         Dim mySql As String
         mySql = "spCleanUpLanguageTranslation"
+        Dim myID As Integer
+        Try
         _connection.Open()
         Dim myCommand As New SqlCommand(mySql, _connection)
 
@@ -280,8 +290,10 @@ Public Class Languages
         myCommand.Parameters.Clear()
         myCommand.Parameters.AddWithValue("@LanguageID", languageID)
         myCommand.Parameters.AddWithValue("@UserID", _currentuserID)
-        Dim myID As Integer = myCommand.ExecuteScalar
+        myID = myCommand.ExecuteScalar
+        Finally
         _connection.Close()
+        End Try
         Return New Libraries.ReturnItem(myID > 0, "", myID)
 
 
