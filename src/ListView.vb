@@ -480,15 +480,17 @@ Public Class ListView
     ''' Cache for GetTranslatedLabel. It is empty until the first call.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
     ''' <summary>
     ''' 取得翻譯標籤
     ''' </summary>
     ''' <param name="translateToLanguageID">翻譯到的語系編號</param>
     ''' <returns>翻譯後的標籤</returns>
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
-        ' A blank cache triggers the lookup. If _label is blank and no translation exists, the
-        ' cache stays blank and every call queries again.
-        If Len(Trim(_translatedLabel)) = 0 Then
+        ' A blank cache or a different language triggers the lookup. If _label is blank and no
+        ' translation exists, the cache stays blank and every call queries again.
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             _translatedLabel = _label
             ' The translation lookup takes a list of IDs and returns a dictionary keyed by ID.
             ' Only this instance's ID is sent.
