@@ -92,9 +92,12 @@ Public Class ListViewAccesses
             Dim da As New SqlClient.SqlDataAdapter
             da.SelectCommand = cmd
             ' Because the connection is already open, SqlDataAdapter.Fill leaves it open, which is
-            ' why it is closed explicitly on the next line.
-            da.Fill(dt)
-            _connection.Close()
+            ' why it is closed explicitly in the Finally block below.
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
             ' Only the first row's myid is used. When there is no match, control falls through to
             ' return 0, the same result as blank input.
             If dt.Rows.Count > 0 Then
