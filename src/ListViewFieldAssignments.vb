@@ -87,8 +87,11 @@ Public Class ListViewFieldAssignments
             Dim _dt As New DataTable
             Dim _da As New SqlDataAdapter
             _da.SelectCommand = _command
-            _da.Fill(_dt)
-            _connection.Close()
+            Try
+                _da.Fill(_dt)
+            Finally
+                _connection.Close()
+            End Try
             If _dt.Rows.Count > 0 Then
                 Return CInt(_dt.Rows(0).Item("myid"))
             End If
@@ -131,8 +134,11 @@ Public Class ListViewFieldAssignments
         ' comes back in one round trip. ExecuteScalar reads that single value.
         command.CommandText &= "Select SCOPE_IDENTITY();"
         ' SCOPE_IDENTITY returns a numeric value, so CInt converts it to the new row's Integer ID.
-        newID = CInt(command.ExecuteScalar)
-        _connection.Close()
+        Try
+            newID = CInt(command.ExecuteScalar)
+        Finally
+            _connection.Close()
+        End Try
         ' Success means a positive new ID was returned. That ID is also handed back in the
         ' ReturnItem.
         Return New ReturnItem(newID > 0, "", newID)
@@ -167,8 +173,11 @@ Public Class ListViewFieldAssignments
         Else
             command.Parameters.AddWithValue("@order", DBNull.Value)
         End If
-        command.ExecuteNonQuery()
-        _connection.Close()
+        Try
+            command.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
         ' The result depends on ID alone. A positive ID reports success and echoes the ID,
         ' whatever number of rows the update touched.
         Return New ReturnItem(ID > 0, "", ID)
