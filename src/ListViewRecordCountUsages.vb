@@ -66,8 +66,11 @@ Public Class ListViewRecordCountUsages
             Dim _dt As New DataTable
             Dim _da As New SqlDataAdapter
             _da.SelectCommand = _command
-            _da.Fill(_dt)
-            _connection.Close()
+            Try
+                _da.Fill(_dt)
+            Finally
+                _connection.Close()
+            End Try
             If _dt.Rows.Count > 0 Then
                 Return CInt(_dt.Rows(0).Item("myid"))
             End If
