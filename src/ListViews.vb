@@ -270,6 +270,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         & "(@name,@description,@ownerID,@createdByID,@lastModifiedByID,@objectID,@criteriaID,@componentID,@componentCallCenterID,@label,@isdefault,@issystem,@ispublic,@recordPerPage,@orderByFieldID,@orderByArrangement);"
 
         _connection.Open()
+        Try
         myCmd = New SqlCommand(mySql, _connection)
         myCmd.CommandTimeout = _sqlCommandTimeout
         myCmd.Parameters.Clear()
@@ -297,7 +298,9 @@ Public Class ListViews : Inherits Libraries.BaseBal
         ' numeric value, and CType converts it to Integer.
         myCmd.CommandText = myCmd.CommandText & "Select SCOPE_IDENTITY();"
         myRecordID = CType(myCmd.ExecuteScalar, Integer)
-        _connection.Close()
+        Finally
+            _connection.Close()
+        End Try
 
         ' Reading back after the write means history records the values as stored, including the
         ' NULLs chosen above.
@@ -324,7 +327,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         Dim myOldRecordObjectData As List(Of Bals.Objects.RecordObjectData) = myObjectsBal.GetRecordObjectData(myOldObjectID, listview.ID)
 
         Dim mySql As String = "Update [ListView] Set " _
-        & "name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID," _
+        & "name=@name,[description]=@description,ownerID=IsNull(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID," _
         & "criteriaID=@criteriaID,componentID=@componentID,componentCallCenterID=@componentCallCenterID,label=@label,isdefault=@isdefault,issystem=@issystem," _
         & "ispublic=@ispublic,recordPerPage=@recordPerPage,orderByFieldID=@orderByFieldID,orderByArrangement=@orderByArrangement,isActive=@isActive " _
         & "Where ID=@ID;"
@@ -336,7 +339,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         myCmd.Parameters.AddWithValue("@ID", listview.ID)
         myCmd.Parameters.AddWithValue("@name", listview.Name)
         myCmd.Parameters.AddWithValue("@description", listview.Description)
-        If listview.OwnerID > 0 Then myCmd.Parameters.AddWithValue("@ownerID", listview.OwnerID)
+        If listview.OwnerID > 0 Then myCmd.Parameters.AddWithValue("@ownerID", listview.OwnerID) Else myCmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
         myCmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' Stored in UTC, so the saved modification time does not depend on the server's local time
         ' zone.
