@@ -130,8 +130,11 @@ Public Class LoginHistories
 			' releases it.
 			Dim _datatable As New DataTable, _sqlda As New SqlDataAdapter
 			_sqlda.SelectCommand = _command
-			_sqlda.Fill(_datatable)
-			_connection.Close()
+			Try
+				_sqlda.Fill(_datatable)
+			Finally
+				_connection.Close()
+			End Try
 
 			If _datatable.Rows.Count > 0 Then
 				' The query aliases id as myid, which is why the column is read under that name.
@@ -158,9 +161,11 @@ Public Class LoginHistories
 
 		Dim _datatable As New DataTable, _sqlda As New SqlDataAdapter
 		_sqlda.SelectCommand = _command
-		_sqlda.Fill(_datatable)
-
-		_connection.Close()
+		Try
+			_sqlda.Fill(_datatable)
+		Finally
+			_connection.Close()
+		End Try
 		Return _datatable
 	End Function
 
@@ -207,8 +212,12 @@ Public Class LoginHistories
 		' The SELECT is appended to the same batch. That way ExecuteScalar returns the identity
 		' created by this INSERT in this scope, not one produced by a trigger.
 		_command.CommandText += "Select SCOPE_IDENTITY();"
-		Dim _loginhistoryId As Integer = CInt(_command.ExecuteScalar())
-		_connection.Close()
+		Dim _loginhistoryId As Integer = 0
+		Try
+			_loginhistoryId = CInt(_command.ExecuteScalar())
+		Finally
+			_connection.Close()
+		End Try
 		' Success is judged only by the identity being above zero. The new id travels as the third
 		' ReturnItem argument, and the message is left empty.
 		Return New ReturnItem(_loginhistoryId > 0, "", _loginhistoryId)
@@ -256,8 +265,11 @@ Public Class LoginHistories
 		_command.Parameters.AddWithValue("@isActive", IIf(loginhistory.IsActive = True, 1, 0))
 		' The affected-row count is not read, so the returned flag depends only on loginhistory.ID
 		' being above zero.
-		_command.ExecuteNonQuery()
-		_connection.Close()
+		Try
+			_command.ExecuteNonQuery()
+		Finally
+			_connection.Close()
+		End Try
 		Return New ReturnItem(loginhistory.ID > 0, "", loginhistory.ID)
 	End Function
 
