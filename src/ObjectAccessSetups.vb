@@ -103,16 +103,19 @@ Public Class ObjectAccessSetups
 		' a guID with no match.
 		If Len(Trim(guID)) > 0 Then
 			Dim sSql As String = "Select id as myid From vwObjectAccessSetup Where guID=@guID;"
+			Dim dt As New DataTable
 			_connection.Open()
+			Try
 			Dim sqlCommand As New SqlCommand(sSql, _connection)
 			sqlCommand.CommandTimeout = _sqlCommandTimeout
 			sqlCommand.Parameters.Clear()
 			sqlCommand.Parameters.AddWithValue("@guID", guID)
-			Dim dt As New DataTable
 			Dim sda As New SqlDataAdapter
 			sda.SelectCommand = sqlCommand
 			sda.Fill(dt)
-			_connection.Close()
+			Finally
+				_connection.Close()
+			End Try
 			' Only the first row is read, so if several rows share a guID, the one the database
 			' returns first wins.
 			If dt.Rows.Count > 0 Then Return dt.Rows(0).Item("myid")
@@ -152,7 +155,9 @@ Public Class ObjectAccessSetups
 		Dim ObjectID As Integer = objectBal.GetIdByName("ObjectAccessSetup")
 		Dim sSql As String = "Insert Into [ObjectAccessSetup] (name,[description],ownerID,createdByID,lastModifiedByID,isSystem,isActive,Label,objectID,criteriaID,ShareToGroupID,IsWriteAllowed,CriteriaSQLString,CriteriaSQLParams)" _
 		& " Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@isSystem,@isActive,@Label,@objectID,@criteriaID,@ShareToGroupID,@IsWriteAllowed,@CriteriaSQLString,@CriteriaSQLParams);"
+		Dim myID As Integer = 0
 		_connection.Open()
+		Try
 		Dim sqlCommand As New SqlCommand(sSql, _connection)
 		sqlCommand.CommandTimeout = _sqlCommandTimeout
 		sqlCommand.Parameters.Clear()
@@ -168,15 +173,17 @@ Public Class ObjectAccessSetups
 		' Zero or negative IDs are stored as NULL rather than as a reference.
 		If objectAccessSetup.ObjectID > 0 Then sqlCommand.Parameters.AddWithValue("@objectID", objectAccessSetup.ObjectID) Else sqlCommand.Parameters.AddWithValue("@objectID", DBNull.Value)
 		If objectAccessSetup.CriteriaID > 0 Then sqlCommand.Parameters.AddWithValue("@criteriaID", objectAccessSetup.CriteriaID) Else sqlCommand.Parameters.AddWithValue("@criteriaID", DBNull.Value)
-		If objectAccessSetup.CriteriaID > 0 Then sqlCommand.Parameters.AddWithValue("@ShareToGroupID", objectAccessSetup.ShareToGroupID) Else sqlCommand.Parameters.AddWithValue("@ShareToGroupID", DBNull.Value)
+		If objectAccessSetup.ShareToGroupID > 0 Then sqlCommand.Parameters.AddWithValue("@ShareToGroupID", objectAccessSetup.ShareToGroupID) Else sqlCommand.Parameters.AddWithValue("@ShareToGroupID", DBNull.Value)
 		sqlCommand.Parameters.AddWithValue("@IsWriteAllowed", IIf(objectAccessSetup.IsWriteAllowed, 1, 0))
 		sqlCommand.Parameters.AddWithValue("@CriteriaSQLString", objectAccessSetup.CriteriaSQLString)
 		sqlCommand.Parameters.AddWithValue("@CriteriaSQLParams", objectAccessSetup.CriteriaSQLParams)
 		' Appending SCOPE_IDENTITY to the same batch makes ExecuteScalar return the identity
 		' created by this insert, e.g. 57, which is then converted to Integer.
 		sqlCommand.CommandText &= "Select SCOPE_IDENTITY();"
-		Dim myID As Integer = sqlCommand.ExecuteScalar
-		_connection.Close()
+		myID = sqlCommand.ExecuteScalar
+		Finally
+			_connection.Close()
+		End Try
 		Dim recordID As Integer = myID
 		' Reads the stored field values of the new row so the history captures what the database
 		' actually holds.
@@ -199,15 +206,16 @@ Public Class ObjectAccessSetups
 		' Must run before the update, because it is the snapshot of the old values passed to
 		' InsertObjectRecordFieldHistories below.
 		Dim recordObjectData As List(Of Objects.RecordObjectData) = objectBal.GetRecordObjectData(ObjectID, objectAccessSetup.ID)
-		Dim sSql As String = "Update [ObjectAccessSetup] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,isSystem=@isSystem,isActive=@isActive,label=@label,objectID=@objectID,criteriaID=@criteriaID,ShareToGroupID=@ShareToGroupID,IsWriteAllowed=@IsWriteAllowed,CriteriaSQLString=@CriteriaSQLString,CriteriaSQLParams=@CriteriaSQLParams Where ID=@ID;"
+		Dim sSql As String = "Update [ObjectAccessSetup] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,isSystem=@isSystem,isActive=@isActive,label=@label,objectID=@objectID,criteriaID=@criteriaID,ShareToGroupID=@ShareToGroupID,IsWriteAllowed=@IsWriteAllowed,CriteriaSQLString=@CriteriaSQLString,CriteriaSQLParams=@CriteriaSQLParams Where ID=@ID;"
 		_connection.Open()
+		Try
 		Dim sqlCommand As New SqlCommand(sSql, _connection)
 		sqlCommand.CommandTimeout = _sqlCommandTimeout
 		sqlCommand.Parameters.Clear()
 		sqlCommand.Parameters.AddWithValue("@ID", objectAccessSetup.ID)
 		sqlCommand.Parameters.AddWithValue("@name", objectAccessSetup.Name)
 		sqlCommand.Parameters.AddWithValue("@description", objectAccessSetup.Description)
-		If objectAccessSetup.OwnerID > 0 Then sqlCommand.Parameters.AddWithValue("@ownerID", objectAccessSetup.OwnerID)
+		If objectAccessSetup.OwnerID > 0 Then sqlCommand.Parameters.AddWithValue("@ownerID", objectAccessSetup.OwnerID) Else sqlCommand.Parameters.AddWithValue("@ownerID", DBNull.Value)
 		sqlCommand.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
 		' The modification time is stored in UTC.
 		sqlCommand.Parameters.AddWithValue("@lastModifiedDate", Date.UtcNow)
@@ -216,12 +224,14 @@ Public Class ObjectAccessSetups
 		sqlCommand.Parameters.AddWithValue("@label", objectAccessSetup.Label)
 		If objectAccessSetup.ObjectID > 0 Then sqlCommand.Parameters.AddWithValue("@objectID", objectAccessSetup.ObjectID) Else sqlCommand.Parameters.AddWithValue("@objectID", DBNull.Value)
 		If objectAccessSetup.CriteriaID > 0 Then sqlCommand.Parameters.AddWithValue("@criteriaID", objectAccessSetup.CriteriaID) Else sqlCommand.Parameters.AddWithValue("@criteriaID", DBNull.Value)
-		If objectAccessSetup.CriteriaID > 0 Then sqlCommand.Parameters.AddWithValue("@ShareToGroupID", objectAccessSetup.ShareToGroupID) Else sqlCommand.Parameters.AddWithValue("@ShareToGroupID", DBNull.Value)
+		If objectAccessSetup.ShareToGroupID > 0 Then sqlCommand.Parameters.AddWithValue("@ShareToGroupID", objectAccessSetup.ShareToGroupID) Else sqlCommand.Parameters.AddWithValue("@ShareToGroupID", DBNull.Value)
 		sqlCommand.Parameters.AddWithValue("@IsWriteAllowed", IIf(objectAccessSetup.IsWriteAllowed, 1, 0))
 		sqlCommand.Parameters.AddWithValue("@CriteriaSQLString", objectAccessSetup.CriteriaSQLString)
 		sqlCommand.Parameters.AddWithValue("@CriteriaSQLParams", objectAccessSetup.CriteriaSQLParams)
 		sqlCommand.ExecuteNonQuery()
-		_connection.Close()
+		Finally
+			_connection.Close()
+		End Try
 		Dim recordID As Integer = objectAccessSetup.ID
 		' Read again after the update so the history holds the new values alongside the earlier
 		' snapshot.
@@ -239,7 +249,9 @@ Public Class ObjectAccessSetups
 	''' </summary>
 	Public Function DeleteObjectAccessSetup(ByVal objectAccessSetupID As Integer) As Libraries.ReturnItem
 		Dim sSql As String = "spDeleteObjectAccessSetup"
+		Dim rowCount As Integer = 0
 		_connection.Open()
+		Try
 		Dim sqlCommand As New SqlCommand(sSql, _connection)
 		sqlCommand.CommandTimeout = _sqlCommandTimeout
 		sqlCommand.CommandType = CommandType.StoredProcedure
@@ -248,8 +260,10 @@ Public Class ObjectAccessSetups
 		sqlCommand.Parameters.AddWithValue("@userID", _currentuserID)
 		' ExecuteScalar takes the first column of the first row the procedure returns. An empty
 		' result gives Nothing, which converts to 0 and reports failure.
-		Dim rowCount As Integer = sqlCommand.ExecuteScalar
-		_connection.Close()
+		rowCount = sqlCommand.ExecuteScalar
+		Finally
+			_connection.Close()
+		End Try
 		Return New ReturnItem(rowCount > 0, "", rowCount)
 	End Function
 #End Region
