@@ -85,6 +85,7 @@ Public Class ObjectGrants
 		If Len(Trim(guID)) > 0 Then
 			Dim sSql As String = "Select id as myid From vwObjectGrant Where guID=@guID;"
 			_connection.Open()
+			Try
 			Dim sqlCommand As New SqlCommand(sSql, _connection)
 			sqlCommand.CommandTimeout = _sqlCommandTimeout
 			sqlCommand.Parameters.Clear()
@@ -93,8 +94,10 @@ Public Class ObjectGrants
 			Dim sda As New SqlDataAdapter
 			sda.SelectCommand = sqlCommand
 			sda.Fill(dt)
-			_connection.Close()
 			If dt.Rows.Count > 0 Then Return dt.Rows(0).Item("myid")
+			Finally
+			_connection.Close()
+			End Try
 		End If
 		Return 0
 	End Function
@@ -105,6 +108,7 @@ Public Class ObjectGrants
 		Dim sSql As String = "Insert Into [ObjectGrant] (createdByID,lastModifiedByID,objectID,usertypeID,[create],[read],[update],[delete])" _
 		& " Values (@createdByID,@lastModifiedByID,@objectID,@usertypeID,@create,@read,@update,@delete);"
 		_connection.Open()
+		Try
 		Dim sqlCommand As New SqlCommand(sSql, _connection)
 		sqlCommand.CommandTimeout = _sqlCommandTimeout
 		sqlCommand.Parameters.Clear()
@@ -122,9 +126,11 @@ Public Class ObjectGrants
 		' ExecuteScalar returns it.
 		sqlCommand.CommandText &= "Select SCOPE_IDENTITY();"
 		Dim myID As Integer = sqlCommand.ExecuteScalar
-		_connection.Close()
 		' Success means a positive identity came back.
 		Return New ReturnItem(myID > 0, "", myID)
+		Finally
+		_connection.Close()
+		End Try
 	End Function
 	''' <summary>
 	''' Rewrites every column of the grant, so callers must pass all four flags, not only the ones
@@ -133,6 +139,7 @@ Public Class ObjectGrants
 	Public Function UpdateObjectGrant(ByVal ID As Integer, ByVal objectID As Integer, ByVal usertypeID As Integer, ByVal create As Boolean, ByVal read As Boolean, ByVal update As Boolean, ByVal delete As Boolean) As Libraries.ReturnItem
 		Dim sSql As String = "Update [ObjectGrant] Set lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID,usertypeID=@usertypeID,[create]=@create,[read]=@read,[update]=@update,[delete]=@delete Where ID=@ID;"
 		_connection.Open()
+		Try
 		Dim sqlCommand As New SqlCommand(sSql, _connection)
 		sqlCommand.CommandTimeout = _sqlCommandTimeout
 		sqlCommand.Parameters.Clear()
@@ -146,7 +153,9 @@ Public Class ObjectGrants
 		sqlCommand.Parameters.AddWithValue("@update", IIf(update, 1, 0))
 		sqlCommand.Parameters.AddWithValue("@delete", IIf(delete, 1, 0))
 		sqlCommand.ExecuteNonQuery()
+		Finally
 		_connection.Close()
+		End Try
 		' Success is judged by ID > 0 alone, not by the row count that ExecuteNonQuery returns.
 		Return New ReturnItem(ID > 0, "", ID)
 	End Function
