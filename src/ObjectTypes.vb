@@ -110,9 +110,11 @@ Public Class ObjectTypes
             Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = command
-            da.Fill(dt)
-
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 ' The id column is aliased myid, and the value is converted to Integer on
@@ -140,9 +142,11 @@ Public Class ObjectTypes
         Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = command
-        da.Fill(dt)
-
-        _connection.Close()
+        Try
+            da.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
 
         Return dt
     End Function
