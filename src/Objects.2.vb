@@ -127,6 +127,7 @@ Partial Public Class Objects
             IIf(actionevent = ActionEvents.Insert, " And [Create]=1", "") & _
             IIf(actionevent = ActionEvents.Update, " And [Update]=1", "") & ";"
             _connection.Open()
+            Try
             Dim command As SqlCommand = New SqlCommand(sql, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
@@ -144,7 +145,9 @@ Partial Public Class Objects
             ' The table-variable inserts return no result set, so Fill loads the rows of the
             ' final SELECT.
             dataadapter.Fill(processtable)
+            Finally
             _connection.Close()
+            End Try
         End If
         Dim ds As New DataSet
         ' These table names are the keys EvaluateTransactionProcess uses to read the DataSet
@@ -304,6 +307,7 @@ Partial Public Class Objects
 
 
                 _connection.Open()
+                Try
                 Dim command As SqlCommand = New SqlCommand(sql, _connection)
                 command.CommandTimeout = _sqlCommandTimeout
                 command.Parameters.Clear()
@@ -322,7 +326,9 @@ Partial Public Class Objects
                 ' Runs the whole batch as one command. Any rows it returns are discarded,
                 ' because only the inserted queue rows matter.
                 command.ExecuteNonQuery()
+                Finally
                 _connection.Close()
+                End Try
 
 
                 ' True means the batch ran, not that any process matched or any job was
