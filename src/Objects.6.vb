@@ -358,15 +358,15 @@ Partial Public Class Objects
             Next
             Dim sqlQuery As String = "Delete From [" & _object.Name & "] Where [ID] In (" & String.Join(",", stringIDs.ToArray()) & ");"
             Try
+                ' Called before the connection is opened, because the helper opens the same shared
+                ' connection itself and reads the rows from the view. Its ReturnItem is not checked.
+                InsertSystemJobRecordAccesses(_object.ID, IDs, False)
                 _connection.Open()
                 Dim command As New SqlClient.SqlCommand(sqlQuery, _connection)
                 command.CommandTimeout = _sqlCommandTimeout
                 command.ExecuteNonQuery()
                 _connection.Close()
                 returnItem.Value = True
-                ' Called after the connection is closed, because the helper opens the same shared
-                ' connection itself. Its ReturnItem is not checked.
-                InsertSystemJobRecordAccesses(_object.ID, IDs, False)
             Catch ex As Exception
                 If _connection.State = ConnectionState.Open Then
                     _connection.Close()
