@@ -187,7 +187,7 @@ Partial Public Class Objects
                 ' than 1900-01-01, a lookup above zero, or non-blank text.
                 If oldrecorddatadatarow Is Nothing Then
                   If r.RecordField.FieldTypeID = FieldTypes.Date Or r.RecordField.FieldTypeID = FieldTypes.DateTime Then
-                    bvaluechanged = Not newValue.Equals(New Date(1900, 1, 1))
+                    bvaluechanged = Not (newValue Is Nothing OrElse IsDBNull(newValue) OrElse newValue.Equals(New Date(1900, 1, 1)))
                   ElseIf r.RecordField.FieldTypeID = FieldTypes.Lookup Or r.RecordField.FieldTypeID = FieldTypes.LookupName Then
                     bvaluechanged = r.Value > 0
                   Else
@@ -224,6 +224,8 @@ Partial Public Class Objects
                       Else
                         CType(parameters(batchnumber), Hashtable).Add("@myparamvalue_newvalue_" & totalrowsimpacted & "_" & columnposition, DBNull.Value)
                       End If
+                    Else
+                      CType(parameters(batchnumber), Hashtable).Add("@myparamvalue_newvalue_" & totalrowsimpacted & "_" & columnposition, DBNull.Value)
                     End If
                   ElseIf r.RecordField.FieldTypeID = FieldTypes.Number Then
                     ' Non-numeric text in a number field is written as NULL.
@@ -362,7 +364,8 @@ Partial Public Class Objects
 
           ' Receives the first column of the first row returned, the SCOPE_IDENTITY result; each
           ' batch overwrites it.
-          affectedrows = command.ExecuteScalar()
+          Dim scalarresult As Object = command.ExecuteScalar()
+          affectedrows = If(scalarresult Is Nothing OrElse IsDBNull(scalarresult), 0, CInt(scalarresult))
 
           _connection.Close()
 
