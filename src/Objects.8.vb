@@ -21,6 +21,7 @@ Partial Public Class Objects
         Dim rtnItem As New Libraries.ReturnItem(True)
         Dim objectfieldvalues As New Hashtable, objectrecords As Hashtable
         Dim objectID As Integer
+        Dim batchRecordCount As Integer = 0
         For Each rfv As RecordFieldValue In recordfieldvalues
             ' The first pass builds object ID to (record ID to list of values), so values that
             ' share an object and record ID are merged into a single insert.
@@ -42,17 +43,22 @@ Partial Public Class Objects
             objectrecords = CType(objectfieldvalues(_objectID), Hashtable)
             If Not objectrecords Is Nothing Then
                 For Each _recordID As Integer In objectrecords.Keys
-                    ' objectID holds the batch number here, counting from 1: batchCount 0 to 199
-                    ' gives 1, and 200 gives Floor(200/200)+1 = 2. batchCount runs across all
-                    ' objects, so one batch can mix records from several objects.
-                    objectID = CInt(Math.Floor(batchCount / ITEMSPERBATCH) + 1)
-                    ' The test runs before the increment, so the first record of each batch (count
-                    ' 0, 200, 400 and so on) creates that batch's statement list and parameter
-                    ' table.
-                    If batchCount Mod ITEMSPERBATCH = 0 Then
+                    ' objectID holds the batch number here, counting from 1. A new batch starts
+                    ' when the current one already holds ITEMSPERBATCH records or when this
+                    ' record's parameters would take it past the server's limit of 2100 per
+                    ' command. batchCount runs across all objects, so one batch can mix records
+                    ' from several objects.
+                    Dim recordParamCount As Integer = CType(objectrecords(_recordID), List(Of RecordFieldValue)).Count + 6
+                    ' The test runs before the increments, so the first record of each batch
+                    ' creates that batch's statement list and parameter table.
+                    If objectID = 0 OrElse batchRecordCount >= ITEMSPERBATCH OrElse _
+                        CType(sqlParameters(objectID), Hashtable).Count + recordParamCount > 2100 Then
+                        objectID += 1
+                        batchRecordCount = 0
                         sqlInsertStatements.Add(objectID, New List(Of String))
                         sqlParameters.Add(objectID, New Hashtable)
                     End If
+                    batchRecordCount += 1
                     ' The increment comes before any names are built, so record suffixes start at
                     ' 1 and stay unique for the whole call.
                     batchCount += 1
