@@ -107,7 +107,7 @@ Partial Public Class Objects
                     End If
 
                     DirectCast(batchSQL.Item(batchNumber), Generic.List(Of String)).Add("Update [" & curRecordField.Object__Name & "] Set lastModifiedByID=@lastModifiedByID_" & batchCount & ",lastModifiedDate=@lastModifiedDate_" & batchCount & IIf(myfields.Count > 0, ",", "") & String.Join(",", myfields.ToArray) & " Where ID=@ID_" & batchCount & ";")
-                    DirectCast(batchSQL.Item(batchNumber), Generic.List(Of String)).Add("Insert Into @InsertedIDTable ([ObjectID], [RecordID], [TransactionID], [IsSuccess], [Message]) Select " & recordObjectID & "," & recordID & ",0,1,'';")
+                    DirectCast(batchSQL.Item(batchNumber), Generic.List(Of String)).Add("Insert Into @InsertedIDTable ([ObjectID], [RecordID], [TransactionID], [IsSuccess], [Message]) Select " & recordObjectID & "," & recordID & ",0,Case When r.rc > 0 Then 1 Else 0 End,Case When r.rc > 0 Then '' Else 'Record not found' End From (Select @@ROWCOUNT As rc) r;")
                     DirectCast(batchParams.Item(batchNumber), Hashtable).Add("@lastModifiedByID_" & batchCount, _currentuserID)
                     DirectCast(batchParams.Item(batchNumber), Hashtable).Add("@lastModifiedDate_" & batchCount, Date.UtcNow)
                     DirectCast(batchParams.Item(batchNumber), Hashtable).Add("@ID_" & batchCount, recordID)
@@ -146,10 +146,12 @@ Partial Public Class Objects
                     For Each myrow As DataRow In mytable.Rows
                         rtn.AddRecord(New ReturnItem.Record(myrow.Item("RecordID"), myrow.Item("ObjectID"), myrow.Item("Message").ToString, False, myrow.Item("IsSuccess")))
 
-                        If Not recordIDs.ContainsKey(myrow("ObjectID")) Then
-                            recordIDs.Add(myrow("ObjectID"), New List(Of Integer))
+                        If CBool(myrow("IsSuccess")) Then
+                            If Not recordIDs.ContainsKey(myrow("ObjectID")) Then
+                                recordIDs.Add(myrow("ObjectID"), New List(Of Integer))
+                            End If
+                            recordIDs.Item(myrow("ObjectID")).Add(myrow("RecordID"))
                         End If
-                        recordIDs.Item(myrow("ObjectID")).Add(myrow("RecordID"))
                     Next myrow
 
                     For Each curRecordObjectID In recordIDs.Keys

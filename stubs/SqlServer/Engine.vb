@@ -116,6 +116,7 @@ Public Class Batch
     Public ReadOnly VarTypes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly tableVars As New Dictionary(Of String, String)    ' "@t" (lower case) -> temp table
     Private scopeIdentity As Object = DBNull.Value
+    Private rowCount As Long        ' @@ROWCOUNT: the rows the last statement read or changed
     Public ReadOnly Results As New List(Of ResultSet)
     Public Current As String          ' the statement running (for the schema script's error message)
     Private Shared counter As Integer
@@ -194,6 +195,7 @@ Public Class Batch
                 ElseIf dml Then
                     Results.Add(New ResultSet With {.Count = Math.Max(0, r.RecordsAffected)})
                 End If
+                rowCount = If(r.FieldCount > 0, Results.Last().Rows.Count, Math.Max(0, r.RecordsAffected))
             End Using
             If first.IsWord("CREATE") AndAlso s(1).IsWord("VIEW") Then
                 ' SQL Server checks a view's tables and columns when it is created; SQLite only on use
@@ -238,6 +240,8 @@ Public Class Batch
             Dim v As Object = Nothing
             If name = "@__scope_identity" Then
                 v = scopeIdentity
+            ElseIf name = "@__rowcount" Then
+                v = rowCount
             ElseIf Not Vars.TryGetValue(name, v) Then
                 Throw New SqlError("Must declare the scalar variable """ & name & """.", 137)
             End If

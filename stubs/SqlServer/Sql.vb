@@ -244,6 +244,7 @@ Public Class Translator
                     sb.Append("'" & t.Text.Replace("'", "''") & "'")
                 Case TK.Var
                     Dim key = t.Text.ToLowerInvariant()
+                    If key = "@@rowcount" Then key = "@__rowcount"
                     If tableVars.ContainsKey(key) Then
                         sb.Append(QuoteName(tableVars(key)))
                     Else
