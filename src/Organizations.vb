@@ -99,9 +99,11 @@ Public Class Organizations
             Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = command
-            da.Fill(dt)
-
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 Return dt.Rows(0)("myid")
@@ -185,16 +187,19 @@ Public Class Organizations
         command.CommandText += "Select SCOPE_IDENTITY();"
 
         Dim ID As Integer = 0
-        Dim validateResult As ReturnItem = Me.ValidateOrganization(organization, Objects.ActionEvents.Insert)
-        ' Validation runs after the connection is opened. If it returns any message, the
-        ' insert is skipped and ID stays 0.
-        If validateResult.GetMessages().Count = 0 Then
-            ' ExecuteScalar returns the result of the appended SCOPE_IDENTITY select, which is
-            ' the identity created by this batch's insert, converted to Integer.
-            ID = command.ExecuteScalar
-        End If
-
-        _connection.Close()
+        Dim validateResult As ReturnItem = Nothing
+        Try
+            validateResult = Me.ValidateOrganization(organization, Objects.ActionEvents.Insert)
+            ' Validation runs after the connection is opened. If it returns any message, the
+            ' insert is skipped and ID stays 0.
+            If validateResult.GetMessages().Count = 0 Then
+                ' ExecuteScalar returns the result of the appended SCOPE_IDENTITY select, which is
+                ' the identity created by this batch's insert, converted to Integer.
+                ID = command.ExecuteScalar
+            End If
+        Finally
+            _connection.Close()
+        End Try
         ' Runs even when nothing was inserted, passing ID 0. Its messages are appended to the
         ' validation messages.
         Dim evaluateResult As ReturnItem = objectsBal.EvaluateTransactionProcess(transactionID, objectID, ID, dsProcess)
@@ -224,7 +229,7 @@ Public Class Organizations
 
         ' createdByID and createdDate are not in the Set list, so the update leaves them
         ' unchanged. lastModifiedDate is set from the application's UTC clock.
-        Dim SQL As String = "Update [Organization] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,code=@code,isActive=@isActive Where ID=@ID;"
+        Dim SQL As String = "Update [Organization] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,code=@code,isActive=@isActive Where ID=@ID;"
         _connection.Open()
 
         Dim command As New SqlCommand(SQL, _connection)
@@ -233,7 +238,7 @@ Public Class Organizations
         command.Parameters.AddWithValue("@ID", organization.ID)
         command.Parameters.AddWithValue("@name", organization.Name)
         command.Parameters.AddWithValue("@description", organization.Description)
-        If organization.OwnerID > 0 Then command.Parameters.AddWithValue("@ownerID", organization.OwnerID)
+        If organization.OwnerID > 0 Then command.Parameters.AddWithValue("@ownerID", organization.OwnerID) Else command.Parameters.Add("@ownerID", SqlDbType.Int).Value = DBNull.Value
         command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         command.Parameters.AddWithValue("@lastModifiedDate", System.DateTime.UtcNow)
         command.Parameters.AddWithValue("@code", organization.Code)
@@ -242,13 +247,16 @@ Public Class Organizations
         ' Stays 0 when validation fails. In that case the write is skipped, the history lookup
         ' uses ID 0 and the result reports failure.
         Dim ID As Integer = 0
-        Dim validateResult As ReturnItem = Me.ValidateOrganization(organization, Objects.ActionEvents.Update)
-        If validateResult.GetMessages().Count = 0 Then
-            ID = organization.ID
-            command.ExecuteNonQuery()
-        End If
-
-        _connection.Close()
+        Dim validateResult As ReturnItem = Nothing
+        Try
+            validateResult = Me.ValidateOrganization(organization, Objects.ActionEvents.Update)
+            If validateResult.GetMessages().Count = 0 Then
+                ID = organization.ID
+                command.ExecuteNonQuery()
+            End If
+        Finally
+            _connection.Close()
+        End Try
         ' Evaluated with organization.ID even when the update did not run.
         Dim evaluateResult As ReturnItem = objectsBal.EvaluateTransactionProcess(transactionID, objectID, organization.ID, dsProcess)
         validateResult.AddMessages(evaluateResult.GetMessages())
