@@ -154,8 +154,11 @@ Public Class PageOverrides
             da.SelectCommand = cm
             ' Fill runs on the connection opened above, which is closed right after, before the
             ' result is checked.
-            da.Fill(dt)
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
 
             'Check for a record
             If dt.Rows.Count > 0 Then
@@ -272,9 +275,13 @@ Public Class PageOverrides
         ' SCOPE_IDENTITY was appended to the command text after the parameters were added, so one
         ' batch inserts the row and returns its new identity. ExecuteScalar returns that value as
         ' a decimal, and CInt converts it.
-        Dim newID As Integer = CInt(cm.ExecuteScalar())
-        ' The connection is closed before history logging, which goes through Objects.
-        _connection.Close()
+        Dim newID As Integer
+        Try
+            newID = CInt(cm.ExecuteScalar())
+        Finally
+            ' The connection is closed before history logging, which goes through Objects.
+            _connection.Close()
+        End Try
 
         'Log record field values
         Dim recordFieldValues = objectsBal.GetRecordFieldValue(objectID, newID)
@@ -303,7 +310,7 @@ Public Class PageOverrides
         Dim recordData = objectsBal.GetRecordObjectData(objectID, pageoverride.ID)
 
         'Execute sql using pageoverride parameter data
-        Dim sql As String = "Update [PageOverride] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID,[type]=@type,url=@url,isActive=@isActive Where ID=@ID;"
+        Dim sql As String = "Update [PageOverride] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID,[type]=@type,url=@url,isActive=@isActive Where ID=@ID;"
         ' Rewrites lastModifiedDate and isActive along with the editable fields; createdByID,
         ' createdDate and guID are left as they are.
         _connection.Open()
@@ -316,6 +323,8 @@ Public Class PageOverrides
         ' Unlike insert, the owner here comes from the instance rather than the current user.
         If (pageoverride.OwnerID > 0) Then
             cm.Parameters.AddWithValue("@ownerID", pageoverride.OwnerID)
+        Else
+            cm.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         cm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' Uses this machine's UTC clock, consistent with the UTC defaults in PageOverride.
