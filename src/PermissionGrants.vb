@@ -122,17 +122,20 @@ Public Class PermissionGrants
         ' Nothing, blank or whitespace-only GUIDs skip the query and return 0.
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select id as myid From vwPermissionGrant Where guID=@guID;"
+            Dim dt As New DataTable()
             _connection.Open()
+            Try
             Dim cm As New SqlClient.SqlCommand(sql, _connection)
             cm.CommandTimeout = _sqlCommandTimeout
             cm.Parameters.Clear()
             cm.Parameters.AddWithValue("@guID", guID)
-            Dim dt As New DataTable()
             Dim da As New SqlClient.SqlDataAdapter
             da.SelectCommand = cm
             da.Fill(dt)
             ' The connection is closed right after Fill, before the result is checked.
+            Finally
             _connection.Close()
+            End Try
 
             'Check for a record
             If dt.Rows.Count > 0 Then
