@@ -133,15 +133,18 @@ Public Class Permissions
             ' Opened explicitly, and SqlDataAdapter.Fill leaves an already open connection
             ' open, so the Close after Fill is what releases it.
             _connection.Open()
-            Dim _sqlCmd As New SqlCommand(_sqlStr, _connection)
-            _sqlCmd.CommandTimeout = _sqlCommandTimeout
-            _sqlCmd.Parameters.Clear()
-            _sqlCmd.Parameters.AddWithValue("@guID", guID)
             Dim _sqlDataTable As New DataTable
-            Dim _sqlDataAdapter As New SqlDataAdapter
-            _sqlDataAdapter.SelectCommand = _sqlCmd
-            _sqlDataAdapter.Fill(_sqlDataTable)
-            _connection.Close()
+            Try
+                Dim _sqlCmd As New SqlCommand(_sqlStr, _connection)
+                _sqlCmd.CommandTimeout = _sqlCommandTimeout
+                _sqlCmd.Parameters.Clear()
+                _sqlCmd.Parameters.AddWithValue("@guID", guID)
+                Dim _sqlDataAdapter As New SqlDataAdapter
+                _sqlDataAdapter.SelectCommand = _sqlCmd
+                _sqlDataAdapter.Fill(_sqlDataTable)
+            Finally
+                _connection.Close()
+            End Try
             If _sqlDataTable.Rows.Count > 0 Then
                 Return CInt(_sqlDataTable.Rows(0)("myid"))
             End If
@@ -162,16 +165,19 @@ Public Class Permissions
         Dim _sqlStr As String = "Select * From vwPermission Where id<>@id And name=@name;"
 
         _connection.Open()
-        Dim _sqlCmd As New SqlCommand(_sqlStr, _connection)
-        _sqlCmd.CommandTimeout = _sqlCommandTimeout
-        _sqlCmd.Parameters.Clear()
-        _sqlCmd.Parameters.AddWithValue("@id", id)
-        _sqlCmd.Parameters.AddWithValue("@name", name)
         Dim _sqlDataTable As New DataTable
-        Dim _sqlDataAdapter As New SqlDataAdapter
-        _sqlDataAdapter.SelectCommand = _sqlCmd
-        _sqlDataAdapter.Fill(_sqlDataTable)
-        _connection.Close()
+        Try
+            Dim _sqlCmd As New SqlCommand(_sqlStr, _connection)
+            _sqlCmd.CommandTimeout = _sqlCommandTimeout
+            _sqlCmd.Parameters.Clear()
+            _sqlCmd.Parameters.AddWithValue("@id", id)
+            _sqlCmd.Parameters.AddWithValue("@name", name)
+            Dim _sqlDataAdapter As New SqlDataAdapter
+            _sqlDataAdapter.SelectCommand = _sqlCmd
+            _sqlDataAdapter.Fill(_sqlDataTable)
+        Finally
+            _connection.Close()
+        End Try
         Return _sqlDataTable
 
     End Function
@@ -201,26 +207,29 @@ Public Class Permissions
 
         _connection.Open()
 
-        Dim _sqlcmd As New SqlCommand(_sqlstr, _connection)
-        _sqlcmd.CommandTimeout = _sqlCommandTimeout
-        _sqlcmd.Parameters.Clear()
-        _sqlcmd.Parameters.AddWithValue("@name", permission.Name)
-        _sqlcmd.Parameters.AddWithValue("@description", permission.Description)
+        Dim ID As Integer
+        Try
+            Dim _sqlcmd As New SqlCommand(_sqlstr, _connection)
+            _sqlcmd.CommandTimeout = _sqlCommandTimeout
+            _sqlcmd.Parameters.Clear()
+            _sqlcmd.Parameters.AddWithValue("@name", permission.Name)
+            _sqlcmd.Parameters.AddWithValue("@description", permission.Description)
 
-        _sqlcmd.Parameters.AddWithValue("@ownerID", _currentuserID)
-        _sqlcmd.Parameters.AddWithValue("@createdByID", _currentuserID)
-        _sqlcmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+            _sqlcmd.Parameters.AddWithValue("@ownerID", _currentuserID)
+            _sqlcmd.Parameters.AddWithValue("@createdByID", _currentuserID)
+            _sqlcmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
 
-        ' Appended so the insert and SCOPE_IDENTITY run as one batch on one command.
-        ' SCOPE_IDENTITY returns the identity made in this scope, so identities created by
-        ' triggers do not change the ID read here.
-        _sqlcmd.CommandText += "Select SCOPE_IDENTITY();"
-        ' ExecuteScalar returns the first column of the first result row, here the new
-        ' identity as a decimal, which CInt converts; a key of 42 comes back as 42D and
-        ' becomes 42.
-        Dim ID As Integer = CInt(_sqlcmd.ExecuteScalar())
-
-        _connection.Close()
+            ' Appended so the insert and SCOPE_IDENTITY run as one batch on one command.
+            ' SCOPE_IDENTITY returns the identity made in this scope, so identities created by
+            ' triggers do not change the ID read here.
+            _sqlcmd.CommandText += "Select SCOPE_IDENTITY();"
+            ' ExecuteScalar returns the first column of the first result row, here the new
+            ' identity as a decimal, which CInt converts; a key of 42 comes back as 42D and
+            ' becomes 42.
+            ID = CInt(_sqlcmd.ExecuteScalar())
+        Finally
+            _connection.Close()
+        End Try
 
         ' Read after the insert commits, so the history holds the values as stored in the
         ' database.
@@ -249,29 +258,35 @@ Public Class Permissions
         ' to be read.
         Dim recordObjectValues As List(Of Objects.RecordObjectData) = oObjects.GetRecordObjectData(permissionObjectID, permission.ID)
 
-        Dim _sqlstr As String = "Update [Permission] Set name=@name,[description]=@description,ownerID=@ownerID," &
+        Dim _sqlstr As String = "Update [Permission] Set name=@name,[description]=@description,ownerID=ISNULL(@ownerID,ownerID)," &
             "lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,isActive=@isActive " &
             "Where ID=@ID;"
 
         _connection.Open()
 
-        Dim _sqlcmd As New SqlCommand(_sqlstr, _connection)
-        _sqlcmd.CommandTimeout = _sqlCommandTimeout
-        _sqlcmd.Parameters.Clear()
-        _sqlcmd.Parameters.AddWithValue("@ID", permission.ID)
-        _sqlcmd.Parameters.AddWithValue("@name", permission.Name)
-        _sqlcmd.Parameters.AddWithValue("@description", permission.Description)
+        Try
+            Dim _sqlcmd As New SqlCommand(_sqlstr, _connection)
+            _sqlcmd.CommandTimeout = _sqlCommandTimeout
+            _sqlcmd.Parameters.Clear()
+            _sqlcmd.Parameters.AddWithValue("@ID", permission.ID)
+            _sqlcmd.Parameters.AddWithValue("@name", permission.Name)
+            _sqlcmd.Parameters.AddWithValue("@description", permission.Description)
 
-        If permission.OwnerID > 0 Then _sqlcmd.Parameters.AddWithValue("@ownerID", permission.OwnerID)
-        _sqlcmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
-        ' The modification time is stored in UTC, consistent with the UtcNow defaults used for
-        ' posts.
-        _sqlcmd.Parameters.AddWithValue("@lastModifiedDate", System.DateTime.UtcNow)
-        ' The Boolean is stored as 1 or 0.
-        _sqlcmd.Parameters.AddWithValue("@isActive", IIf(permission.IsActive, 1, 0))
-        _sqlcmd.ExecuteNonQuery()
-
-        _connection.Close()
+            If permission.OwnerID > 0 Then
+                _sqlcmd.Parameters.AddWithValue("@ownerID", permission.OwnerID)
+            Else
+                _sqlcmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
+            End If
+            _sqlcmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+            ' The modification time is stored in UTC, consistent with the UtcNow defaults used for
+            ' posts.
+            _sqlcmd.Parameters.AddWithValue("@lastModifiedDate", System.DateTime.UtcNow)
+            ' The Boolean is stored as 1 or 0.
+            _sqlcmd.Parameters.AddWithValue("@isActive", IIf(permission.IsActive, 1, 0))
+            _sqlcmd.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
 
         Dim recordFieldValues As List(Of Objects.RecordFieldValue) = oObjects.GetRecordFieldValue(permissionObjectID, permission.ID)
 
