@@ -111,8 +111,11 @@ Public Class PostAccesses
             Dim _sqlDataTable As New DataTable
             Dim _sqlDataAdapter As New SqlClient.SqlDataAdapter
             _sqlDataAdapter.SelectCommand = _sqlCmd
-            _sqlDataAdapter.Fill(_sqlDataTable)
-            _connection.Close()
+            Try
+                _sqlDataAdapter.Fill(_sqlDataTable)
+            Finally
+                _connection.Close()
+            End Try
             If _sqlDataTable.Rows.Count > 0 Then
                 Return CInt(_sqlDataTable.Rows(0)("myid"))
             End If
