@@ -134,9 +134,12 @@ Public Class Posts
             Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = command
-            da.Fill(dt)
-            'close connection
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                'close connection
+                _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then Return dt.Rows(0)("myid")
         End If
@@ -167,10 +170,12 @@ Public Class Posts
         Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = command
-        da.Fill(dt)
-
-        'close connection
-        _connection.Close()
+        Try
+            da.Fill(dt)
+        Finally
+            'close connection
+            _connection.Close()
+        End Try
         'return
         Return dt
     End Function
@@ -285,14 +290,17 @@ Public Class Posts
         Dim newID As Int32 = 0
         ' ValidatePost uses its own Objects instance, not the connection opened above. The insert
         ' runs only when validation produced no messages.
-        Dim returnValue As ReturnItem = ValidatePost(post, Objects.ActionEvents.Insert)
-        If returnValue.GetMessages.Count = 0 Then
-            '3. get new id
-            newID = command.ExecuteScalar
-        End If
-
-        'close connection
-        _connection.Close()
+        Dim returnValue As ReturnItem = Nothing
+        Try
+            returnValue = ValidatePost(post, Objects.ActionEvents.Insert)
+            If returnValue.GetMessages.Count = 0 Then
+                '3. get new id
+                newID = command.ExecuteScalar
+            End If
+        Finally
+            'close connection
+            _connection.Close()
+        End Try
 
         ' This runs even when the insert was skipped, and newID is then still 0.
         Dim processReturnValue = objectsBal.EvaluateTransactionProcess(transactionID, objectID, newID, transactionDataset)
@@ -332,7 +340,7 @@ Public Class Posts
 
         '1. open a database connection
         '2. create command
-        Dim sql As String = "Update [Post] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,message=@message,ispublic=@ispublic,isActive=@isActive Where ID=@ID;"
+        Dim sql As String = "Update [Post] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,message=@message,ispublic=@ispublic,isActive=@isActive Where ID=@ID;"
         'open connection
         _connection.Open()
         'command
@@ -344,7 +352,7 @@ Public Class Posts
         command.Parameters.AddWithValue("@ID", post.ID)
         command.Parameters.AddWithValue("@name", post.Name)
         command.Parameters.AddWithValue("@description", post.Description)
-        If post.OwnerID > 0 Then command.Parameters.AddWithValue("@ownerID", post.OwnerID)
+        command.Parameters.AddWithValue("@ownerID", If(post.OwnerID > 0, CObj(post.OwnerID), DBNull.Value))
         command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The modification time comes from the application's clock in UTC, not from the database
         ' server.
@@ -355,15 +363,18 @@ Public Class Posts
         command.Parameters.AddWithValue("@isActive", IIf(post.IsActive, 1, 0))
 
         Dim newID As Int32 = 0
-        Dim returnValue As ReturnItem = ValidatePost(post, Objects.ActionEvents.Update)
-        If returnValue.GetMessages.Count = 0 Then
-            '3. command execute nonquery
-            newID = post.ID
-            command.ExecuteNonQuery()
-        End If
-
-        'close connection
-        _connection.Close()
+        Dim returnValue As ReturnItem = Nothing
+        Try
+            returnValue = ValidatePost(post, Objects.ActionEvents.Update)
+            If returnValue.GetMessages.Count = 0 Then
+                '3. command execute nonquery
+                newID = post.ID
+                command.ExecuteNonQuery()
+            End If
+        Finally
+            'close connection
+            _connection.Close()
+        End Try
 
         Dim processReturnValue = objectsBal.EvaluateTransactionProcess(transactionID, objectID, post.ID, transactionDataset)
         returnValue.AddMessages(processReturnValue.GetMessages)
