@@ -197,6 +197,7 @@ Public Class Processes
             sql = "Select id as myid From vwProcess Where guID=@guID;"
 
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sql, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
             cmd.Parameters.Clear()
@@ -206,13 +207,15 @@ Public Class Processes
             Dim dad As New Data.SqlClient.SqlDataAdapter
             dad.SelectCommand = cmd
             dad.Fill(dt)
-            _connection.Close()
 
             If dt.Rows.Count > 0 Then
                 ' Only the first row is read. If several rows share the guID, the one the view
                 ' returns first wins.
                 Return CInt(dt.Rows(0)("myid"))
             End If
+            Finally
+                _connection.Close()
+            End Try
         End If
 
         ' Nothing converted to the Integer return type is 0, which callers see as "not found".
@@ -224,6 +227,7 @@ Public Class Processes
         sql = "Select * From vwProcess Where id<>@id And objectID=@objectID And name=@name;"
 
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -235,9 +239,11 @@ Public Class Processes
         Dim dad As New Data.SqlClient.SqlDataAdapter
         dad.SelectCommand = cmd
         dad.Fill(dt)
-        _connection.Close()
 
         Return dt
+        Finally
+            _connection.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -251,6 +257,7 @@ Public Class Processes
         Dim sql = "Select xyz.* From vwEmailNotification xyz Where xyz.ID In (Select emailNotificationID From vwProcessEmailNotificationAssignment Where processID=@processID) And xyz.isActive In (@isActive);"
 
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -261,9 +268,11 @@ Public Class Processes
         Dim dad As New Data.SqlClient.SqlDataAdapter
         dad.SelectCommand = cmd
         dad.Fill(dt)
-        _connection.Close()
 
         Return dt
+        Finally
+            _connection.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -275,6 +284,7 @@ Public Class Processes
         Dim sql = "Select xyz.* From vwFieldUpdate xyz Where xyz.ID In (Select fieldUpdateID From vwProcessFieldUpdateAssignment Where processID=@processID) And xyz.isActive In (@isActive);"
 
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -285,9 +295,11 @@ Public Class Processes
         Dim dad As New Data.SqlClient.SqlDataAdapter
         dad.SelectCommand = cmd
         dad.Fill(dt)
-        _connection.Close()
 
         Return dt
+        Finally
+            _connection.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -298,6 +310,7 @@ Public Class Processes
         Dim sql = "Select xyz.* From vwAPIJobSetup xyz Where xyz.ID In (Select apijobsetupID From vwProcessAPIJobSetupAssignment Where processID=@processID) And xyz.isActive In (@isActive);"
 
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -308,9 +321,11 @@ Public Class Processes
         Dim dad As New Data.SqlClient.SqlDataAdapter
         dad.SelectCommand = cmd
         dad.Fill(dt)
-        _connection.Close()
 
         Return dt
+        Finally
+            _connection.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -329,7 +344,9 @@ Public Class Processes
               "Values " & _
               "(@name,@description,@ownerID,@createdByID,@lastModifiedByID,@objectID,@criteriaID,@label,@create,@update,@updateConditional,@isSystem,@isActive);"
 
+        Dim id As Int32 = 0
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -366,9 +383,11 @@ Public Class Processes
         ' this insert in this scope rather than one from another session.
         cmd.CommandText += "Select SCOPE_IDENTITY();"
         ' SCOPE_IDENTITY comes back as a decimal, and CInt converts it to the new ID.
-        Dim id As Int32 = CInt(cmd.ExecuteScalar())
+        id = CInt(cmd.ExecuteScalar())
 
-        _connection.Close()
+        Finally
+            _connection.Close()
+        End Try
 
         ' The field values are read only after the connection is closed and the insert has
         ' completed, so the history reflects the stored row.
@@ -397,7 +416,7 @@ Public Class Processes
         sql = "Update [Process] Set " & _
               "name=@name," & _
               "[description]=@description," & _
-              "ownerID=@ownerID," & _
+              "ownerID=COALESCE(@ownerID,ownerID)," & _
               "lastModifiedByID=@lastModifiedByID," & _
               "lastModifiedDate=@lastModifiedDate," & _
               "objectID=@objectID," & _
@@ -411,6 +430,7 @@ Public Class Processes
               "Where ID=@ID;"
 
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -422,6 +442,8 @@ Public Class Processes
         cmd.Parameters.AddWithValue("@description", process.Description)
         If process.OwnerID > 0 Then
             cmd.Parameters.AddWithValue("@ownerID", process.OwnerID)
+        Else
+            cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The modified date is set from the application clock in UTC, not by the database.
@@ -449,7 +471,9 @@ Public Class Processes
         ' being positive.
         cmd.ExecuteNonQuery()
 
-        _connection.Close()
+        Finally
+            _connection.Close()
+        End Try
 
         ' The values read after the update are paired with pastrods so that only the
         ' difference between the two states is recorded.
@@ -468,6 +492,7 @@ Public Class Processes
         sql = "spDeleteProcess"
 
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.CommandType = CommandType.StoredProcedure
@@ -479,8 +504,10 @@ Public Class Processes
         ' Success is decided by the procedure's first returned value being positive. An empty
         ' or NULL result makes CInt return 0 or throw, and neither counts as success.
         Dim id As Int32 = CInt(cmd.ExecuteScalar())
-        _connection.Close()
         Return New Libraries.ReturnItem(id > 0, "", id)
+        Finally
+            _connection.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -493,9 +520,9 @@ Public Class Processes
         Dim sucess As Boolean = True
         Dim msg As String = ""
         Dim prms As New Hashtable
-        ' A Nothing list skips the database entirely and returns success with an empty
+        ' A Nothing or empty list skips the database entirely and returns success with an empty
         ' message.
-        If Not emailNotifications Is Nothing Then
+        If Not emailNotifications Is Nothing AndAlso emailNotifications.Count > 0 Then
             Dim cnt As Int32 = 0
             Dim sql = ""
             ' The counter gives every item its own parameter names. Two items produce
@@ -595,7 +622,7 @@ Public Class Processes
         Dim sucess As Boolean = True
         Dim msg As String = ""
         Dim prms As New Hashtable
-        If Not fieldUpdates Is Nothing Then
+        If Not fieldUpdates Is Nothing AndAlso fieldUpdates.Count > 0 Then
             Dim cnt As Int32 = 0
             Dim sql = ""
             For Each item In fieldUpdates
@@ -678,7 +705,7 @@ Public Class Processes
         Dim sucess As Boolean = True
         Dim msg As String = ""
         Dim prms As New Hashtable
-        If Not recordInserts Is Nothing Then
+        If Not recordInserts Is Nothing AndAlso recordInserts.Count > 0 Then
             Dim cnt As Int32 = 0
             Dim sql = ""
             For Each item In recordInserts
