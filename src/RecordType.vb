@@ -483,6 +483,7 @@ Public Class RecordTypes
             ' instance must not overlap. Fill leaves a connection it did not open still open,
             ' which is why Close follows it explicitly.
             _connection.Open()
+            Try
             Dim cm As New SqlClient.SqlCommand(SelectSQL, _connection)
             cm.CommandTimeout = _sqlCommandTimeout
             cm.Parameters.Clear()
@@ -492,7 +493,9 @@ Public Class RecordTypes
             Dim da As New SqlClient.SqlDataAdapter
             da.SelectCommand = cm
             da.Fill(dt)
-            _connection.Close()
+            Finally
+                _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 ' The id column is aliased to myid in the SELECT, so this name must match the
