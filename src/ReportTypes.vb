@@ -117,8 +117,11 @@ Public Class ReportTypes
             Dim dt As New DataTable
             Dim da As New SqlClient.SqlDataAdapter
             da.SelectCommand = cm
-            da.Fill(dt)
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return dt.Rows(0)("myid")
             End If
