@@ -95,9 +95,11 @@ Public Class ReportViewAccesses
             Dim myTable As New DataTable
             Dim myAdapter As New SqlClient.SqlDataAdapter
             myAdapter.SelectCommand = myCommand
-            myAdapter.Fill(myTable)
-
-            _connection.Close()
+            Try
+                myAdapter.Fill(myTable)
+            Finally
+                _connection.Close()
+            End Try
             If myTable.Rows.Count > 0 Then
                 ' Only the first matching row is read.
                 Return CInt(myTable.Rows(0).Item("myid"))
