@@ -98,16 +98,19 @@ Public Class ReportViewChartFieldAssignments
     Public Function GetIdByGuID(guID As String) As Integer
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select id as myid From vwReportViewChartFieldAssignment Where guID=@guID;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sql, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@guID", guID)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then Return dt.Rows(0)("myid")
         End If
         Return 0
@@ -121,6 +124,7 @@ Public Class ReportViewChartFieldAssignments
         Dim _ID As Integer
         Dim sql As String = "Insert Into [ReportViewChartFieldAssignment] (createdByID,lastModifiedByID,reportviewchartID,reportviewfieldassignmentID,[order]) Values (@createdByID,@lastModifiedByID,@reportviewchartID,@reportviewfieldassignmentID,@order);"
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -135,7 +139,9 @@ Public Class ReportViewChartFieldAssignments
         ' by this insert. That numeric result is converted to Integer on assignment.
         cmd.CommandText &= "Select SCOPE_IDENTITY();"
         _ID = cmd.ExecuteScalar
+        Finally
         _connection.Close()
+        End Try
         Return New Libraries.ReturnItem((_ID > 0), "", _ID)
     End Function
 
@@ -147,6 +153,7 @@ Public Class ReportViewChartFieldAssignments
     Public Function UpdateReportViewChartFieldAssignment(ID As Integer, reportviewchartID As Integer, reportviewfieldassignmentID As Integer, order As Integer) As Libraries.ReturnItem
         Dim sql As String = "Update [ReportViewChartFieldAssignment] Set lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,reportviewchartID=@reportviewchartID,reportviewfieldassignmentID=@reportviewfieldassignmentID,[order]=@order Where ID=@ID;"
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -158,7 +165,9 @@ Public Class ReportViewChartFieldAssignments
         If reportviewfieldassignmentID > 0 Then cmd.Parameters.AddWithValue("@reportviewfieldassignmentID", reportviewfieldassignmentID) Else cmd.Parameters.AddWithValue("@reportviewfieldassignmentID", System.DBNull.Value)
         If order > 0 Then cmd.Parameters.AddWithValue("@order", order) Else cmd.Parameters.AddWithValue("@order", DBNull.Value)
         cmd.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
         Return New Libraries.ReturnItem((ID > 0), "", ID)
     End Function
 
