@@ -115,34 +115,40 @@ Public Class ReportViewCharts
     Public Function GetIdByGuID(guID As String) As Integer
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select id as myid From vwReportViewChart Where guID=@guID;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sql, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@guID", guID)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then Return dt.Rows(0)("myid")
         End If
         Return 0
     End Function
     Public Function GetDuplicateReportViewCharts(id As Integer, reportviewID As Integer, name As String) As DataTable
         Dim sql As String = "Select * From vwReportViewChart Where id<>@id And reportviewID=@reportviewID And name=@name;"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", id)
         cmd.Parameters.AddWithValue("@reportviewID", reportviewID)
         cmd.Parameters.AddWithValue("@name", name)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return dt
     End Function
 
@@ -156,7 +162,9 @@ Public Class ReportViewCharts
         ' to read the new row's field values.
         Dim _objectID As Integer = _objects.GetIdByName("ReportViewChart")
         Dim sql As String = "Insert Into [ReportViewChart] (name,[description],ownerID,createdByID,lastModifiedByID,[order],label,reportviewID,charttypeID) Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@order,@label,@reportviewID,@charttypeID);"
+        Dim reportviewchartID As Integer = 0
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -173,8 +181,10 @@ Public Class ReportViewCharts
         ' Returning SCOPE_IDENTITY in the same batch gives the ID created by this insert and not
         ' one created elsewhere.
         cmd.CommandText &= "Select SCOPE_IDENTITY();"
-        Dim reportviewchartID As Integer = cmd.ExecuteScalar
+        reportviewchartID = cmd.ExecuteScalar
+        Finally
         _connection.Close()
+        End Try
         ''------------------------------------------------------------------------------------------
         Dim fields As List(Of RecordFieldValue) = _objects.GetRecordFieldValue(_objectID, reportviewchartID)
         Dim response1 As Libraries.ReturnItem = _objects.InsertObjectRecordFieldHistories(fields, Nothing)
@@ -192,15 +202,16 @@ Public Class ReportViewCharts
         ''------------------------------------------------------------------------------------------
         Dim objectrecorddata As List(Of Objects.RecordObjectData) = _objects.GetRecordObjectData(_objectID, reportviewchart.ID)
         ''------------------------------------------------------------------------------------------
-        Dim sql As String = "Update [ReportViewChart] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,[order]=@order,label=@label,reportviewID=@reportviewID,charttypeID=@charttypeID,isActive=@isActive Where ID=@ID;"
+        Dim sql As String = "Update [ReportViewChart] Set name=@name,[description]=@description,ownerID=ISNULL(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,[order]=@order,label=@label,reportviewID=@reportviewID,charttypeID=@charttypeID,isActive=@isActive Where ID=@ID;"
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@ID", reportviewchart.ID)
         cmd.Parameters.AddWithValue("@name", reportviewchart.Name)
         cmd.Parameters.AddWithValue("@description", reportviewchart.Description)
-        If reportviewchart.OwnerID > 0 Then cmd.Parameters.AddWithValue("@ownerID", reportviewchart.OwnerID)
+        If reportviewchart.OwnerID > 0 Then cmd.Parameters.AddWithValue("@ownerID", reportviewchart.OwnerID) Else cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         cmd.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
         cmd.Parameters.AddWithValue("@order", reportviewchart.Order)
@@ -211,7 +222,9 @@ Public Class ReportViewCharts
         ' GetSelectorReportViewCharts.
         cmd.Parameters.AddWithValue("@isActive", IIf(reportviewchart.IsActive = True, 1, 0))
         cmd.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
         ''------------------------------------------------------------------------------------------
         Dim fields As List(Of RecordFieldValue) = _objects.GetRecordFieldValue(_objectID, reportviewchart.ID)
         Dim response1 As Libraries.ReturnItem = _objects.InsertObjectRecordFieldHistories(fields, objectrecorddata)
@@ -226,15 +239,19 @@ Public Class ReportViewCharts
     ''' </summary>
     Function DeleteReportViewChart(reportviewchartID As Integer) As Libraries.ReturnItem
         Dim sql As String = "spDeleteReportViewChart"
+        Dim _ID As Integer = 0
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.CommandType = CommandType.StoredProcedure
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@reportviewchartID", reportviewchartID)
         cmd.Parameters.AddWithValue("@userID", _currentuserID)
-        Dim _ID As Integer = cmd.ExecuteScalar()
+        _ID = cmd.ExecuteScalar()
+        Finally
         _connection.Close()
+        End Try
         Return New Libraries.ReturnItem((_ID > 0), "", _ID)
     End Function
     ''' <summary>
