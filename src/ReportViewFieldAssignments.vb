@@ -120,8 +120,11 @@ Public Class ReportViewFieldAssignments
             Dim dt As New DataTable
             ' The adapter fills from the already-open shared connection, so the explicit Close
             ' below is what returns it to the closed state the other methods expect.
-            Dim da As New SqlDataAdapter : da.SelectCommand = command : da.Fill(dt)
-            _connection.Close()
+            Try
+                Dim da As New SqlDataAdapter : da.SelectCommand = command : da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return CInt(dt.Rows(0).Item("myid"))
             End If
@@ -173,8 +176,12 @@ Public Class ReportViewFieldAssignments
         ' Appending SELECT SCOPE_IDENTITY() to the same batch returns the identity generated
         ' by this insert in this scope, which is read back through ExecuteScalar.
         command.CommandText += "Select SCOPE_IDENTITY();"
-        Dim retVal As Integer = CInt(command.ExecuteScalar)
-        _connection.Close()
+        Dim retVal As Integer
+        Try
+            retVal = CInt(command.ExecuteScalar)
+        Finally
+            _connection.Close()
+        End Try
         ' Success means a positive identity came back; the new id is carried in the
         ' ReturnItem.
         Return New ReturnItem((retVal > 0), "", retVal)
@@ -216,8 +223,11 @@ Public Class ReportViewFieldAssignments
 
         command.Parameters.AddWithValue("@showInnerChart", IIf(showInnerChart, 1, 0))
 
-        command.ExecuteNonQuery()
-        _connection.Close()
+        Try
+            command.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
 
         ' Success depends only on ID being above 0, not on whether a row matched; an ID of 7
         ' with no such row still reports success with 7.
