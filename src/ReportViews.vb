@@ -118,6 +118,7 @@ Public Class ReportViews
         If Len(Trim(guID)) > 0 Then
             strSQL = "Select id as myid From vwReportView Where guID=@guID;"
 
+            Try
             _connection.Open()
             cmd = New SqlCommand(strSQL, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
@@ -127,7 +128,9 @@ Public Class ReportViews
             da = New SqlDataAdapter()
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 ' The id column is aliased myid in the query and converted to Integer
                 ' implicitly on return.
@@ -148,6 +151,7 @@ Public Class ReportViews
         Dim cmd As SqlCommand
         Dim dt As DataTable : strSQL = "Select xyz.* From vwReportViewChart xyz Where xyz.reportviewID=@reportviewID And xyz.isActive In (@isActive) Order By xyz.[order];"
 
+        Try
         _connection.Open()
         cmd = New SqlCommand(strSQL, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
@@ -159,7 +163,9 @@ Public Class ReportViews
         da = New SqlDataAdapter()
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function
@@ -175,6 +181,7 @@ Public Class ReportViews
         Dim cmd As SqlCommand
         Dim dt As DataTable : strSQL = "Select * From vwReportView Where id<>@id And objectID=@objectID And name=@name;"
 
+        Try
         _connection.Open()
         cmd = New SqlCommand(strSQL, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
@@ -186,7 +193,9 @@ Public Class ReportViews
         da = New SqlDataAdapter()
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function
@@ -221,6 +230,7 @@ Public Class ReportViews
         strSQL = "Insert Into [ReportView] (name,[description],ownerID,createdByID,lastModifiedByID,objectID,criteriaID,reportTypeID,label,category,ispublic,orderByFieldID,orderByArrangement,orderByField2ID,orderByArrangement2,aggregateNestFieldID) " & _
             "Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@objectID,@criteriaID,@reportTypeID,@label,@category,@ispublic,@orderByFieldID,@orderByArrangement,@orderByField2ID,@orderByArrangement2,@aggregateNestFieldID);"
 
+        Try
         _connection.Open()
         cmd = New SqlCommand(strSQL, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
@@ -277,7 +287,9 @@ Public Class ReportViews
         ' SCOPE_IDENTITY comes back as a decimal and is narrowed to Integer by implicit
         ' conversion.
         newID = cmd.ExecuteScalar
+        Finally
         _connection.Close()
+        End Try
 
         ' History is written with Nothing as the prior data because the record did not exist
         ' before this insert.
@@ -317,9 +329,10 @@ Public Class ReportViews
         ' The old values must be read before the Update runs; afterwards the row holds only
         ' the new values and the prior state would be lost to the history.
         oldrecordObjectDatas = objectsBal.GetRecordObjectData(reportviewObjectID, reportview.ID)
-        strSQL = "Update [ReportView] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID,criteriaID=@criteriaID,reportTypeID=@reportTypeID,label=@label,category=@category,ispublic=@ispublic,orderByFieldID=@orderByFieldID,orderByArrangement=@orderByArrangement,orderByField2ID=@orderByField2ID,orderByArrangement2=@orderByArrangement2,aggregateNestFieldID=@aggregateNestFieldID,isActive=@isActive " & _
+        strSQL = "Update [ReportView] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID,criteriaID=@criteriaID,reportTypeID=@reportTypeID,label=@label,category=@category,ispublic=@ispublic,orderByFieldID=@orderByFieldID,orderByArrangement=@orderByArrangement,orderByField2ID=@orderByField2ID,orderByArrangement2=@orderByArrangement2,aggregateNestFieldID=@aggregateNestFieldID,isActive=@isActive " & _
             "Where ID=@ID;"
 
+        Try
         _connection.Open()
         cmd = New SqlCommand(strSQL, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
@@ -329,6 +342,8 @@ Public Class ReportViews
         cmd.Parameters.AddWithValue("@description", reportview.Description)
         If reportview.OwnerID > 0 Then
             cmd.Parameters.AddWithValue("@ownerID", reportview.OwnerID)
+        Else
+            cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' lastModifiedDate is set in UTC from this machine's clock.
@@ -372,7 +387,9 @@ Public Class ReportViews
         ' the value is stored as 1 or 0.
         cmd.Parameters.AddWithValue("@isActive", IIf(reportview.IsActive = True, 1, 0))
         cmd.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
 
         recordFieldValues = objectsBal.GetRecordFieldValue(reportviewObjectID, reportview.ID)
         returnitem = objectsBal.InsertObjectRecordFieldHistories(recordFieldValues, oldrecordObjectDatas)
@@ -397,6 +414,7 @@ Public Class ReportViews
 
         strSQL = "spCloneReportView"
 
+        Try
         Me._connection.Open()
         cmd = New SqlCommand(strSQL, Me._connection)
         cmd.CommandTimeout = Me._sqlCommandTimeout
@@ -410,7 +428,9 @@ Public Class ReportViews
         cmd.Parameters.AddWithValue("@label", label)
         cmd.Parameters.AddWithValue("@userID", Me._currentuserID)
         newID = cmd.ExecuteScalar
+        Finally
         Me._connection.Close()
+        End Try
 
         recordFieldValues = objectsBal.GetRecordFieldValue(reportviewObjectID, newID)
         returnitem = objectsBal.InsertObjectRecordFieldHistories(recordFieldValues, Nothing)
@@ -429,6 +449,7 @@ Public Class ReportViews
 
         strSQL = "spDeleteReportView"
 
+        Try
         _connection.Open()
         cmd = New SqlCommand(strSQL, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
@@ -437,7 +458,9 @@ Public Class ReportViews
         cmd.Parameters.AddWithValue("@reportviewID", reportviewID)
         cmd.Parameters.AddWithValue("@userID", _currentuserID)
         newID = cmd.ExecuteScalar
+        Finally
         _connection.Close()
+        End Try
 
         Return New Libraries.ReturnItem(newID > 0, "", newID)
     End Function
@@ -449,7 +472,7 @@ Public Class ReportViews
         Dim i As Integer
         Dim strSQL As String
 
-        If Not accesses Is Nothing Then
+        If Not accesses Is Nothing AndAlso accesses.Count > 0 Then
             i = 0
             strSQL = ""
             For Each access In accesses
@@ -547,7 +570,7 @@ Public Class ReportViews
         Dim i As Integer
         Dim strSQL As String
 
-        If Not fields Is Nothing Then
+        If Not fields Is Nothing AndAlso fields.Count > 0 Then
             i = 0
             strSQL = ""
             For Each field In fields
