@@ -132,8 +132,11 @@ Public Class Reports
             Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cm
-            da.Fill(dt)
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 ' If several rows share the guID, the first row returned wins.
                 Return dt.Rows(0)("myid")
@@ -220,8 +223,12 @@ Public Class Reports
         ' change the result.
         cm.CommandText &= "Select SCOPE_IDENTITY();"
         ' SCOPE_IDENTITY returns a decimal, which is converted to Integer here.
-        Dim insertedID As Integer = cm.ExecuteScalar()
-        _connection.Close()
+        Dim insertedID As Integer
+        Try
+            insertedID = cm.ExecuteScalar()
+        Finally
+            _connection.Close()
+        End Try
         Dim fieldValues As List(Of Objects.RecordFieldValue) = myOB.GetRecordFieldValue(objectTypeID, insertedID)
         ' Send to Object
         Dim returnItem As ReturnItem = myOB.InsertObjectRecordFieldHistories(fieldValues, Nothing)
@@ -240,7 +247,7 @@ Public Class Reports
                 myOB.GetRecordObjectData(objectTypeID, report.ID)
         '/ Get Old Field Values
         Dim updateString As String = "Update [Report] Set " & _
-                    "name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,pluralLabel=@pluralLabel,url=@url,category=@category,[order]=@order,reportviewID=@reportviewID,isActive=@isActive Where ID=@ID;"
+                    "name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,pluralLabel=@pluralLabel,url=@url,category=@category,[order]=@order,reportviewID=@reportviewID,isActive=@isActive Where ID=@ID;"
 
         _connection.Open()
         Dim cm As New SqlCommand(updateString, _connection)
@@ -253,6 +260,8 @@ Public Class Reports
         cm.Parameters.AddWithValue("@description", report.Description)
         If report.OwnerID > 0 Then
             cm.Parameters.AddWithValue("@ownerID", report.OwnerID)
+        Else
+            cm.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         cm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         cm.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
@@ -264,8 +273,11 @@ Public Class Reports
         cm.Parameters.AddWithValue("@reportViewID", report.ReportViewID)
         ' The Boolean is sent as 1 or 0 to match the isActive column.
         cm.Parameters.AddWithValue("@isActive", IIf(report.IsActive, 1, 0))
-        cm.ExecuteNonQuery()
-        _connection.Close()
+        Try
+            cm.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
         Dim fieldValues As List(Of Objects.RecordFieldValue) = myOB.GetRecordFieldValue(objectTypeID, report.ID)
         '/ Get New Field Values
         Dim returnItem As ReturnItem = myOB.InsertObjectRecordFieldHistories(fieldValues, oldFieldValues)
