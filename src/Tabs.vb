@@ -155,7 +155,9 @@ Public Class Tabs
         Dim objectID As Integer = objectsBal.GetIdByName("Tab")
 
         Dim sqlQuery As String = "Insert Into [Tab] (name,[description],ownerID,createdByID,lastModifiedByID,label,objectID,target,url) Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@label,@objectID,@target,@url);"
+        Dim newID As Integer = 0
         _connection.Open()
+        Try
 
         Dim cmd As New SqlCommand(sqlQuery, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
@@ -178,8 +180,10 @@ Public Class Tabs
         ' Appending SELECT SCOPE_IDENTITY() puts the insert and the ID read in one batch, so
         ' ExecuteScalar returns the identity this insert generated.
         cmd.CommandText &= "Select SCOPE_IDENTITY();"
-        Dim newID As Integer = cmd.ExecuteScalar()
-        _connection.Close()
+            newID = cmd.ExecuteScalar()
+        Finally
+            _connection.Close()
+        End Try
 
         ' History is written after the connection is closed, with Nothing as the old values
         ' because a new record has none.
@@ -198,8 +202,9 @@ Public Class Tabs
         ' would compare the new values with themselves.
         Dim oldObjectValues As List(Of Objects.RecordObjectData) = objectsBal.GetRecordObjectData(objectID, tab.ID)
 
-        Dim sqlQuery As String = "Update [Tab] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,objectID=@objectID,target=@target,url=@url,isActive=@isActive Where ID=@ID;"
+        Dim sqlQuery As String = "Update [Tab] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,objectID=@objectID,target=@target,url=@url,isActive=@isActive Where ID=@ID;"
         _connection.Open()
+        Try
 
         Dim cmd As New SqlCommand(sqlQuery, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
@@ -207,7 +212,11 @@ Public Class Tabs
         cmd.Parameters.AddWithValue("@ID", tab.ID)
         cmd.Parameters.AddWithValue("@name", tab.Name)
         cmd.Parameters.AddWithValue("@description", tab.Description)
-        If (tab.OwnerID > 0) Then cmd.Parameters.AddWithValue("@ownerID", tab.OwnerID)
+        If (tab.OwnerID > 0) Then
+            cmd.Parameters.AddWithValue("@ownerID", tab.OwnerID)
+        Else
+            cmd.Parameters.AddWithValue("@ownerID", System.DBNull.Value)
+        End If
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The modified date comes from the application clock in UTC, not from the database.
         cmd.Parameters.AddWithValue("@lastModifiedDate", Date.UtcNow)
@@ -221,7 +230,9 @@ Public Class Tabs
         cmd.Parameters.AddWithValue("@url", tab.URL)
         cmd.Parameters.AddWithValue("@isActive", IIf(tab.IsActive, 1, 0))
         cmd.ExecuteNonQuery()
-        _connection.Close()
+        Finally
+            _connection.Close()
+        End Try
 
         Dim newObjectValues As List(Of Objects.RecordFieldValue) = objectsBal.GetRecordFieldValue(objectID, tab.ID)
         Dim historyResponse As ReturnItem = objectsBal.InsertObjectRecordFieldHistories(newObjectValues, oldObjectValues)
