@@ -116,16 +116,19 @@ Public Class Transactions
                 & "Select id as myid" & " " _
                 & "From vwTransaction" & " " _
                 & "Where guID=@guID;"
-            _connection.Open()
-            Dim sqlComm As New SqlCommand(sSQL, _connection)
-            sqlComm.CommandTimeout = _sqlCommandTimeout
-            sqlComm.Parameters.Clear()
-            sqlComm.Parameters.AddWithValue("@guID", guID)
             Dim dt As New DataTable
-            Dim da As New SqlDataAdapter
-            da.SelectCommand = sqlComm
-            da.Fill(dt)
-            _connection.Close()
+            _connection.Open()
+            Try
+                Dim sqlComm As New SqlCommand(sSQL, _connection)
+                sqlComm.CommandTimeout = _sqlCommandTimeout
+                sqlComm.Parameters.Clear()
+                sqlComm.Parameters.AddWithValue("@guID", guID)
+                Dim da As New SqlDataAdapter
+                da.SelectCommand = sqlComm
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 ' The first matching row wins. When no row matches, control falls through to
                 ' return 0, so 0 means not found.
@@ -241,55 +244,64 @@ Public Class Transactions
             & ",@createdByID" _
             & ",@lastModifiedByID" _
             & ");"
+        Dim newID As Integer = 0
         _connection.Open()
-        Dim sqlComm As New SqlCommand(sSQL, _connection)
-        sqlComm.CommandTimeout = _sqlCommandTimeout
-        sqlComm.Parameters.Clear()
+        Try
+            Dim sqlComm As New SqlCommand(sSQL, _connection)
+            sqlComm.CommandTimeout = _sqlCommandTimeout
+            sqlComm.Parameters.Clear()
 
-        sqlComm.Parameters.AddWithValue("@description", transaction.Description)
-        sqlComm.Parameters.AddWithValue("@ownerID", _currentuserID)
-        sqlComm.Parameters.AddWithValue("@createdByID", _currentuserID)
-        sqlComm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
-        ' Appending SCOPE_IDENTITY to the same batch returns the identity created by this insert
-        ' in this scope, which ExecuteScalar reads as the first column of the first row.
-        sqlComm.CommandText &= "Select SCOPE_IDENTITY();"
-        ' The scalar is converted to Integer. The ReturnItem reports success when newID > 0 and
-        ' passes the new ID back as its third argument.
-        Dim newID As Integer = sqlComm.ExecuteScalar()
-        _connection.Close()
+            sqlComm.Parameters.AddWithValue("@description", transaction.Description)
+            sqlComm.Parameters.AddWithValue("@ownerID", _currentuserID)
+            sqlComm.Parameters.AddWithValue("@createdByID", _currentuserID)
+            sqlComm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+            ' Appending SCOPE_IDENTITY to the same batch returns the identity created by this insert
+            ' in this scope, which ExecuteScalar reads as the first column of the first row.
+            sqlComm.CommandText &= "Select SCOPE_IDENTITY();"
+            ' The scalar is converted to Integer. The ReturnItem reports success when newID > 0 and
+            ' passes the new ID back as its third argument.
+            newID = sqlComm.ExecuteScalar()
+        Finally
+            _connection.Close()
+        End Try
         Return New Libraries.ReturnItem(newID > 0, "", newID)
 
     End Function
     ''' <summary>
-    ''' Overwrites the description, owner, modifier, modification time and active flag of the row
-    ''' whose ID is transaction.ID.
+    ''' Overwrites the description, owner (kept as is when OwnerID is not above 0), modifier,
+    ''' modification time and active flag of the row whose ID is transaction.ID.
     ''' </summary>
     Function UpdateTransaction(ByVal transaction As Transaction) As Libraries.ReturnItem
 
         Dim sSQL As String = "" _
             & "Update [Transaction] Set" & " " _
             & "[description]=@description" _
-            & ",ownerID=@ownerID" _
+            & ",ownerID=COALESCE(@ownerID,ownerID)" _
             & ",lastModifiedByID=@lastModifiedByID" _
             & ",lastModifiedDate=@lastModifiedDate" _
             & ",isActive=@isActive Where ID=@ID;"
         _connection.Open()
-        Dim sqlComm As New SqlCommand(sSQL, _connection)
-        sqlComm.CommandTimeout = _sqlCommandTimeout
-        sqlComm.Parameters.Clear()
+        Try
+            Dim sqlComm As New SqlCommand(sSQL, _connection)
+            sqlComm.CommandTimeout = _sqlCommandTimeout
+            sqlComm.Parameters.Clear()
 
-        sqlComm.Parameters.AddWithValue("@ID", transaction.ID)
-        sqlComm.Parameters.AddWithValue("@description", transaction.Description)
-        If transaction.OwnerID > 0 Then
-            sqlComm.Parameters.AddWithValue("@ownerID", transaction.OwnerID)
-        End If
-        sqlComm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
-        ' The modification time is written in UTC, not server local time.
-        sqlComm.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
-        ' IsActive is written as 1 or 0.
-        sqlComm.Parameters.AddWithValue("@isActive", IIf(transaction.IsActive, 1, 0))
-        sqlComm.ExecuteNonQuery()
-        _connection.Close()
+            sqlComm.Parameters.AddWithValue("@ID", transaction.ID)
+            sqlComm.Parameters.AddWithValue("@description", transaction.Description)
+            If transaction.OwnerID > 0 Then
+                sqlComm.Parameters.AddWithValue("@ownerID", transaction.OwnerID)
+            Else
+                sqlComm.Parameters.AddWithValue("@ownerID", DBNull.Value)
+            End If
+            sqlComm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+            ' The modification time is written in UTC, not server local time.
+            sqlComm.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
+            ' IsActive is written as 1 or 0.
+            sqlComm.Parameters.AddWithValue("@isActive", IIf(transaction.IsActive, 1, 0))
+            sqlComm.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
         ' Success depends only on transaction.ID > 0, not on the number of rows updated. For
         ' example, ID 0 returns false even though the statement ran.
         Return New Libraries.ReturnItem(transaction.ID > 0, "", transaction.ID)
@@ -360,18 +372,20 @@ Public Class Transactions
             & ",isError=@isError" _
             & " Where ID=@ID;"
         _connection.Open()
-        Dim sqlComm As New SqlCommand(sSQL, _connection)
-        sqlComm.CommandTimeout = _sqlCommandTimeout
-        sqlComm.Parameters.Clear()
+        Try
+            Dim sqlComm As New SqlCommand(sSQL, _connection)
+            sqlComm.CommandTimeout = _sqlCommandTimeout
+            sqlComm.Parameters.Clear()
 
-        sqlComm.Parameters.AddWithValue("@ID", transactionID)
-        sqlComm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
-        sqlComm.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
-        sqlComm.Parameters.AddWithValue("@isCompleted", 1)
-        sqlComm.Parameters.AddWithValue("@isError", IIf(hasError, 1, 0))
-        sqlComm.ExecuteNonQuery()
-
-        _connection.Close()
+            sqlComm.Parameters.AddWithValue("@ID", transactionID)
+            sqlComm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
+            sqlComm.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)
+            sqlComm.Parameters.AddWithValue("@isCompleted", 1)
+            sqlComm.Parameters.AddWithValue("@isError", IIf(hasError, 1, 0))
+            sqlComm.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
         ' As in UpdateTransaction, success depends only on transactionID > 0.
         Return New Libraries.ReturnItem(transactionID > 0, "", transactionID)
 
