@@ -108,9 +108,12 @@ Public Class Translations
         Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = sqlComm
-        da.Fill(dt)
-        Dim rowsAffected As Integer = sqlComm.ExecuteScalar()
-        _connection.Close()
+        Try
+            da.Fill(dt)
+            Dim rowsAffected As Integer = sqlComm.ExecuteScalar()
+        Finally
+            _connection.Close()
+        End Try
 
         Return dt
     End Function
@@ -130,8 +133,11 @@ Public Class Translations
         Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = sqlComm
-        da.Fill(dt)
-        _connection.Close()
+        Try
+            da.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
 
         Return dt
     End Function
