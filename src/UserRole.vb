@@ -371,10 +371,12 @@ Public Class UserRoles
             sqlComm.Parameters.AddWithValue("@guID", guID)
 
             Dim dt As New DataTable
-            Dim da As New SqlDataAdapter(sqlComm)
-            da.Fill(dt)
-
-            _connection.Close()
+            Try
+                Dim da As New SqlDataAdapter(sqlComm)
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
             If (dt.Rows.Count > 0) Then
                 ' The first row's myid is converted implicitly from Object to Integer. No match
                 ' falls through to 0.
@@ -464,8 +466,12 @@ Public Class UserRoles
         ' Appended to the same batch so that ExecuteScalar returns the identity created by this
         ' insert in this scope. The result is converted implicitly to Integer.
         sqlComm.CommandText += "Select SCOPE_IDENTITY();"
-        Dim userroleid As Integer = sqlComm.ExecuteScalar
-        _connection.Close()
+        Dim userroleid As Integer = 0
+        Try
+            userroleid = sqlComm.ExecuteScalar
+        Finally
+            _connection.Close()
+        End Try
 
         'Record History
         Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objectsBal.GetRecordFieldValue(objectID, userroleid)
@@ -490,7 +496,7 @@ Public Class UserRoles
 
         ' createdByID and the creation date are never touched. lastModifiedDate comes from the
         ' application clock in UTC, not from the database.
-        Dim sql As String = "Update [UserRole] Set name=@name,label=@label,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,parentID=@parentID,associatedGroupID=@associatedGroupID,isActive=@isActive" & _
+        Dim sql As String = "Update [UserRole] Set name=@name,label=@label,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,parentID=@parentID,associatedGroupID=@associatedGroupID,isActive=@isActive" & _
                 " Where ID=@ID;"
         _connection.Open()
         Dim sqlComm As New SqlCommand(sql, _connection)
@@ -500,7 +506,7 @@ Public Class UserRoles
         sqlComm.Parameters.AddWithValue("@name", userrole.Name)
         sqlComm.Parameters.AddWithValue("@label", userrole.Label)
         sqlComm.Parameters.AddWithValue("@description", userrole.Description)
-        If (userrole.OwnerID > 0) Then sqlComm.Parameters.AddWithValue("@ownerID", userrole.OwnerID)
+        If (userrole.OwnerID > 0) Then sqlComm.Parameters.AddWithValue("@ownerID", userrole.OwnerID) Else sqlComm.Parameters.AddWithValue("@ownerID", DBNull.Value)
         sqlComm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         sqlComm.Parameters.AddWithValue("@lastModifiedDate", Date.UtcNow)
         ' Same rule as the insert: a non-positive parent or group clears the column to NULL
@@ -517,8 +523,11 @@ Public Class UserRoles
         End If
         ' IIf turns the Boolean into 1 or 0 for the bit column.
         sqlComm.Parameters.AddWithValue("@isActive", IIf(userrole.IsActive, 1, 0))
-        sqlComm.ExecuteNonQuery()
-        _connection.Close()
+        Try
+            sqlComm.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
 
         'Record History
         Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objectsBal.GetRecordFieldValue(objectID, userrole.ID)
