@@ -165,8 +165,11 @@ Public Class UserTokens
             Dim da As New SqlDataAdapter
 
             da.SelectCommand = cmd
-            da.Fill(dt)
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 ' If several rows share the GUID, the first returned row wins; myid is converted
@@ -200,8 +203,11 @@ Public Class UserTokens
             Dim da As New SqlDataAdapter
 
             da.SelectCommand = cmd
-            da.Fill(dt)
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 Return dt.Rows(0)("myid")
@@ -232,8 +238,11 @@ Public Class UserTokens
         Dim da As New SqlDataAdapter
 
         da.SelectCommand = cmd
-        da.Fill(dt)
-        _connection.Close()
+        Try
+            da.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
 
         Return dt
 
@@ -293,8 +302,11 @@ Public Class UserTokens
         ' Appending this query puts the insert and SCOPE_IDENTITY in one batch, so the identity
         ' read is the one this insert generated.
         cmd.CommandText &= "Select SCOPE_IDENTITY();" 'So we can return the ID of the newly created record
-        ID = CInt(cmd.ExecuteScalar())
-        _connection.Close()
+        Try
+            ID = CInt(cmd.ExecuteScalar())
+        Finally
+            _connection.Close()
+        End Try
 
         'Now record all the field and their relevant values into the RecordFieldValue/H table
         Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, ID)
@@ -357,8 +369,11 @@ Public Class UserTokens
         ' The Boolean is sent as 1 or 0.
         cmd.Parameters.AddWithValue("@isActive", IIf(usertoken.IsActive, 1, 0))
 
-        cmd.ExecuteNonQuery()
-        _connection.Close()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
 
         'Now record all the changed field and their relevant values into the RecordFieldValue/H table
         Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(objectID, usertoken.ID)
