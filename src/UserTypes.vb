@@ -205,11 +205,14 @@ Public Class UserTypes
         command.CommandText += "Select SCOPE_IDENTITY();"
         ' ExecuteScalar yields the identity as a numeric object that is converted implicitly
         ' to Integer here.
-        Dim identity As Integer = command.ExecuteScalar
-
-        ' The connection is closed before the history calls, which use the Objects helper and
-        ' its own connection.
-        _connection.Close()
+        Dim identity As Integer
+        Try
+            identity = command.ExecuteScalar
+        Finally
+            ' The connection is closed before the history calls, which use the Objects helper and
+            ' its own connection.
+            _connection.Close()
+        End Try
 
         ' The new record's field values are read back and written as history with Nothing as
         ' the previous data, since an inserted record has no earlier state.
@@ -236,7 +239,7 @@ Public Class UserTypes
 
         Dim sql As String = "Update [UserType] Set name=@name,label=@label" _
         & ",[description]=@description" _
-        & ",ownerID=@ownerID" _
+        & ",ownerID=COALESCE(@ownerID,ownerID)" _
         & ",lastModifiedByID=@lastModifiedByID" _
         & ",lastModifiedDate=@lastModifiedDate" _
         & ",parentID=@parentID,isActive=@isActive Where ID=@ID;"
@@ -254,6 +257,8 @@ Public Class UserTypes
 
         If usertype.OwnerID > 0 Then
             command.Parameters.AddWithValue("@ownerID", usertype.OwnerID)
+        Else
+            command.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
 
         command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
@@ -268,9 +273,11 @@ Public Class UserTypes
         ' IsActive is sent as 1 or 0 to match the isActive column, the same value
         ' GetSelectorUserTypes filters on.
         command.Parameters.AddWithValue("@isActive", IIf(usertype.IsActive, 1, 0))
-        command.ExecuteNonQuery()
-
-        _connection.Close()
+        Try
+            command.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
 
         ' The values just saved are read back and paired with the earlier snapshot so the
         ' history holds the old and new state of each field.
