@@ -326,8 +326,10 @@ Public Class Validation
     End Sub
 
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer? = Nothing
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse Not _translatedLanguageID.HasValue OrElse _translatedLanguageID.Value <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             _translatedLabel = _label
             Dim ids As New List(Of Integer)
             ids.Add(_ID)
@@ -444,8 +446,11 @@ Public Class Validations
             Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
-            da.Fill(dt)
-            _connection.Close()
+            Try
+                da.Fill(dt)
+            Finally
+                _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then Return CInt(dt.Rows(0).Item("myid"))
 
@@ -466,8 +471,11 @@ Public Class Validations
         Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
-        da.Fill(dt)
-        _connection.Close()
+        Try
+            da.Fill(dt)
+        Finally
+            _connection.Close()
+        End Try
 
         Return dt
     End Function
@@ -540,8 +548,12 @@ Public Class Validations
 
         cmd.CommandText = cmd.CommandText & "Select SCOPE_IDENTITY();"
 
-        Dim newID As Integer = CInt(cmd.ExecuteScalar)
-        _connection.Close()
+        Dim newID As Integer
+        Try
+            newID = CInt(cmd.ExecuteScalar)
+        Finally
+            _connection.Close()
+        End Try
 
         Dim rfvs As List(Of Objects.RecordFieldValue) = bm.GetRecordFieldValue(objectID, newID)
         Dim rfhreturn As Libraries.ReturnItem = bm.InsertObjectRecordFieldHistories(rfvs, Nothing)
@@ -558,7 +570,7 @@ Public Class Validations
         sql = "Update [Validation] Set " & _
             "name=@name" & _
             ",[description]=@description" & _
-            ",ownerID=@ownerID" & _
+            ",ownerID=COALESCE(@ownerID,ownerID)" & _
             ",lastModifiedByID=@lastModifiedByID" & _
             ",lastModifiedDate=@lastModifiedDate" & _
             ",objectID=@objectID" & _
@@ -582,6 +594,8 @@ Public Class Validations
         cmd.Parameters.AddWithValue("@description", validation.Description)
         If validation.OwnerID > 0 Then
             cmd.Parameters.AddWithValue("@ownerID", validation.OwnerID)
+        Else
+            cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         cmd.Parameters.AddWithValue("@lastModifiedDate", Date.UtcNow)
@@ -603,8 +617,11 @@ Public Class Validations
         cmd.Parameters.AddWithValue("@isSystem", IIf(validation.IsSystem, 1, 0))
         cmd.Parameters.AddWithValue("@isActive", IIf(validation.IsActive, 1, 0))
 
-        cmd.ExecuteNonQuery()
-        _connection.Close()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            _connection.Close()
+        End Try
 
 
         Dim rfvs As List(Of Objects.RecordFieldValue) = bm.GetRecordFieldValue(objectID, validation.ID)
@@ -626,8 +643,12 @@ Public Class Validations
         cmd.Parameters.AddWithValue("@validationID", validationID)
         cmd.Parameters.AddWithValue("@userID", _currentuserID)
 
-        Dim result As Integer = cmd.ExecuteScalar
-        _connection.Close()
+        Dim result As Integer
+        Try
+            result = cmd.ExecuteScalar
+        Finally
+            _connection.Close()
+        End Try
 
         Return New Libraries.ReturnItem(result > 0, "", result)
     End Function
