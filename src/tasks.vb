@@ -96,10 +96,13 @@ Public Class Tasks
             _cmd.Parameters.Clear()
             _cmd.Parameters.AddWithValue("@guID", guID)
             Dim _dt As New DataTable
-            Dim _da As New SqlDataAdapter
-            _da.SelectCommand = _cmd
-            _da.Fill(_dt)
-            _connection.Close()
+            Try
+                Dim _da As New SqlDataAdapter
+                _da.SelectCommand = _cmd
+                _da.Fill(_dt)
+            Finally
+                _connection.Close()
+            End Try
 
             ' Only the first match is used; with no match control falls through to return 0, so 0
             ' means not found.
@@ -122,10 +125,13 @@ Public Class Tasks
         _cmd.Parameters.AddWithValue("@id", id)
         _cmd.Parameters.AddWithValue("@name", name)
         Dim _dt As New DataTable
-        Dim _da As New SqlDataAdapter
-        _da.SelectCommand = _cmd
-        _da.Fill(_dt)
-        _connection.Close()
+        Try
+            Dim _da As New SqlDataAdapter
+            _da.SelectCommand = _cmd
+            _da.Fill(_dt)
+        Finally
+            _connection.Close()
+        End Try
 
         Return _dt
     End Function
@@ -145,10 +151,13 @@ Public Class Tasks
         _cmd.Parameters.AddWithValue("@parentID", parentID)
         _cmd.Parameters.AddWithValue("@type", type)
         Dim _dt As New DataTable
-        Dim _da As New SqlDataAdapter
-        _da.SelectCommand = _cmd
-        _da.Fill(_dt)
-        _connection.Close()
+        Try
+            Dim _da As New SqlDataAdapter
+            _da.SelectCommand = _cmd
+            _da.Fill(_dt)
+        Finally
+            _connection.Close()
+        End Try
 
         Return _dt
     End Function
@@ -300,13 +309,17 @@ Public Class Tasks
         Dim _id As Int32 = 0
         ' Validation runs while the connection is open, but ValidateTask works through its own
         ' Objects instance and does not touch this connection.
-        Dim _validate As ReturnItem = ValidateTask(task, Objects.ActionEvents.Insert)
-        If _validate.GetMessages.Count = 0 Then
-            ' SCOPE_IDENTITY yields a decimal value, so storing it in an Int32 relies on VB's
-            ' implicit numeric conversion.
-            _id = _cmd.ExecuteScalar()
-        End If
-        _connection.Close()
+        Dim _validate As ReturnItem = Nothing
+        Try
+            _validate = ValidateTask(task, Objects.ActionEvents.Insert)
+            If _validate.GetMessages.Count = 0 Then
+                ' SCOPE_IDENTITY yields a decimal value, so storing it in an Int32 relies on VB's
+                ' implicit numeric conversion.
+                _id = _cmd.ExecuteScalar()
+            End If
+        Finally
+            _connection.Close()
+        End Try
 
         ' The evaluation, history and access calls run whether or not the insert happened and
         ' receive ID 0 when it did not; only the evaluation's messages are merged into the result.
@@ -398,14 +411,18 @@ Public Class Tasks
         _cmd.Parameters.AddWithValue("@priority", task.Priority)
         _cmd.Parameters.AddWithValue("@isActive", IIf(task.IsActive = True, 1, 0))
         Dim _id As Int32 = 0
-        Dim _validate As ReturnItem = ValidateTask(task, Objects.ActionEvents.Update)
-        ' _id becomes task.ID only when validation passes; it drives the success flag and the
-        ' history and access calls below.
-        If _validate.GetMessages.Count = 0 Then
-            _id = task.ID
-            _cmd.ExecuteNonQuery()
-        End If
-        _connection.Close()
+        Dim _validate As ReturnItem = Nothing
+        Try
+            _validate = ValidateTask(task, Objects.ActionEvents.Update)
+            ' _id becomes task.ID only when validation passes; it drives the success flag and the
+            ' history and access calls below.
+            If _validate.GetMessages.Count = 0 Then
+                _id = task.ID
+                _cmd.ExecuteNonQuery()
+            End If
+        Finally
+            _connection.Close()
+        End Try
 
         ' Uses task.ID even when validation blocked the update, while the history and access calls
         ' below use _id, which is then 0.
