@@ -190,7 +190,7 @@ End Function
 		' from before and after the change. If it were moved below the update, it would hold
 		' the already changed values.
 		Dim originalObject As List(Of Objects.RecordObjectData) = objects.GetRecordObjectData(apiJobTypeObjectID, apiJobType.ID)
-		Dim sql As String = "Update [APIJobType] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,sourceObjectID=@sourceObjectID,destinationObjectName=@destinationObjectName,destinationObjectExternalFieldName=@destinationObjectExternalFieldName,isActive=@isActive Where ID=@ID;"
+		Dim sql As String = "Update [APIJobType] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,sourceObjectID=@sourceObjectID,destinationObjectName=@destinationObjectName,destinationObjectExternalFieldName=@destinationObjectExternalFieldName,isActive=@isActive Where ID=@ID;"
 		_connection.Open()
 		Dim command As New SqlClient.SqlCommand(sql, _connection)
 		command.CommandTimeout = _sqlCommandTimeout
@@ -198,7 +198,7 @@ End Function
 		command.Parameters.AddWithValue("@ID", apiJobType.ID)
 		command.Parameters.AddWithValue("@name", apiJobType.Name)
 		command.Parameters.AddWithValue("@description", apiJobType.Description)
-		If apiJobType.OwnerID > 0 Then command.Parameters.AddWithValue("@ownerID", apiJobType.OwnerID)
+		If apiJobType.OwnerID > 0 Then command.Parameters.AddWithValue("@ownerID", apiJobType.OwnerID) Else command.Parameters.AddWithValue("@ownerID", DBNull.Value)
 		command.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
 		' lastModifiedDate comes from the application clock in UTC, not from the database.
 		command.Parameters.AddWithValue("@lastModifiedDate", Date.UtcNow)

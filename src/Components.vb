@@ -207,7 +207,7 @@ Public Class Components
 		' compare old against new.
 		Dim oldRecordFieldValues As List(Of Objects.RecordObjectData) = oObjects.GetRecordObjectData(objectID, component.ID)
 
-		Dim sql As String = "Update [Component] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,isActive=@isActive Where ID=@ID;"
+		Dim sql As String = "Update [Component] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,isActive=@isActive Where ID=@ID;"
 		_connection.Open()
 		Dim oSqlCommand As New SqlClient.SqlCommand(sql, _connection)
 		oSqlCommand.CommandTimeout = _sqlCommandTimeout
@@ -215,7 +215,7 @@ Public Class Components
 		oSqlCommand.Parameters.AddWithValue("@ID", component.ID)
 		oSqlCommand.Parameters.AddWithValue("@name", component.Name)
 		oSqlCommand.Parameters.AddWithValue("@description", component.Description)
-		If component.OwnerID > 0 Then oSqlCommand.Parameters.AddWithValue("@ownerID", component.OwnerID)
+		If component.OwnerID > 0 Then oSqlCommand.Parameters.AddWithValue("@ownerID", component.OwnerID) Else oSqlCommand.Parameters.AddWithValue("@ownerID", DBNull.Value)
 		oSqlCommand.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
 		' The modified date is always the current UTC time, not a value from the component.
 		oSqlCommand.Parameters.AddWithValue("@lastModifiedDate", DateTime.UtcNow)

@@ -848,7 +848,7 @@ Inherits BaseBal
         ' values with the new ones read afterwards.
         Dim objRecordObjectData As List(Of Objects.RecordObjectData) = objectBal.GetRecordObjectData(objectID, criteria.ID)
 
-        Dim sql As String = "Update [Criteria] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID,condition=@condition,isActive=@isActive Where ID=@ID;"
+        Dim sql As String = "Update [Criteria] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,objectID=@objectID,condition=@condition,isActive=@isActive Where ID=@ID;"
         _connection.Open()
         Try
         Dim sqlComm As New SqlCommand(sql, _connection)
@@ -859,6 +859,8 @@ Inherits BaseBal
         sqlComm.Parameters.AddWithValue("@description", criteria.Description)
         If criteria.OwnerID > 0 Then
             sqlComm.Parameters.AddWithValue("@ownerID", criteria.OwnerID)
+        Else
+            sqlComm.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         sqlComm.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         sqlComm.Parameters.AddWithValue("@lastModifiedDate", Date.UtcNow)

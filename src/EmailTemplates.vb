@@ -247,7 +247,7 @@ Public Class EmailTemplates
 		Dim objectCurrent As List(Of Objects.RecordObjectData) = objObjects.GetRecordObjectData(objectID, emailtemplate.ID)
 		Dim processdataset As DataSet = objObjects.InitiateTransactionProcess(transactionID, objectID, emailtemplate.ID, Objects.ActionEvents.Update)
 
-		Dim strSQL As String = "Update [EmailTemplate] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,subject=@subject,body=@body,isHTMLBody=@isHTMLBody,isSystem=@isSystem,isActive=@isActive Where ID=@ID;"
+		Dim strSQL As String = "Update [EmailTemplate] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,subject=@subject,body=@body,isHTMLBody=@isHTMLBody,isSystem=@isSystem,isActive=@isActive Where ID=@ID;"
 
 		_connection.Open()
 		Dim cmd As New SqlCommand(strSQL, _connection)
@@ -256,8 +256,8 @@ Public Class EmailTemplates
 		cmd.Parameters.AddWithValue("@ID", emailtemplate.ID)
 		cmd.Parameters.AddWithValue("@name", emailtemplate.Name)
 		cmd.Parameters.AddWithValue("@description", emailtemplate.Description)
-		' The owner parameter is added only for a positive OwnerID.
-		If emailtemplate.OwnerID > 0 Then cmd.Parameters.AddWithValue("@ownerID", emailtemplate.OwnerID)
+		' A positive OwnerID replaces the owner; otherwise NULL is sent and the stored owner is kept.
+		If emailtemplate.OwnerID > 0 Then cmd.Parameters.AddWithValue("@ownerID", emailtemplate.OwnerID) Else cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
 
 		cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
 

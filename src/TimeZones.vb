@@ -213,7 +213,7 @@ Public Class [TimeZones]
         Dim objects As New Objects(_connectionString, _currentuserID)
         Dim objectID As Integer = objects.GetIdByName("TimeZone")
         Dim oldObjectRecordObjectDatas As List(Of Objects.RecordObjectData) = objects.GetRecordObjectData(objectID, timezone.ID)
-        Dim sql As String = "Update [TimeZone] Set name=@name,[description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,organizationID=@organizationID,offset=@offset,isActive=@isActive Where ID=@ID;"
+        Dim sql As String = "Update [TimeZone] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,organizationID=@organizationID,offset=@offset,isActive=@isActive Where ID=@ID;"
         _connection.Open()
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
@@ -221,7 +221,7 @@ Public Class [TimeZones]
         cmd.Parameters.AddWithValue("@ID", timezone.ID)
         cmd.Parameters.AddWithValue("@name", timezone.Name)
         cmd.Parameters.AddWithValue("@description", timezone.Description)
-        If timezone.OwnerID > 0 Then cmd.Parameters.AddWithValue("@ownerID", timezone.OwnerID)
+        If timezone.OwnerID > 0 Then cmd.Parameters.AddWithValue("@ownerID", timezone.OwnerID) Else cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' The modification time comes from the application clock in UTC, matching the UTC defaults
         ' on TimeZone.

@@ -1226,7 +1226,7 @@ Public Class Users
         Dim transactionDs As DataSet = objectbo.InitiateTransactionProcess(transactionID, objectID, user.ID, Objects.ActionEvents.Update)
         ' The update sets lastModifiedDate to the current UTC time. It leaves createdByID,
         ' password and lastLoginDate untouched, so those stay as they were.
-        Dim sSql As String = "Update [User] Set [description]=@description,ownerID=@ownerID,lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,isLocked=@isLocked,firstname=@firstname,lastname=@lastname,username=@username,phone=@phone,email=@email,usertypeID=@usertypeID,userroleID=@userroleID,callcenterID=@callcenterID,agenttypeID=@agenttypeID,managerID=@managerID,timeZoneID=@timeZoneID,languageID=@languageID,localeID=@localeID,isDeveloper=@isDeveloper,associatedGroupID=@associatedGroupID,isActive=@isActive Where ID=@ID;"
+        Dim sSql As String = "Update [User] Set [description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,isLocked=@isLocked,firstname=@firstname,lastname=@lastname,username=@username,phone=@phone,email=@email,usertypeID=@usertypeID,userroleID=@userroleID,callcenterID=@callcenterID,agenttypeID=@agenttypeID,managerID=@managerID,timeZoneID=@timeZoneID,languageID=@languageID,localeID=@localeID,isDeveloper=@isDeveloper,associatedGroupID=@associatedGroupID,isActive=@isActive Where ID=@ID;"
         _connection.Open()
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
@@ -1235,6 +1235,8 @@ Public Class Users
         cmd.Parameters.AddWithValue("@description", user.Description)
         If user.OwnerID > 0 Then
             cmd.Parameters.AddWithValue("@ownerID", user.OwnerID)
+        Else
+            cmd.Parameters.AddWithValue("@ownerID", DBNull.Value)
         End If
         cmd.Parameters.AddWithValue("@lastModifiedByID", _currentuserID)
         ' DateTime.UtcNow keeps modification times in UTC, like the login times written by
