@@ -928,16 +928,15 @@ Inherits BaseBal
     End Function
     ''' <summary>
     ''' Builds one batch with an INSERT…SELECT per filter, using numbered parameters. A filter whose
-    ''' field id has no row in vwField inserts nothing. Nothing skips the query and reports success.
-    ''' An empty list leaves the command text empty, which ExecuteNonQuery rejects, so the result
-    ''' reports failure.
+    ''' field id has no row in vwField inserts nothing. Nothing or an empty list skips the query and
+    ''' reports success.
     ''' </summary>
     Public Function InsertFilters(ByVal criteriaID As Integer,
                                   ByVal fields As List(Of FilterAssignment)) As ReturnItem
         Dim rst As Boolean = True
         Dim msg As String = ""
 
-        If Not fields Is Nothing Then
+        If Not fields Is Nothing AndAlso fields.Count > 0 Then
             Dim no As Integer = 0
             Dim params As New Hashtable
             Dim strsql As String = ""
@@ -1013,15 +1012,14 @@ Inherits BaseBal
     End Function
     ''' <summary>
     ''' Inserts all groups in one batch with numbered name and condition parameters. The new group
-    ''' ids are not returned. Nothing skips the query and reports success; an empty list leaves the
-    ''' command text empty, so the result reports failure.
+    ''' ids are not returned. Nothing or an empty list skips the query and reports success.
     ''' </summary>
     Public Function InsertFilterGroups(ByVal criteriaID As Integer,
                                        ByVal groups As List(Of FilterGroup)) As ReturnItem
         Dim rst As Boolean = True
         Dim msg As String = ""
 
-        If Not groups Is Nothing Then
+        If Not groups Is Nothing AndAlso groups.Count > 0 Then
             Dim no As Integer = 0
             Dim params As New Hashtable
             Dim strsql As String = ""

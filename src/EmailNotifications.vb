@@ -448,10 +448,8 @@ Public Class EmailNotifications
         Dim myMessage As String = ""
 
         Dim paramHashtable As New Hashtable
-        ' A Nothing list never touches the database and still reports success. An empty list
-        ' leaves the command text empty, so ExecuteNonQuery throws and the method returns
-        ' failure with that exception text.
-        If (Not recipients Is Nothing) Then
+        ' A Nothing or empty list never touches the database and still reports success.
+        If (Not recipients Is Nothing) AndAlso recipients.Count > 0 Then
             Dim recipientCount As Integer = 0
             Dim criteriaSql As String = ""
             For Each recipient As EmailNotifications.RecipientAssignment In recipients

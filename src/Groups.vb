@@ -354,7 +354,7 @@ Public Class Groups
     ''' </summary>
     Public Function InsertGroupMembers(ByVal groupID As Integer, ByVal members As List(Of GroupMember)) As Boolean
         Dim success As Boolean = True
-        If Not members Is Nothing Then
+        If Not members Is Nothing AndAlso members.Count > 0 Then
             Dim sqls As String = ""
             For Each member As GroupMember In members
                 sqls &= "" & _
@@ -367,8 +367,6 @@ Public Class Groups
 
             Try
                 _connection.Open()
-                ' An empty list leaves the command text empty, which ExecuteNonQuery rejects, so
-                ' the method then returns False.
                 Dim cmd As New SqlCommand(sqls, _connection)
                 cmd.CommandTimeout = _sqlCommandTimeout
                 cmd.Parameters.AddWithValue("@createdByID", _currentuserID)
@@ -429,12 +427,11 @@ Public Class Groups
     ''' <summary>
     ''' Grants groupID access to the listed announcements, one Insert…Select per entry, in a single
     ''' batch. Only IDs found in vwAnnouncement are inserted, and announcements the group can
-    ''' already reach are skipped. A Nothing list returns True, and an empty list ends in False
-    ''' through the caught exception.
+    ''' already reach are skipped. A Nothing or empty list returns True.
     ''' </summary>
     Public Function InsertAnnouncementAccesses(ByVal groupID As Integer, ByVal announcementaccesses As List(Of AnnouncementAccess)) As Boolean
         Dim success As Boolean = True
-        If Not announcementaccesses Is Nothing Then
+        If Not announcementaccesses Is Nothing AndAlso announcementaccesses.Count > 0 Then
             Dim sqls As String = ""
             For Each announcementaccess As AnnouncementAccess In announcementaccesses
                 sqls &= "" & _
@@ -512,7 +509,7 @@ Public Class Groups
     ''' </summary>
     Public Function InsertCallCenterAccesses(ByVal groupID As Integer, ByVal callcenteraccesses As List(Of CallCenterAccess)) As Boolean
         Dim success As Boolean = True
-        If Not callcenteraccesses Is Nothing Then
+        If Not callcenteraccesses Is Nothing AndAlso callcenteraccesses.Count > 0 Then
             Dim sqls As String = ""
             For Each callcenteraccess As CallCenterAccess In callcenteraccesses
                 sqls &= "" & _

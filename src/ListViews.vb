@@ -393,7 +393,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         Dim myReturn As Boolean = True
         Dim myMessage As String = ""
         Dim myParams As New Hashtable
-        If Not accesses Is Nothing Then
+        If Not accesses Is Nothing AndAlso accesses.Count > 0 Then
             Dim myTotalCountingEach As Integer = 0
             Dim mySql As String = ""
             For Each i As Bals.ListViews.AccessibleTo In accesses
@@ -461,7 +461,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         Dim myReturn As Boolean = True
         Dim myMessage As String = ""
         Dim myParams As New Hashtable
-        If Not fields Is Nothing Then
+        If Not fields Is Nothing AndAlso fields.Count > 0 Then
             Dim myTotalCountingEach As Integer = 0
             Dim mySql As String = ""
             For Each i As Bals.ListViews.FieldAssignment In fields

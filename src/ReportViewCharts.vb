@@ -263,9 +263,8 @@ Public Class ReportViewCharts
         Dim errorText As String = ""
         '------------------------------------------------------------------------------------------
         Dim hash As New Hashtable
-        ' A Nothing list runs no SQL and reports success. An empty list leaves the batch text
-        ' empty, so execution throws and the failure is returned with the exception text.
-        If Not (fields Is Nothing) Then
+        ' A Nothing or empty list runs no SQL and reports success.
+        If Not (fields Is Nothing) AndAlso fields.Count > 0 Then
             Dim index As Integer = 0
             Dim sql As String = ""
             ' Each field gets its own numbered parameters. For example, two fields produce

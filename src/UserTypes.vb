@@ -384,7 +384,7 @@ Public Class UserTypes
 
         Dim commandParams As New Hashtable
 
-        If Not objectrants Is Nothing Then
+        If Not objectrants Is Nothing AndAlso objectrants.Count > 0 Then
             ' count numbers each entry's parameters so that several inserts can share one
             ' command without their flag parameters clashing.
             Dim count As Integer = 0
@@ -408,9 +408,6 @@ Public Class UserTypes
                 commandParams.Add("@delete" & count, objectrant.Delete)
             Next
 
-            ' A null list skips everything and reports success; an empty list leaves the batch
-            ' text empty, and the exception ExecuteNonQuery raises for an empty CommandText is
-            ' caught here, so the method reports failure.
             Try
                 _connection.Open()
 
@@ -548,7 +545,7 @@ Public Class UserTypes
         Dim success = True
         Dim message As String = ""
 
-        If Not permissiongrants Is Nothing Then
+        If Not permissiongrants Is Nothing AndAlso permissiongrants.Count > 0 Then
             Dim sql As String = ""
             For Each permissiongrant As PermissionGrant In permissiongrants
                 ' Unlike the object, app and tab grants there are no per-entry parameters, so
@@ -687,7 +684,7 @@ Public Class UserTypes
 
         Dim commandParams As New Hashtable
 
-        If Not appgrants Is Nothing Then
+        If Not appgrants Is Nothing AndAlso appgrants.Count > 0 Then
             Dim count As Integer = 0
             Dim sql As String = ""
             For Each appgrant As AppGrant In appgrants
@@ -827,8 +824,7 @@ Public Class UserTypes
 
     ''' <summary>
     ''' Grants each listed tab with its order and hidden flag in one batch, skipping tabs this
-    ''' type already has; a null list reports success, and an empty one fails as described for
-    ''' InsertObjectGrants.
+    ''' type already has; a null or empty list reports success.
     ''' </summary>
     Public Function InsertTabGrants(ByVal usertypeID As Integer, ByVal tabgrants As List(Of TabGrant)) As ReturnItem
         Dim success = True
@@ -836,7 +832,7 @@ Public Class UserTypes
 
         Dim commandParams As New Hashtable
 
-        If Not tabgrants Is Nothing Then
+        If Not tabgrants Is Nothing AndAlso tabgrants.Count > 0 Then
             Dim count As Integer = 0
             Dim sql As String = ""
             For Each tabgrant As TabGrant In tabgrants

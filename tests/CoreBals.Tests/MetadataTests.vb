@@ -359,10 +359,10 @@ Public Class MetadataTests
         Dim coded As Criterias.FilterAssignment = read.First(Function(a) a.Field__Name = "code")
         Assert.Equal({"equals", "X", "G1", "And"}, {coded.CriteriaOperator__Name, coded.Value, coded.CriteriaFilterGroup__Name, coded.CriteriaFilterGroup__Condition})
         Assert.Equal(2, New CriteriaFilterAssignments(cs, 1).GetCriteriaFilterAssignments("*", "criteriaID=@c", New Hashtable From {{"@c", id}}).Rows.Count)
-        ' Replacing the filters: delete all, then insert; an empty list fails.
+        ' Replacing the filters: delete all, then insert; an empty list inserts nothing.
         Assert.True(c.DeleteAllFilters(id).Value)
+        Assert.True(c.InsertFilters(id, New List(Of Criterias.FilterAssignment)).Value)
         Assert.Empty(c.GetFilterAssignments(id))
-        Assert.False(c.InsertFilters(id, New List(Of Criterias.FilterAssignment)).Value)
         Assert.True(c.DeleteAllFilterGroups(id).Value)
 
         Dim loaded As New Criteria(id, cs, 1)
