@@ -246,15 +246,16 @@ Public Class AgentType
     ''' computed yet.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
     ' different optimized way to use translation
     ' that is only apply for some specific BO like PropertySearchTypeBO
     ' Need to see what is the best way to apply translation 
     ' for each BO
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
-        ' The cache check ignores translateToLanguageID: once a non-blank value is stored, later
-        ' calls return it for any language. If both the label and its translation are blank, every
-        ' call repeats the lookup.
-        If Len(Trim(_translatedLabel)) = 0 Then
+        ' Once a non-blank value is stored, later calls for the same language return it. If both
+        ' the label and its translation are blank, every call repeats the lookup.
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             ' Seeds the result with the plain label, which is returned when no translation exists
             ' for this ID.
             _translatedLabel = _label

@@ -220,15 +220,17 @@ End Property
 	''' Cache for GetTranslatedLabel; an empty value means it has not been filled yet.
 	''' </summary>
 	Private _translatedLabel As String = ""
+	Private _translatedLanguageID As Integer = 0
 	''' <summary>
-	''' The first call that produces a non-empty result fixes the value, and later calls return
-	''' it whatever language ID they pass. For example, if a call with language 2 finds a
-	''' translation, a later call with language 5 still returns the language 2 text.
+	''' The first call that produces a non-empty result stores the value, and later calls for the
+	''' same language ID return it. For example, if a call with language 2 finds a translation, a
+	''' later call with language 5 looks up the language 5 text.
 	''' </summary>
 	Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
 		' If the stored label is empty and no translation is found, the cache stays empty and
 		' the lookup runs again on every call.
-		If Len(Trim(_translatedLabel)) = 0 Then
+		If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+			_translatedLanguageID = translateToLanguageID
 			' The stored label is the fallback when the dictionary has no entry for this
 			' record.
 			_translatedLabel = _label

@@ -59,6 +59,7 @@ Public Class Button
     'Private Properties
     '------------------------------------------------
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
 
     '------------------------------------------------
     'Public Properties
@@ -386,9 +387,10 @@ Public Class Button
 	End Sub
     'GetTranslatedLabel
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
-        ' The translation is fetched once per instance: after a non-blank result is cached, later
-        ' calls return it whatever language ID they pass.
-        If Len(Trim(_translatedLabel)) = 0 Then
+        ' The translation is fetched once per language: after a non-blank result is cached, later
+        ' calls for the same language ID return it.
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             ' The untranslated label is the fallback, so with no translation row for this ID the
             ' method returns the plain label.
             _translatedLabel = _label

@@ -51,6 +51,7 @@ Public Class CallCenter
     'Private Properties
     '------------------------------------------------
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
 
     '------------------------------------------------
     'Public Properties
@@ -286,9 +287,9 @@ Public Class CallCenter
     End Sub
     'GetTranslatedLabel
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
-        ' Once a non-blank value is cached, later calls return it regardless of the language ID
-        ' passed.
-        If Len(Trim(_translatedLabel)) = 0 Then
+        ' Once a non-blank value is cached, later calls for the same language ID return it.
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             ' The untranslated label is the fallback when no translation exists for this record.
             _translatedLabel = _label
 

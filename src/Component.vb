@@ -36,6 +36,7 @@ Public Class Component
 	''' Caches the result of GetTranslatedLabel. It stays empty until that method is first called.
 	''' </summary>
 	Private _translatedLabel As String = ""
+	Private _translatedLanguageID As Integer = 0
 #End Region
 
 	Public ReadOnly Property ID() As Integer
@@ -199,11 +200,12 @@ Public Class Component
 	''' On the first call it starts from the untranslated label and asks Translations for the
 	''' "Component" entry of this ID in the given language. If an entry exists, its label replaces
 	''' the plain one. For example, a label "Pump" with no entry returns "Pump". Once the cache
-	''' holds text, later calls return it without a query, whatever language ID they pass.
+	''' holds text, later calls for the same language ID return it without a query.
 	''' </summary>
 	Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
 		' If _label is itself blank, the cache stays blank, so every call queries again.
-		If Len(Trim(_translatedLabel)) = 0 Then
+		If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+			_translatedLanguageID = translateToLanguageID
 			_translatedLabel = _label
 			Dim objectIDs As New List(Of Integer)
 			' The lookup takes a list of object IDs, so the single ID is wrapped in a one-item

@@ -52,6 +52,7 @@ Public Class DetailView
     ''' Cache for GetTranslatedLabel: an empty or blank value means no lookup has been done yet.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
 #Region "Properties"
     ReadOnly Property ID As Integer
         Get
@@ -321,13 +322,13 @@ Public Class DetailView
         End If
     End Sub
     ''' <summary>
-    ''' Computes the label once and then returns the cache. A later call with a different language
-    ''' ID gets the first call's result, because the cache is not keyed by language. If the stored
-    ''' label is blank and no translation exists, the cache stays blank and the lookup repeats on
+    ''' Computes the label once per language and then returns the cache. A later call with a
+    ''' different language ID looks the label up again. If the stored label is blank and no translation exists, the cache stays blank and the lookup repeats on
     ''' every call.
     ''' </summary>
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             ' The untranslated label is the fallback whenever the dictionary has no entry for this
             ' record.
             _translatedLabel = _label

@@ -48,6 +48,7 @@ Public Class Language
     ''' result yet.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
 
     Public ReadOnly Property ID As Integer
         Get
@@ -239,14 +240,15 @@ Public Class Language
     End Sub
 
     ''' <summary>
-    ''' The first non-blank result is cached for the life of the instance. Later calls return it
-    ''' whatever translateToLanguageID they pass, so a second call asking for another language still
-    ''' gets the first answer. When no translation exists for this record's ID, the result falls
+    ''' The first non-blank result is cached with its language. Later calls for the same
+    ''' translateToLanguageID return it, and a call asking for another language looks it up
+    ''' again. When no translation exists for this record's ID, the result falls
     ''' back to Label. If Label is also blank, the cache stays blank and the lookup runs again on
     ''' the next call.
     ''' </summary>
     Public Function GetTranslatedLabel(translateToLanguageID As Integer) As String
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             _translatedLabel = _label
             Dim myObjectIDs As New List(Of Integer)
             myObjectIDs.Add(_ID)

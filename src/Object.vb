@@ -391,7 +391,9 @@ Public Class [Object]
     ''' Caches filled on the first call of the translation methods below.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
     Private _translatedPluralLabel As String = ""
+    Private _translatedPluralLanguageID As Integer = 0
     Private _dictTranslationRecordIdLabel_Fields As Dictionary(Of Integer, Translations.TranslationLabel)
 
     ''' <summary>
@@ -480,13 +482,14 @@ Public Class [Object]
 
 
     ''' <summary>
-    ''' Returns the cached label once it is non-empty, so the language passed on the first
-    ''' successful call wins: a call with language 2 giving "X" makes a later call with language 3
-    ''' also return "X". If both label and translation are empty, the database is queried on every
+    ''' Returns the cached label once it is non-empty and was looked up for the same language: a
+    ''' call with language 2 giving "X" makes a later call with language 3 look its label up
+    ''' again. If both label and translation are empty, the database is queried on every
     ''' call.
     ''' </summary>
     Public Function GetTranslatedLabel(translateToLanguageID As Integer) As String
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             ' Falls back to the untranslated label when no translation row exists for this ID.
             _translatedLabel = _label
 
@@ -508,7 +511,8 @@ Public Class [Object]
     ''' two methods do not share the dictionary, so calling both makes two round trips.
     ''' </summary>
     Public Function GetTranslatedPluralLabel(translateToLanguageID As Integer) As String
-        If Len(Trim(_translatedPluralLabel)) = 0 Then
+        If Len(Trim(_translatedPluralLabel)) = 0 OrElse _translatedPluralLanguageID <> translateToLanguageID Then
+            _translatedPluralLanguageID = translateToLanguageID
             _translatedPluralLabel = _pluralLabel
             '//get the dictionary of translated labels
             Dim ids As List(Of Integer) = New List(Of Integer)()

@@ -404,10 +404,12 @@ Public Class ObjectAccessSetup
     ''' Cache for GetTranslatedLabel; empty means no label has been found yet.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
     'StartFeature:ObjectAccessSetup
     Public Function GetTranslatedLabel(translateToLanguageID As Integer) As String
         ' Trimmed length 0 covers both the initial empty cache and a label made only of spaces.
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             _translatedLabel = _label
 
             '//get the dictionary of translated labels

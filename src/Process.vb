@@ -327,15 +327,17 @@ Public Class Process
     ''' Caches the result of GetTranslatedLabel. A blank value means it has not been resolved yet.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
     ''' <summary>
-    ''' The first call that yields a non-blank label caches it. Later calls return the cache
-    ''' whatever translateToLanguageID they pass, so one instance serves one language. For example,
+    ''' The first call that yields a non-blank label caches it with its language. Later calls for
+    ''' the same translateToLanguageID return the cache; another language is looked up. For example,
     ''' if process 12 has a dictionary entry for 12, that entry's Label replaces the plain label and
     ''' is kept for later calls. When both the label and the translation are blank, the cache stays
     ''' empty and every call repeats the lookup.
     ''' </summary>
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Int32) As String
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             _translatedLabel = _label
             Dim ids As New List(Of Int32)
             ids.Add(_ID)

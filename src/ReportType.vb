@@ -216,14 +216,16 @@ Public Class ReportType
     ''' Cache shared by every GetTranslatedLabel call on this instance.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
     ''' <summary>
     ''' Looks up this type's ID among the "ReportType" translations for the given language, falling
-    ''' back to Label. The first non-blank result is cached and returned on later calls, whatever
-    ''' language they pass. If Label is blank and no translation exists, the cache stays empty and
+    ''' back to Label. The first non-blank result is cached and returned on later calls for the
+    ''' same language. If Label is blank and no translation exists, the cache stays empty and
     ''' the lookup repeats on the next call.
     ''' </summary>
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             _translatedLabel = _label
             Dim objectIDs As New List(Of Integer)
             objectIDs.Add(_ID)

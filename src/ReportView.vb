@@ -81,6 +81,7 @@ Public Class ReportView
     ''' returns it without querying again.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
 #End Region
 
 #Region "Properties"
@@ -483,12 +484,13 @@ Public Class ReportView
     ''' <summary>
     ''' Returns the label in the requested language, falling back to Label when no translation
     ''' exists for this ID. The result is stored in _translatedLabel. Once that holds non-blank
-    ''' text, every later call returns it without a query, whatever language ID is passed.
+    ''' text, every later call for the same language ID returns it without a query.
     ''' </summary>
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
         ' This checks for blank text, not Nothing: a result that is still empty or whitespace,
         ' such as an empty Label with no translation, makes the next call query again.
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             'do the initial assignment
             _translatedLabel = _label
 
@@ -502,7 +504,7 @@ Public Class ReportView
             Dim translationDictionary As Dictionary(Of Integer, Translations.TranslationLabel) = translations.GetTranslationDictionaryByObjectName(translateToLanguageID, "ReportView", myIDs)
             ' Example: with Label 'Sales', language 2 and the dictionary {5: 'Ventes'} for ID 5,
             ' the result is 'Ventes'. With no key 5 it stays 'Sales', and a later call for
-            ' language 3 still returns whichever was stored.
+            ' language 3 looks the label up again.
             If translationDictionary.ContainsKey(_ID) Then _translatedLabel = translationDictionary.Item(_ID).Label
 
         End If

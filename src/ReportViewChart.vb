@@ -59,6 +59,7 @@ Public Class ReportViewChart
     ''' Holds the result of the first GetTranslatedLabel call that produced non-blank text.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
 #End Region
 
 #Region "Properties"
@@ -307,12 +308,13 @@ Public Class ReportViewChart
     ''' <summary>
     ''' Works like the report view method but passes 'ReportViewChart' as the object name. It
     ''' returns the translation for this chart's ID in the given language, or else Label. The first
-    ''' non-blank result is kept and returned on all later calls, regardless of language.
+    ''' non-blank result is kept and returned on later calls for the same language.
     ''' </summary>
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
         ' An empty or whitespace stored value counts as not yet loaded, so an empty Label with no
         ' translation causes a fresh query on each call.
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             'do the initial assignment
             _translatedLabel = _label
 

@@ -47,6 +47,7 @@ Public Class UserType
     ''' clears it once it is set.
     ''' </summary>
     Private _translatedLabel As String = ""
+    Private _translatedLanguageID As Integer = 0
 
 #End Region
 
@@ -269,15 +270,16 @@ Public Class UserType
 #Region "Public Methods"
 
     ''' <summary>
-    ''' Once a translation is cached, later calls return it whatever language ID they pass, so the
-    ''' first call's language holds for the life of the object. For example, a call with language 2
-    ''' and then one with language 5 both return the language-2 label.
+    ''' Once a translation is cached, later calls for the same language ID return it. For example,
+    ''' a call with language 2 and then one with language 5 return the language-2 and then the
+    ''' language-5 label.
     ''' </summary>
     Public Function GetTranslatedLabel(translateToLanguageID As Integer) As String
 
         ' A cached value that is blank after Trim counts as missing, so a blank result is looked
         ' up again on every call.
-        If Len(Trim(_translatedLabel)) = 0 Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
+            _translatedLanguageID = translateToLanguageID
             ' Seeds the cache with the stored label so that it is returned when the dictionary has
             ' no entry for this ID.
             _translatedLabel = _label
