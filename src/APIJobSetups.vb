@@ -128,16 +128,19 @@ Public Class APIJobSetups
         ' match, callers treat 0 as not found.
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select id as myid From vwAPIJobSetup Where guID=@guID;"
+            Dim datatable As New DataTable
             _connection.Open()
+            Try
             Dim command As New SqlClient.SqlCommand(sql, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@guID", guID)
-            Dim datatable As New DataTable
             Dim dataadapter As New SqlClient.SqlDataAdapter
             dataadapter.SelectCommand = command
             dataadapter.Fill(datatable)
+            Finally
             _connection.Close()
+            End Try
             If datatable.Rows.Count > 0 Then
                 ' If the view holds more than one row for the GUID, only the first row's id is
                 ' returned.
@@ -160,17 +163,20 @@ Public Class APIJobSetups
         ' name finds no duplicate. For an unsaved setup, pass an ID that no stored row has,
         ' such as 0, so every row with that name counts.
         Dim sql As String = "Select * From vwAPIJobSetup Where id<>@id And name=@name;"
+        Dim datatable As New DataTable
         _connection.Open()
+        Try
         Dim command As New SqlClient.SqlCommand(sql, _connection)
         command.CommandTimeout = _sqlCommandTimeout
         command.Parameters.Clear()
         command.Parameters.AddWithValue("@id", id)
         command.Parameters.AddWithValue("@name", name)
-        Dim datatable As New DataTable
         Dim dataadapter As New SqlClient.SqlDataAdapter
         dataadapter.SelectCommand = command
         dataadapter.Fill(datatable)
+        Finally
         _connection.Close()
+        End Try
         Return datatable
     End Function
 

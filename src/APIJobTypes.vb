@@ -98,16 +98,19 @@ Public Class APIJobTypes
 	Public Function GetIdByGuID(ByVal guID As String) As Integer
 		If Len(Trim(guID)) > 0 Then
 			Dim sql As String = "Select id as myid From vwAPIJobType Where guID=@guID;"
+			Dim dt As New DataTable
 			_connection.Open()
+			Try
 			Dim command As New SqlClient.SqlCommand(sql, _connection)
 			command.CommandTimeout = _sqlCommandTimeout
 			command.Parameters.Clear()
 			command.Parameters.AddWithValue("@guID", guID)
-			Dim dt As New DataTable
 			Dim da As New SqlClient.SqlDataAdapter
 			da.SelectCommand = command
 			da.Fill(dt)
+			Finally
 			_connection.Close()
+			End Try
 			If dt.Rows.Count > 0 Then
 				' If several rows share the GUID, only the first one returned is used.
 				Return dt.Rows(0)("myid")
@@ -123,17 +126,20 @@ Public Class APIJobTypes
 ''' </summary>
 Public Function GetDuplicateAPIJobTypes(ByVal id As Integer, ByVal name As String) As DataTable
 	Dim sql As String = "Select * From vwAPIJobType Where id<>@id And name=@name;"
+	Dim dt As New DataTable
 	_connection.Open()
+	Try
 	Dim command As New SqlClient.SqlCommand(sql, _connection)
 	command.CommandTimeout = _sqlCommandTimeout
 	command.Parameters.Clear()
 	command.Parameters.AddWithValue("@id", id)
 	command.Parameters.AddWithValue("@name", name)
-	Dim dt As New DataTable
 	Dim da As New SqlClient.SqlDataAdapter
 	da.SelectCommand = command
 	da.Fill(dt)
+	Finally
 	_connection.Close()
+	End Try
 	Return dt
 End Function
 
@@ -147,7 +153,9 @@ End Function
 		' needs it afterwards.
 		Dim apiJobTypeObjectID As Integer = objects.GetIdByName("APIJobType")
 		Dim sql As String = "Insert Into [APIJobType] (name,[description],ownerID,createdByID,lastModifiedByID,label,sourceObjectID,destinationObjectName,destinationObjectExternalFieldName) Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@label,@sourceObjectID,@destinationObjectName,@destinationObjectExternalFieldName);"
+		Dim id As Integer = 0
 		_connection.Open()
+		Try
 		Dim command As New SqlClient.SqlCommand(sql, _connection)
 		command.CommandTimeout = _sqlCommandTimeout
 		command.Parameters.Clear()
@@ -168,8 +176,10 @@ End Function
 		' Adding SELECT SCOPE_IDENTITY to the same batch returns the identity created by this
 		' insert in this scope, which ExecuteScalar reads as the new ID.
 		command.CommandText &= "Select SCOPE_IDENTITY();"
-		Dim id As Integer = command.ExecuteScalar()
+		id = command.ExecuteScalar()
+		Finally
 		_connection.Close()
+		End Try
 		' Field values are read back after the connection is closed and passed to history with
 		' Nothing as the earlier snapshot, because the record did not exist before.
 		Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(apiJobTypeObjectID, id)
@@ -192,6 +202,7 @@ End Function
 		Dim originalObject As List(Of Objects.RecordObjectData) = objects.GetRecordObjectData(apiJobTypeObjectID, apiJobType.ID)
 		Dim sql As String = "Update [APIJobType] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,sourceObjectID=@sourceObjectID,destinationObjectName=@destinationObjectName,destinationObjectExternalFieldName=@destinationObjectExternalFieldName,isActive=@isActive Where ID=@ID;"
 		_connection.Open()
+		Try
 		Dim command As New SqlClient.SqlCommand(sql, _connection)
 		command.CommandTimeout = _sqlCommandTimeout
 		command.Parameters.Clear()
@@ -213,7 +224,9 @@ End Function
 		' The Boolean is turned into 1 or 0 for the column.
 		command.Parameters.AddWithValue("@isActive", IIf(apiJobType.IsActive = True, 1, 0))
 		command.ExecuteNonQuery()
+		Finally
 		_connection.Close()
+		End Try
 		Dim recordFieldValues As List(Of Objects.RecordFieldValue) = objects.GetRecordFieldValue(apiJobTypeObjectID, apiJobType.ID)
 		Dim returnitem1 As ReturnItem = objects.InsertObjectRecordFieldHistories(recordFieldValues, originalObject)
 		' Reports success whenever ID is above 0, without checking how many rows the update

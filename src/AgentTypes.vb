@@ -116,16 +116,19 @@ Public Class AgentTypes
     Public Function GetIdByGuID(ByVal guID As String) As Integer
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select id as myid From vwAgentType Where guID=@guID;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sql, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@guID", guID)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 ' If several rows share the guID, only the first is used.
@@ -144,17 +147,20 @@ Public Class AgentTypes
     Public Function GetDuplicateAgentTypes(ByVal id As Integer, ByVal name As String) As DataTable
 		Dim sql As String
         sql = "Select * From vwAgentType Where id<>@id And name=@name;"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", id)
         cmd.Parameters.AddWithValue("@name", name)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function

@@ -342,7 +342,10 @@ Public Class Announcements
 		' Unlike the insert, this sets isActive and lastModifiedDate, and leaves createdByID
 		' unchanged.
 		Dim strSQL As String = "Update [Announcement] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,[order]=@order,category=@category,startdate=@startdate,enddate=@enddate,ispublic=@ispublic,isActive=@isActive Where ID=@ID;"
+		Dim iID As Integer = 0
+		Dim validationItem As ReturnItem = Nothing
 		_connection.Open()
+		Try
 		Dim cmd As SqlCommand = New SqlCommand(strSQL, _connection)
 		cmd.CommandTimeout = _sqlCommandTimeout
 		cmd.Parameters.Clear()
@@ -371,15 +374,16 @@ Public Class Announcements
 		' Converted to 1 or 0 here, while the insert passes the Boolean itself.
 		cmd.Parameters.AddWithValue("@ispublic",IIf(announcement.IsPublic, 1, 0))
 		cmd.Parameters.AddWithValue("@isActive", IIf(announcement.IsActive, 1, 0))
-		Dim iID As Integer = 0
-		Dim validationItem As ReturnItem = ValidateAnnouncement(announcement, Objects.ActionEvents.Update)
+		validationItem = ValidateAnnouncement(announcement, Objects.ActionEvents.Update)
 		' iID is set only when validation passes, so a rejected update returns 0 and False
 		' even though the record exists.
 		If validationItem.GetMessages.Count = 0 Then
 			iID = announcement.ID
 			cmd.ExecuteNonQuery()
 		End If
+		Finally
 		_connection.Close()
+		End Try
 
 		Call objectsBal.EvaluateTransactionProcess(transactionID, tableID, announcement.ID, transactionDatasets)
 		Dim recordfieldvalues As List(Of Objects.RecordFieldValue) = objectsBal.GetRecordFieldValue(tableID, iID)

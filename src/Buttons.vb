@@ -172,18 +172,21 @@ Public Class Buttons
             ' below.
             str = "Select id as myid From vwButton Where guID=@guID;"
 
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cmd As SqlClient.SqlCommand
             cmd = New SqlClient.SqlCommand(str, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@guID", guID)
 
-            Dim dt As New DataTable
             Dim adapter = New SqlClient.SqlDataAdapter
             adapter.SelectCommand = cmd
             adapter.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
 
             ' A guID with no match also gives 0, so 0 always means not found; if several rows
             ' share a guID, the first row wins.
@@ -207,19 +210,22 @@ Public Class Buttons
         ' it, so a record being edited without renaming does not count as its own duplicate.
         str = "Select * From vwButton Where id<>@id And name=@name;"
 
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As SqlClient.SqlCommand
         cmd = New SqlClient.SqlCommand(str, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", id)
         cmd.Parameters.AddWithValue("@name", name)
-        Dim dt As New DataTable
         Dim adapter = New SqlClient.SqlDataAdapter
         adapter.SelectCommand = cmd
         adapter.Fill(dt)
         ' An empty table means no other record has this name.
+        Finally
         _connection.Close()
+        End Try
         Return dt
 
     End Function
@@ -247,6 +253,7 @@ Public Class Buttons
         "(@name,@description,@ownerID,@createdByID,@lastModifiedByID,@label,@objectID,@type,@url,@javascript);"
 
         _connection.Open()
+        Try
         cmd = New SqlClient.SqlCommand(str, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -276,7 +283,9 @@ Public Class Buttons
         ' by this insert (e.g. 57) and not one from another scope.
         cmd.CommandText &= "Select SCOPE_IDENTITY();"
         objectID = cmd.ExecuteScalar
+        Finally
         _connection.Close()
+        End Try
 
         ' Field values are read back after the insert has run and the connection is closed, so the
         ' history gets what the database stored.

@@ -104,16 +104,19 @@ Public Class CallCenters
         ' unmatched guID does.
         If Len(Trim(guID)) > 0 Then
             Dim strSQL As String = "Select id as myid From vwCallCenter Where guID=@guID;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim command As New SqlCommand(strSQL, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@guID", guID)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = command
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return CType(dt.Rows(0)("myid"), Integer)
             End If
@@ -127,17 +130,20 @@ Public Class CallCenters
         ' The id<>@id condition keeps a record from matching itself when it is checked during an
         ' update. With id 0 for a new record, every row with that name is returned.
         Dim strSQL As String = "Select * From vwCallCenter Where id<>@id And name=@name;"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim command As New SqlCommand(strSQL, _connection)
         command.CommandTimeout = _sqlCommandTimeout
         command.Parameters.Clear()
         command.Parameters.AddWithValue("@id", id)
         command.Parameters.AddWithValue("@name", name)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = command
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return dt
     End Function
 
@@ -145,16 +151,19 @@ Public Class CallCenters
         ' Returns every product-assignment row from the view for one call center; an ID with no
         ' assignments yields an empty table, not Nothing.
         Dim strSQL As String = "Select xyz.* From vwCallCenterProductAssignment xyz Where callcenterID=@callcenterID;"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim command As New SqlCommand(strSQL, _connection)
         command.CommandTimeout = _sqlCommandTimeout
         command.Parameters.Clear()
         command.Parameters.AddWithValue("@callcenterID", callcenterID)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = command
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return dt
     End Function
 
@@ -193,7 +202,10 @@ Public Class CallCenters
 
         Dim strSQL As String = "Insert Into [CallCenter] (name,label,[description],ownerID,createdByID,lastModifiedByID,code) Values (@name,@label,@description,@ownerID,@createdByID,@lastModifiedByID,@code);"
 
+        Dim ID As Integer = 0
+        Dim ri As ReturnItem = Nothing
         _connection.Open()
+        Try
         Dim command As New SqlCommand(strSQL, _connection)
         command.CommandTimeout = _sqlCommandTimeout
         command.Parameters.Clear()
@@ -209,16 +221,17 @@ Public Class CallCenters
         ' created by this Insert. For example, if the new row gets ID 42, ExecuteScalar returns 42
         ' and CInt converts it to an Integer.
         command.CommandText &= "Select SCOPE_IDENTITY();"
-        Dim ID As Integer = 0
         ' Validation runs after the connection is opened but before anything is written. Any
         ' message at all blocks the insert.
-        Dim ri As ReturnItem = ValidateCallCenter(callcenter, Objects.ActionEvents.Insert)
+        ri = ValidateCallCenter(callcenter, Objects.ActionEvents.Insert)
         If ri.GetMessages.Count = 0 Then
             ' Only here does ID become non-zero. If validation produced one message, ID stays 0
             ' and the final ReturnItem reports failure.
             ID = CInt(command.ExecuteScalar())
         End If
+        Finally
         _connection.Close()
+        End Try
 
         Dim ri1 As ReturnItem
         ' The transaction is evaluated whether or not the insert ran, so its messages are merged

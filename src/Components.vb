@@ -104,16 +104,19 @@ Public Class Components
 	Public Function GetIdByGuID(ByVal guID As String) As Integer
 		If Len(Trim(guID)) > 0 Then
 			Dim sql As String = "Select id as myid From vwComponent Where guID=@guID;"
+			Dim dt As New DataTable
 			_connection.Open()
+			Try
 			Dim oSqlCommand As New SqlClient.SqlCommand(sql, _connection)
 			oSqlCommand.CommandTimeout = _sqlCommandTimeout
 			oSqlCommand.Parameters.Clear()
 			oSqlCommand.Parameters.AddWithValue("@guID", guID)
-			Dim dt As New DataTable
 			Dim da As New SqlClient.SqlDataAdapter
 			da.SelectCommand = oSqlCommand
 			da.Fill(dt)
+			Finally
 			_connection.Close()
+			End Try
 			If dt.Rows.Count > 0 Then
 				Return CType(dt.Rows(0).Item("myid"), Integer)
 			End If
@@ -128,16 +131,19 @@ Public Class Components
 	Public Function GetIdByName(ByVal name As String) As Integer
 		If Len(Trim(name)) > 0 Then
 			Dim sql As String = "Select id as myid From vwComponent Where name=@name;"
+			Dim dt As New DataTable
 			_connection.Open()
+			Try
 			Dim oSqlCommand As New SqlClient.SqlCommand(sql, _connection)
 			oSqlCommand.CommandTimeout = _sqlCommandTimeout
 			oSqlCommand.Parameters.Clear()
 			oSqlCommand.Parameters.AddWithValue("@name", name)
-			Dim dt As New DataTable
 			Dim da As New SqlClient.SqlDataAdapter
 			da.SelectCommand = oSqlCommand
 			da.Fill(dt)
+			Finally
 			_connection.Close()
+			End Try
 			If dt.Rows.Count > 0 Then
 				Return CType(dt.Rows(0).Item("myid"), Integer)
 			End If
@@ -151,17 +157,20 @@ Public Class Components
 	''' </summary>
 	Public Function GetDuplicateComponents(ByVal id As Integer, ByVal name As String) As DataTable
 		Dim sql As String = "Select * From vwComponent Where id<>@id And name=@name;"
+		Dim dt As New DataTable
 		_connection.Open()
+		Try
 		Dim oSqlCommand As New SqlClient.SqlCommand(sql, _connection)
 		oSqlCommand.CommandTimeout = _sqlCommandTimeout
 		oSqlCommand.Parameters.Clear()
 		oSqlCommand.Parameters.AddWithValue("@id", id)
 		oSqlCommand.Parameters.AddWithValue("@name", name)
-		Dim dt As New DataTable
 		Dim da As New SqlClient.SqlDataAdapter
 		da.SelectCommand = oSqlCommand
 		da.Fill(dt)
+		Finally
 		_connection.Close()
+		End Try
 		Return dt
 	End Function
 
@@ -175,7 +184,9 @@ Public Class Components
 
 		Dim sql As String = "Insert Into [Component] (name,[description],ownerID,createdByID,lastModifiedByID,label)" & _
 			" Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@label);"
+		Dim iID As Integer = 0
 		_connection.Open()
+		Try
 		Dim oSqlCommand As New SqlClient.SqlCommand(sql, _connection)
 		oSqlCommand.CommandTimeout = _sqlCommandTimeout
 		oSqlCommand.Parameters.Clear()
@@ -188,8 +199,10 @@ Public Class Components
 		' SCOPE_IDENTITY in the same batch returns the identity created by this insert, not one
 		' created by a trigger.
 		oSqlCommand.CommandText &= "Select SCOPE_IDENTITY();"
-		Dim iID As Integer = CInt(oSqlCommand.ExecuteScalar())
+		iID = CInt(oSqlCommand.ExecuteScalar())
+		Finally
 		_connection.Close()
+		End Try
 
 		' The stored values are read back after the insert. Nothing is passed as the previous
 		' values because the record had none.
@@ -209,6 +222,7 @@ Public Class Components
 
 		Dim sql As String = "Update [Component] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,label=@label,isActive=@isActive Where ID=@ID;"
 		_connection.Open()
+		Try
 		Dim oSqlCommand As New SqlClient.SqlCommand(sql, _connection)
 		oSqlCommand.CommandTimeout = _sqlCommandTimeout
 		oSqlCommand.Parameters.Clear()
@@ -223,7 +237,9 @@ Public Class Components
 		' IIf returns an Object holding 1 or 0 for the isActive column.
 		oSqlCommand.Parameters.AddWithValue("@isActive", IIf(component.IsActive, 1, 0))
 		oSqlCommand.ExecuteNonQuery()
+		Finally
 		_connection.Close()
+		End Try
 
 		Dim fieldHistories As List(Of Objects.RecordFieldValue) = oObjects.GetRecordFieldValue(objectID, component.ID)
 		Dim riRecordFieldHistories As ReturnItem = oObjects.InsertObjectRecordFieldHistories(fieldHistories, oldRecordFieldValues)

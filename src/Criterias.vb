@@ -354,16 +354,19 @@ Inherits BaseBal
     Public Function GetIdByGuID(ByVal guID As String) As Integer
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select id as myid From vwCriteria Where guID=@guID;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim sqlComm As New SqlCommand(sql, _connection)
             sqlComm.CommandTimeout = _sqlCommandTimeout
             sqlComm.Parameters.Clear()
             sqlComm.Parameters.AddWithValue("@guID", guID)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = sqlComm
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 ' The column value is converted to the Integer return type on return.
@@ -380,17 +383,20 @@ Inherits BaseBal
     Public Function GetDuplicateCriterias(ByVal id As Integer,
                                           ByVal name As String) As DataTable
         Dim sql As String = "Select * From vwCriteria Where id<>@id And name=@name;"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim sqlComm As New SqlCommand(sql, _connection)
         sqlComm.CommandTimeout = _sqlCommandTimeout
         sqlComm.Parameters.Clear()
         sqlComm.Parameters.AddWithValue("@id", id)
         sqlComm.Parameters.AddWithValue("@name", name)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = sqlComm
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function
@@ -809,6 +815,7 @@ Inherits BaseBal
 
         Dim sql As String = "Insert Into [Criteria] (name,[description],ownerID,createdByID,lastModifiedByID,objectID,condition) Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@objectID,@condition);"
         _connection.Open()
+        Try
         Dim sqlComm As New SqlCommand(sql, _connection)
         sqlComm.CommandTimeout = _sqlCommandTimeout
         sqlComm.Parameters.Clear()
@@ -829,7 +836,9 @@ Inherits BaseBal
 
         ' ExecuteScalar returns the identity as an Object, which is converted here to Integer.
         criteriaID = sqlComm.ExecuteScalar
+        Finally
         _connection.Close()
+        End Try
 
         Dim objRecordFieldValues As List(Of Objects.RecordFieldValue) = objectBal.GetRecordFieldValue(objectID, criteriaID)
         ' Nothing for the previous data, since a new record has no earlier values to compare with.

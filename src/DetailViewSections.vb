@@ -116,6 +116,7 @@ Public Class DetailViewSections
             ' The alias myid is the column name read back below.
             sql = "Select id as myid From vwDetailViewSection Where guID=@guID;"
             _connection.Open()
+            Try
             cmd = New SqlCommand(sql, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
             cmd.Parameters.Clear()
@@ -124,7 +125,9 @@ Public Class DetailViewSections
             da = New SqlDataAdapter
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 ' Only the first row is read if more than one row shares the guID.
                 Return dt.Rows(0).Item("myid")
@@ -149,6 +152,7 @@ Public Class DetailViewSections
         Dim dt As DataTable
         sql = "Select * From vwDetailViewSection Where id<>@id And name=@name;"
         _connection.Open()
+        Try
         cmd = New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
@@ -158,7 +162,9 @@ Public Class DetailViewSections
         da = New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
 

@@ -149,18 +149,21 @@ Public Class DetailViews
         If objectID > 0 Then
 
             Dim _query As String = "Select Top 1 id as myid From vwDetailView Where objectID=@objectID And isActive=1;"
+            Dim _table As New DataTable
             Me._connection.Open()
+            Try
 
             Dim _sqlCommand As New SqlCommand(_query, Me._connection)
             _sqlCommand.CommandTimeout = Me._sqlCommandTimeout
             _sqlCommand.Parameters.Clear()
             _sqlCommand.Parameters.AddWithValue("@objectID", objectID)
 
-            Dim _table As New DataTable
             Dim sqlAdapter As New SqlDataAdapter()
             sqlAdapter.SelectCommand = _sqlCommand
             sqlAdapter.Fill(_table)
+            Finally
             Me._connection.Close()
+            End Try
 
             If _table.Rows.Count > 0 Then
                 Return _table.Rows(0)("myid")
@@ -180,7 +183,9 @@ Public Class DetailViews
         If componentID > 0 And Len(Trim(objectName)) > 0 Then
 
             Dim _query As String = "Select id as myid From vwDetailView Where componentID=@componentID And object__Name=@objectName;"
+            Dim _table As New DataTable
             Me._connection.Open()
+            Try
 
             Dim _sqlCommand As New SqlCommand(_query, Me._connection)
             _sqlCommand.CommandTimeout = Me._sqlCommandTimeout
@@ -188,11 +193,12 @@ Public Class DetailViews
             _sqlCommand.Parameters.AddWithValue("@componentID", componentID)
             _sqlCommand.Parameters.AddWithValue("@objectName", objectName)
 
-            Dim _table As New DataTable
             Dim sqlAdapter As New SqlDataAdapter()
             sqlAdapter.SelectCommand = _sqlCommand
             sqlAdapter.Fill(_table)
+            Finally
             Me._connection.Close()
+            End Try
 
             If _table.Rows.Count > 0 Then
                 Return New DetailView(_table.Rows(0)("myid"), Me._connectionString, Me._currentuserID)
@@ -206,7 +212,9 @@ Public Class DetailViews
     Public Function GetDuplicateDetailViews(ByVal id As Integer, ByVal objectID As String, ByVal name As String) As DataTable
 
         Dim _query As String = "Select * From vwDetailView Where id<>@id And objectID=@objectID And name=@name;"
+        Dim _table As New DataTable
         Me._connection.Open()
+        Try
 
         Dim _sqlCommand As New SqlCommand(_query, Me._connection)
         _sqlCommand.CommandTimeout = Me._sqlCommandTimeout
@@ -215,11 +223,12 @@ Public Class DetailViews
         _sqlCommand.Parameters.AddWithValue("@objectID", objectID)
         _sqlCommand.Parameters.AddWithValue("@name", name)
 
-        Dim _table As New DataTable
         Dim sqlAdapter As New SqlDataAdapter()
         sqlAdapter.SelectCommand = _sqlCommand
         sqlAdapter.Fill(_table)
+        Finally
         Me._connection.Close()
+        End Try
 
         Return _table
     End Function
@@ -227,7 +236,9 @@ Public Class DetailViews
 
         Dim _query As String = "Select xyz.* From vwDetailViewSection xyz Where xyz.detailViewID=@detailViewID And xyz.isActive In (@isActive) " & _
                                 "Order By [order];"
+        Dim _table As New DataTable
         Me._connection.Open()
+        Try
 
         Dim _sqlCommand As New SqlCommand(_query, Me._connection)
         _sqlCommand.CommandTimeout = Me._sqlCommandTimeout
@@ -235,11 +246,12 @@ Public Class DetailViews
         _sqlCommand.Parameters.AddWithValue("@detailViewID", detailViewID)
         _sqlCommand.Parameters.AddWithValue("@isActive", Statuses.Active)
 
-        Dim _table As New DataTable
         Dim sqlAdapter As New SqlDataAdapter()
         sqlAdapter.SelectCommand = _sqlCommand
         sqlAdapter.Fill(_table)
+        Finally
         Me._connection.Close()
+        End Try
 
         Return _table
     End Function

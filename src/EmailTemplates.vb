@@ -114,6 +114,7 @@ Public Class EmailTemplates
 
 			Dim strSQL As String = "Select id as myid From vwEmailTemplate Where guID=@guID;"
 			_connection.Open()
+			Try
 			cmd = New SqlCommand(strSQL, _connection)
 			cmd.CommandTimeout = _sqlCommandTimeout
 			cmd.Parameters.Clear()
@@ -122,7 +123,9 @@ Public Class EmailTemplates
 			adapt = New SqlDataAdapter
 			adapt.SelectCommand = cmd
 			adapt.Fill(dt)
+			Finally
 			_connection.Close()
+			End Try
 
 			' Reads the id through the "myid" alias set in the query. Only the first row is
 			' used if several match.
@@ -140,6 +143,7 @@ Public Class EmailTemplates
 		Dim dt As DataTable
 
 		_connection.Open()
+		Try
 		cmd = New SqlCommand(strSQL, _connection)
 		cmd.CommandTimeout = _sqlCommandTimeout
 		cmd.Parameters.Clear()
@@ -150,7 +154,9 @@ Public Class EmailTemplates
 		adapt = New SqlDataAdapter
 		adapt.SelectCommand = cmd
 		adapt.Fill(dt)
+		Finally
 		_connection.Close()
+		End Try
 
 		Return dt
 	End Function
@@ -197,7 +203,9 @@ Public Class EmailTemplates
 		Dim strSQL As String = "Insert Into [EmailTemplate] (name,[description],ownerID,createdByID,lastModifiedByID,subject,body,isHTMLBody,isSystem) Values (@name,@description,@ownerID,@createdByID,@lastModifiedByID,@subject,@body,@isHTMLBody,@isSystem);"
 		Dim thisID As Integer
 
+		Dim SaveReturnItem As ReturnItem = Nothing
 		_connection.Open()
+		Try
 		Dim cmd As New SqlCommand(strSQL, _connection)
 		cmd.CommandTimeout = _sqlCommandTimeout
 		cmd.Parameters.Clear()
@@ -218,9 +226,11 @@ Public Class EmailTemplates
 
 		' Validation runs while the connection is open but before any write. If it returns any
 		' message, the insert is skipped and thisID stays 0.
-		Dim SaveReturnItem As ReturnItem = ValidateEmailTemplate(emailtemplate, Objects.ActionEvents.Insert)
+		SaveReturnItem = ValidateEmailTemplate(emailtemplate, Objects.ActionEvents.Insert)
 		If SaveReturnItem.GetMessages.Count = 0 Then thisID = cmd.ExecuteScalar
+		Finally
 		_connection.Close()
+		End Try
 
 		'Update transaction process
 		Dim EvaluateReturnItem As ReturnItem = objObjects.EvaluateTransactionProcess(transactionID, objectID, thisID, processdataset)
@@ -249,7 +259,10 @@ Public Class EmailTemplates
 
 		Dim strSQL As String = "Update [EmailTemplate] Set name=@name,[description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,subject=@subject,body=@body,isHTMLBody=@isHTMLBody,isSystem=@isSystem,isActive=@isActive Where ID=@ID;"
 
+		Dim thisID As Integer = 0
+		Dim SaveReturnItem As ReturnItem = Nothing
 		_connection.Open()
+		Try
 		Dim cmd As New SqlCommand(strSQL, _connection)
 		cmd.CommandTimeout = _sqlCommandTimeout
 		cmd.Parameters.Clear()
@@ -269,16 +282,17 @@ Public Class EmailTemplates
 		cmd.Parameters.AddWithValue("@isHTMLBody", IIf(emailtemplate.IsHTMLBody, 1, 0))
 		cmd.Parameters.AddWithValue("@isSystem", IIf(emailtemplate.IsSystem, 1, 0))
 		cmd.Parameters.AddWithValue("@isActive", IIf(emailtemplate.IsActive, 1, 0))
-		Dim thisID As Integer = 0
 
-		Dim SaveReturnItem As ReturnItem = ValidateEmailTemplate(emailtemplate, Objects.ActionEvents.Update)
+		SaveReturnItem = ValidateEmailTemplate(emailtemplate, Objects.ActionEvents.Update)
 		' The update runs only when validation returned no messages. thisID is set to the
 		' template's ID only in that case, so it also serves as the success flag.
 		If SaveReturnItem.GetMessages.Count = 0 Then
 			thisID = emailtemplate.ID
 			cmd.ExecuteNonQuery()
 		End If
+		Finally
 		_connection.Close()
+		End Try
 
 		'Update transaction process
 		Dim EvaluateReturnItem As ReturnItem = objObjects.EvaluateTransactionProcess(transactionID, objectID, emailtemplate.ID, processdataset)

@@ -103,16 +103,19 @@ Public Class FieldUpdates
 		' return 0.
 		If Len(Trim(guID)) > 0 Then
 			Dim sql As String = "Select id as myid From vwFieldUpdate Where guID=@guID;"
+			Dim data As New DataTable
 			_connection.Open()
+			Try
 			Dim command As New SqlCommand(sql, _connection)
 			command.CommandTimeout = _sqlCommandTimeout
 			command.Parameters.Clear()
 			command.Parameters.AddWithValue("@guID", guID)
-			Dim data As New DataTable
 			Dim adapter As New SqlDataAdapter
 			adapter.SelectCommand = command
 			adapter.Fill(data)
+			Finally
 			_connection.Close()
+			End Try
 			If data.Rows.Count > 0 Then
 				' The id is read through its myid alias and converted to Integer on return.
 				Return data.Rows(0)("myid")
@@ -133,12 +136,17 @@ Public Class FieldUpdates
 		' name finds no duplicate. An id that no row has, for example 0, makes every row with
 		' the same objectID and name count.
 		Dim sql As String = "Select * From vwFieldUpdate Where id<>@id And objectID=@objectID And name=@name;"
+		Dim data As New DataTable
 		_connection.Open() : Dim command As New SqlCommand(sql, _connection) : command.CommandTimeout = _sqlCommandTimeout
+		Try
 		command.Parameters.Clear()
 		command.Parameters.AddWithValue("@id", id)
 		command.Parameters.AddWithValue("@objectID", objectID)
 		command.Parameters.AddWithValue("@name", name)
-		Dim data As New DataTable : Dim adapter As New SqlDataAdapter : adapter.SelectCommand = command : adapter.Fill(data) : _connection.Close()
+		Dim adapter As New SqlDataAdapter : adapter.SelectCommand = command : adapter.Fill(data)
+		Finally
+		_connection.Close()
+		End Try
 		Return data
 	End Function
 
@@ -250,13 +258,17 @@ Public Class FieldUpdates
 	End Function
 	Public Function DeleteFieldUpdate(ByVal fieldupdateID As Integer) As Libraries.ReturnItem
 		Dim sql As String = "spDeleteFieldUpdate"
+		Dim returnvalue As Integer = 0
 		_connection.Open() : Dim command As New SqlCommand(sql, _connection) : command.CommandTimeout = _sqlCommandTimeout
+		Try
 		command.CommandType = CommandType.StoredProcedure
 		command.Parameters.Clear()
 		command.Parameters.AddWithValue("@fieldupdateID", fieldupdateID)
 		command.Parameters.AddWithValue("@userID", _currentuserID)
-		Dim returnvalue As Integer = command.ExecuteScalar
+		returnvalue = command.ExecuteScalar
+		Finally
 		_connection.Close()
+		End Try
 		Return New Libraries.ReturnItem(returnvalue > 0, "", returnvalue)
 	End Function
 

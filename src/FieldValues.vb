@@ -149,16 +149,19 @@ Public Class FieldValues
     Public Function GetIdByGuID(ByVal guID As String) As Int32
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select id as myid From vwFieldValue Where guID=@guID;"
+            Dim dt As DataTable = New DataTable()
             _connection.Open()
+            Try
             Dim cmd As SqlCommand = New SqlCommand(sql, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@guID", guID)
-            Dim dt As DataTable = New DataTable()
             Dim da As SqlDataAdapter = New SqlDataAdapter()
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 Return dt.Rows(0)("myid")
@@ -173,17 +176,20 @@ Public Class FieldValues
     ''' </summary>
     Public Function GetDuplicateFieldValues(ByVal id As Integer, ByVal name As String) As DataTable
         Dim sql As String = "Select * From vwFieldValue Where id<>@id And name=@name;"
+        Dim dt As DataTable = New DataTable()
         _connection.Open()
+        Try
         Dim cmd As SqlCommand = New SqlCommand(sql, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", id)
         cmd.Parameters.AddWithValue("@name", name)
-        Dim dt As DataTable = New DataTable()
         Dim da As SqlDataAdapter = New SqlDataAdapter()
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function

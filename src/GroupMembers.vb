@@ -124,16 +124,19 @@ Public Class GroupMembers
     Public Function GetMemberGroupIdByGuID(ByVal guID As String) As Int32
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select MemberGroupID as myid From vwGroupMember Where guID=@guID;"
+            Dim dt As DataTable = New DataTable()
             _connection.Open()
+            Try
             Dim cmd As SqlCommand = New SqlCommand(sql, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@guID", guID)
-            Dim dt As DataTable = New DataTable()
             Dim da As SqlDataAdapter = New SqlDataAdapter()
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 Return dt.Rows(0)("myid")

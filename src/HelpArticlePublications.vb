@@ -396,20 +396,23 @@ Public Class HelpArticlePublications
             ' Reads from the view and aliases id as myid, which is the column read back after
             ' Fill.
             strSQL = "Select id as myid From vwHelpArticlePublication Where guID=@guID;"
+            Dim myTable As New DataTable
             ' Opened here and closed after Fill, so each call leaves the shared connection
             ' closed for the next method on this instance.
             Me._connection.Open()
+            Try
             Dim myCommand As New SqlClient.SqlCommand(strSQL, Me._connection)
             myCommand.CommandTimeout = Me._sqlCommandTimeout
             With myCommand.Parameters
                 .Clear()
                 .AddWithValue("@guID", guID)
             End With
-            Dim myTable As New DataTable
             Dim myAdapter As New SqlClient.SqlDataAdapter
             myAdapter.SelectCommand = myCommand
             myAdapter.Fill(myTable)
+            Finally
             Me._connection.Close()
+            End Try
             ' If more than one row matches, only the first row's id is returned. The query has
             ' no ORDER BY, so which row comes first is not fixed.
             If myTable.Rows.Count > 0 Then Return myTable.Rows(0)("myid")
@@ -422,18 +425,21 @@ Public Class HelpArticlePublications
             ' Matches the Name column exactly as passed. The Trim above only decides whether
             ' to query at all, so " Intro" is sent with its leading space.
             strSQL = "Select id as myid From vwHelpArticlePublication Where Name=@Name;"
+            Dim myTable As New DataTable
             Me._connection.Open()
+            Try
             Dim myCommand As New SqlClient.SqlCommand(strSQL, Me._connection)
             myCommand.CommandTimeout = Me._sqlCommandTimeout
             With myCommand.Parameters
                 .Clear()
                 .AddWithValue("@Name", name)
             End With
-            Dim myTable As New DataTable
             Dim myAdapter As New SqlClient.SqlDataAdapter
             myAdapter.SelectCommand = myCommand
             myAdapter.Fill(myTable)
+            Finally
             Me._connection.Close()
+            End Try
             If myTable.Rows.Count > 0 Then Return myTable.Rows(0)("myid")
         End If
         Return 0
@@ -446,18 +452,21 @@ Public Class HelpArticlePublications
         If Len(Trim(urlname)) > 0 Then
             Dim strSQL As String
             strSQL = "Select id as myid From vwHelpArticlePublication Where URLName=@URLName;"
+            Dim myTable As New DataTable
             Me._connection.Open()
+            Try
             Dim myCommand As New SqlClient.SqlCommand(strSQL, Me._connection)
             myCommand.CommandTimeout = Me._sqlCommandTimeout
             With myCommand.Parameters
                 .Clear()
                 .AddWithValue("@URLName", urlname)
             End With
-            Dim myTable As New DataTable
             Dim myAdapter As New SqlClient.SqlDataAdapter
             myAdapter.SelectCommand = myCommand
             myAdapter.Fill(myTable)
+            Finally
             Me._connection.Close()
+            End Try
             If myTable.Rows.Count > 0 Then Return myTable.Rows(0)("myid")
         End If
         Return 0
@@ -470,7 +479,9 @@ Public Class HelpArticlePublications
     Public Function GetDuplicateHelpArticlePublications(ByVal id As Integer, ByVal name As String) As DataTable
         Dim strSQL As String
         strSQL = "Select * From vwHelpArticlePublication Where id<>@id And name=@name;"
+        Dim myTable As New DataTable
         Me._connection.Open()
+        Try
         Dim myCommand As New SqlClient.SqlCommand(strSQL, Me._connection)
         myCommand.CommandTimeout = Me._sqlCommandTimeout
         With myCommand.Parameters
@@ -478,11 +489,12 @@ Public Class HelpArticlePublications
             .AddWithValue("@id", id)
             .AddWithValue("@name", name)
         End With
-        Dim myTable As New DataTable
         Dim myAdapter As New SqlClient.SqlDataAdapter
         myAdapter.SelectCommand = myCommand
         myAdapter.Fill(myTable)
+        Finally
         Me._connection.Close()
+        End Try
         Return myTable
     End Function
     ''' <summary>
@@ -492,7 +504,9 @@ Public Class HelpArticlePublications
     Public Function GetPublicationCategories(ByVal id As Integer, ByVal type As String) As DataTable
         Dim strSQL As String
         strSQL = "Select * From vwHelpArticlePublicationCategory Where HelpArticlePublicationID=@HelpArticlePublicationID And [Type]=@type;"
+        Dim myTable As New DataTable
         Me._connection.Open()
+        Try
         Dim myCommand As New SqlClient.SqlCommand(strSQL, Me._connection)
         myCommand.CommandTimeout = Me._sqlCommandTimeout
         With myCommand.Parameters
@@ -500,11 +514,12 @@ Public Class HelpArticlePublications
             .AddWithValue("@HelpArticlePublicationID", id)
             .AddWithValue("@type", type)
         End With
-        Dim myTable As New DataTable
         Dim myAdapter As New SqlClient.SqlDataAdapter
         myAdapter.SelectCommand = myCommand
         myAdapter.Fill(myTable)
+        Finally
         Me._connection.Close()
+        End Try
         Return myTable
     End Function
     ''' <summary>

@@ -96,16 +96,19 @@ Public Class Languages
     Public Function GetIdByGuID(guID As String) As Integer
         If Len(Trim(guID)) > 0 Then
             Dim mySQL As String = "Select id as myid From vwLanguage Where guID=@guID;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim myCommand As New SqlClient.SqlCommand(mySQL, _connection)
             myCommand.CommandTimeout = _sqlCommandTimeout
             myCommand.Parameters.Clear()
             myCommand.Parameters.AddWithValue("@guID", guID)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = myCommand
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return CInt(dt.Rows(0).Item("myid"))
             End If
@@ -120,17 +123,20 @@ Public Class Languages
     ''' </summary>
     Public Function GetDuplicateLanguages(id As Integer, name As String) As DataTable
         Dim mySQL As String = "Select * From vwLanguage Where id<>@id And name=@name;"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim myCommand As New SqlClient.SqlCommand(mySQL, _connection)
         myCommand.CommandTimeout = _sqlCommandTimeout
         myCommand.Parameters.Clear()
         myCommand.Parameters.AddWithValue("@id", id)
         myCommand.Parameters.AddWithValue("@name", name)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = myCommand
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return dt
 
     End Function

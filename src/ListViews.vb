@@ -118,6 +118,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         If Len(Trim(guID)) > 0 Then
             mySql = "Select id as myid From vwListView Where guID=@guID;"
             _connection.Open()
+            Try
             myCmd = New SqlCommand(mySql, _connection)
             myCmd.CommandTimeout = _sqlCommandTimeout
             myCmd.Parameters.Clear()
@@ -126,7 +127,9 @@ Public Class ListViews : Inherits Libraries.BaseBal
             myAdapter = New SqlDataAdapter
             myAdapter.SelectCommand = myCmd
             myAdapter.Fill(myTable)
+            Finally
             _connection.Close()
+            End Try
             If myTable.Rows.Count > 0 Then Return CType(myTable.Rows(0)("myid"), Integer)
         End If
         Return 0
@@ -147,6 +150,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         If componentID > 0 And Len(Trim(objectName)) > 0 Then
             mySql = "Select id as myid From vwListView Where componentID=@componentID And object__Name=@objectName;"
             _connection.Open()
+            Try
             myCmd = New SqlCommand(mySql, _connection)
             myCmd.CommandTimeout = _sqlCommandTimeout
             myCmd.Parameters.Clear()
@@ -156,7 +160,9 @@ Public Class ListViews : Inherits Libraries.BaseBal
             myAdapter = New SqlDataAdapter
             myAdapter.SelectCommand = myCmd
             myAdapter.Fill(myTable)
+            Finally
             _connection.Close()
+            End Try
             If myTable.Rows.Count > 0 Then Return New ListView(CType(myTable.Rows(0)("myid"), Integer), _connectionString, _currentuserID)
         End If
         Return New Bals.ListView(_connectionString, _currentuserID)
@@ -174,6 +180,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         If objectID > 0 Then
             mySql = "Select Top 1 id as myid From vwListView Where objectID=@objectID And IsSystem=1 And isActive=1;"
             _connection.Open()
+            Try
             myCmd = New SqlCommand(mySql, _connection)
             myCmd.CommandTimeout = _sqlCommandTimeout
             myCmd.Parameters.Clear()
@@ -182,7 +189,9 @@ Public Class ListViews : Inherits Libraries.BaseBal
             myAdapter = New SqlDataAdapter
             myAdapter.SelectCommand = myCmd
             myAdapter.Fill(myTable)
+            Finally
             _connection.Close()
+            End Try
             If myTable.Rows.Count > 0 Then Return New ListView(CType(myTable.Rows(0)("myid"), Integer), _connectionString, _currentuserID)
         End If
         Return New Bals.ListView(_connectionString, _currentuserID)
@@ -200,6 +209,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         Dim myTable As DataTable
         Dim mySql As String = "Select * From vwListView Where id<>@id And objectID=@objectID And name=@name;"
         _connection.Open()
+        Try
         myCmd = New SqlCommand(mySql, _connection)
         myCmd.CommandTimeout = _sqlCommandTimeout
         myCmd.Parameters.Clear()
@@ -210,7 +220,9 @@ Public Class ListViews : Inherits Libraries.BaseBal
         myAdapter = New SqlDataAdapter
         myAdapter.SelectCommand = myCmd
         myAdapter.Fill(myTable)
+        Finally
         _connection.Close()
+        End Try
         Return myTable
     End Function
     ''' <summary>
@@ -225,6 +237,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         Dim myTable As DataTable
         Dim mySql As String = "Select id as myid From vwListView Where ObjectID=@ObjectID And IsNull(ComponentID,0)=@ComponentID And IsDefault=@IsDefault;"
         _connection.Open()
+        Try
         myCmd = New SqlCommand(mySql, _connection)
         myCmd.CommandTimeout = _sqlCommandTimeout
         myCmd.Parameters.Clear()
@@ -235,7 +248,9 @@ Public Class ListViews : Inherits Libraries.BaseBal
         myAdapter = New SqlDataAdapter
         myAdapter.SelectCommand = myCmd
         myAdapter.Fill(myTable)
+        Finally
         _connection.Close()
+        End Try
         If myTable.Rows.Count > 0 Then Return New ListView(CType(myTable.Rows(0)("myid"), Integer), _connectionString, _currentuserID)
         Return New Bals.ListView(_connectionString, _currentuserID)
     End Function
@@ -333,6 +348,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         & "Where ID=@ID;"
 
         _connection.Open()
+        Try
         myCmd = New SqlCommand(mySql, _connection)
         myCmd.CommandTimeout = _sqlCommandTimeout
         myCmd.Parameters.Clear()
@@ -357,7 +373,9 @@ Public Class ListViews : Inherits Libraries.BaseBal
         myCmd.Parameters.AddWithValue("@orderByArrangement", listview.OrderByArrangement)
         myCmd.Parameters.AddWithValue("@isActive", IIf(listview.IsActive, 1, 0))
         myCmd.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
 
         ' Uses the same object ID and record ID as the snapshot taken above, so the old and new
         ' lists describe the same record.
@@ -378,6 +396,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         Dim myNewRowsAffected As Integer
         Dim mySql As String = "spDeleteListView"
         _connection.Open()
+        Try
         myCmd = New SqlCommand(mySql, _connection)
         myCmd.CommandTimeout = _sqlCommandTimeout
         myCmd.CommandType = CommandType.StoredProcedure
@@ -385,7 +404,9 @@ Public Class ListViews : Inherits Libraries.BaseBal
         myCmd.Parameters.AddWithValue("@listviewID", listviewID)
         myCmd.Parameters.AddWithValue("@userID", _currentuserID)
         myNewRowsAffected = CType(myCmd.ExecuteScalar, Integer)
+        Finally
         _connection.Close()
+        End Try
 
         Return New Libraries.ReturnItem(myNewRowsAffected > 0, "", myNewRowsAffected)
     End Function
@@ -534,6 +555,7 @@ Public Class ListViews : Inherits Libraries.BaseBal
         & "Update [ListView] Set [IsDefault]=0 Where [ObjectID]=@ObjectID And IsNull([ComponentID],0)=@ComponentID And [ID]<>@ListViewID;"
 
         _connection.Open()
+        Try
         myCmd = New SqlCommand(mySql, _connection)
         myCmd.CommandTimeout = _sqlCommandTimeout
         myCmd.Parameters.Clear()
@@ -545,7 +567,9 @@ Public Class ListViews : Inherits Libraries.BaseBal
         myCmd.Parameters.AddWithValue("@ComponentID", componentID)
         myCmd.CommandText = myCmd.CommandText
         myCmd.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
 
         Return New ReturnItem(True, "", listviewID)
     End Function

@@ -128,18 +128,21 @@ Public Class ObjectAccessSetups
 	''' </summary>
 	Public Function GetDuplicateObjectAccessSetups(ByVal id As Integer, ByVal objectID As String, ByVal name As String) As DataTable
 		Dim sSql As String = "Select * From vwObjectAccessSetup Where id<>@id And objectID=@objectID And name=@name;"
+		Dim dt As New DataTable
 		_connection.Open()
+		Try
 		Dim sqlCommand As New SqlCommand(sSql, _connection)
 		sqlCommand.CommandTimeout = _sqlCommandTimeout
 		sqlCommand.Parameters.Clear()
 		sqlCommand.Parameters.AddWithValue("@id", id)
 		sqlCommand.Parameters.AddWithValue("@objectID", objectID)
 		sqlCommand.Parameters.AddWithValue("@name", name)
-		Dim dt As New DataTable
 		Dim sda As New SqlDataAdapter
 		sda.SelectCommand = sqlCommand
 		sda.Fill(dt)
+		Finally
 		_connection.Close()
+		End Try
 		Return dt
 	End Function
 	''' <summary>

@@ -389,16 +389,19 @@ Partial Public Class Objects
         If Len(Trim(guID)) > 0 Then
             Dim tsql As String
             tsql = "Select id as myid From vwObject Where guID=@guID;"
+            Dim resultTable As New DataTable()
             _connection.Open()
+            Try
             Dim command As New SqlCommand(tsql, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@guID", guID)
-            Dim resultTable As New DataTable()
             Dim adapter As New SqlDataAdapter
             adapter.SelectCommand = command
             adapter.Fill(resultTable)
+            Finally
             _connection.Close()
+            End Try
             If resultTable.Rows.Count > 0 Then
                 Return resultTable.Rows(0)("myid")
             End If
@@ -415,16 +418,19 @@ Partial Public Class Objects
         If Len(Trim(name)) > 0 Then
             Dim tsql As String
             tsql = "Select id as myid From vwObject Where name=@name;"
+            Dim resultTable As New DataTable()
             _connection.Open()
+            Try
             Dim command As New SqlCommand(tsql, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@name", name)
-            Dim resultTable As New DataTable()
             Dim adapter As New SqlDataAdapter
             adapter.SelectCommand = command
             adapter.Fill(resultTable)
+            Finally
             _connection.Close()
+            End Try
             If resultTable.Rows.Count > 0 Then
                 Return resultTable.Rows(0)("myid")
             End If
@@ -443,16 +449,19 @@ Partial Public Class Objects
         If Len(Trim(name)) > 0 Then
             Dim tsql As String
             tsql = "Select IsNull(BaseObjectID,ID) as myid From vwObject Where name=@name;"
+            Dim resultTable As New DataTable()
             _connection.Open()
+            Try
             Dim command As New SqlCommand(tsql, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@name", name)
-            Dim resultTable As New DataTable()
             Dim adapter As New SqlDataAdapter
             adapter.SelectCommand = command
             adapter.Fill(resultTable)
+            Finally
             _connection.Close()
+            End Try
             If resultTable.Rows.Count > 0 Then
                 Return resultTable.Rows(0)("myid")
             End If
@@ -472,6 +481,7 @@ Partial Public Class Objects
         If Len(Trim(name)) > 0 Then
             Dim tsql As String = "spGetIsAccessEnforceable"
             _connection.Open()
+            Try
             Dim command As New SqlCommand(tsql, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.CommandType = CommandType.StoredProcedure
@@ -484,7 +494,9 @@ Partial Public Class Objects
             command.Parameters("@IsAccessEnforceable").Direction = ParameterDirection.Output
             command.ExecuteScalar()
             isAccessEnforceable = command.Parameters("@IsAccessEnforceable").Value
+            Finally
             _connection.Close()
+            End Try
         End If
 
         Return isAccessEnforceable
@@ -498,6 +510,7 @@ Partial Public Class Objects
         If Len(Trim(name)) > 0 Then
             Dim tsql As String = "spGetIsAccessEnforced"
             _connection.Open()
+            Try
             Dim command As New SqlCommand(tsql, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.CommandType = CommandType.StoredProcedure
@@ -508,7 +521,9 @@ Partial Public Class Objects
             command.Parameters("@IsAccessEnforced").Direction = ParameterDirection.Output
             command.ExecuteScalar()
             isAccessEnforced = command.Parameters("@IsAccessEnforced").Value
+            Finally
             _connection.Close()
+            End Try
         End If
 
         Return isAccessEnforced
@@ -524,16 +539,19 @@ Partial Public Class Objects
         If Len(Trim(name)) > 0 Then
             Dim tsql As String
             tsql = "Select guid as myid From vwObject Where name=@name;"
+            Dim resultTable As New DataTable()
             _connection.Open()
+            Try
             Dim command As New SqlCommand(tsql, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@name", name)
-            Dim resultTable As New DataTable()
             Dim adapter As New SqlDataAdapter
             adapter.SelectCommand = command
             adapter.Fill(resultTable)
+            Finally
             _connection.Close()
+            End Try
             If resultTable.Rows.Count > 0 Then
                 Return resultTable.Rows(0)("myid")
             End If
@@ -553,6 +571,7 @@ Partial Public Class Objects
         Dim tsql As String, resultTable As DataTable
         tsql = "Select * From vwObject Where id<>@id And name=@name;"
         _connection.Open()
+        Try
         Dim command As New SqlCommand(tsql, _connection)
         command.CommandTimeout = _sqlCommandTimeout
         command.Parameters.Clear()
@@ -562,7 +581,9 @@ Partial Public Class Objects
         Dim adapter As New SqlDataAdapter
         adapter.SelectCommand = command
         adapter.Fill(resultTable)
+        Finally
         _connection.Close()
+        End Try
         Return resultTable
 
     End Function
@@ -581,6 +602,7 @@ Partial Public Class Objects
                & IIf(actionevent = ActionEvents.Delete, " And xyz.[Delete]=1", "") _
                & ";"
         _connection.Open()
+        Try
         Dim command As New SqlCommand(tsql, _connection)
         command.CommandTimeout = _sqlCommandTimeout
         command.Parameters.Clear()
@@ -591,7 +613,9 @@ Partial Public Class Objects
         Dim adapter As New SqlDataAdapter
         adapter.SelectCommand = command
         adapter.Fill(resultTable)
+        Finally
         _connection.Close()
+        End Try
         Return resultTable
 
     End Function

@@ -117,20 +117,23 @@ Public Class Organizations
         ' Returns other organizations with this name. Excluding id keeps a record from
         ' matching itself when its own name is checked. An empty table means the name is free.
         Dim SQL As String = "Select * From vwOrganization Where id<>@id And name=@name;"
+        Dim dt As New DataTable
         'Open sql connection
         _connection.Open()
+        Try
         Dim command As New SqlCommand(SQL, _connection)
         command.CommandTimeout = _sqlCommandTimeout
         command.Parameters.Clear()
         command.Parameters.AddWithValue("@id", id)
         command.Parameters.AddWithValue("@name", name)
 
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = command
         da.Fill(dt)
 
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function

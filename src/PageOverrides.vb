@@ -184,17 +184,20 @@ Public Class PageOverrides
             ' Matches on the linked object's GUID from the view plus the override type; only the
             ' first match's ID is used.
             Dim sql As String = "Select id as myid From vwPageOverride Where object__GuID=@objectGuID And type=@type;"
+            Dim dt As New DataTable()
             _connection.Open()
+            Try
             Dim cm As New SqlClient.SqlCommand(sql, _connection)
             cm.CommandTimeout = _sqlCommandTimeout
             cm.Parameters.Clear()
             cm.Parameters.AddWithValue("@objectGuID", objectGuID)
             cm.Parameters.AddWithValue("@type", type)
-            Dim dt As New DataTable()
             Dim da As New SqlClient.SqlDataAdapter
             da.SelectCommand = cm
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
 
             'Check for a record
             If dt.Rows.Count > 0 Then
@@ -218,17 +221,20 @@ Public Class PageOverrides
         ' Excluding id lets a record's name be checked against all other records. Pass 0 for a
         ' record not yet saved.
         Dim sql As String = "Select * From vwPageOverride Where id<>@id And name=@name;"
+        Dim dt As New DataTable()
         _connection.Open()
+        Try
         Dim cm As New SqlClient.SqlCommand(sql, _connection)
         cm.CommandTimeout = _sqlCommandTimeout
         cm.Parameters.Clear()
         cm.Parameters.AddWithValue("@id", id)
         cm.Parameters.AddWithValue("@name", name)
-        Dim dt As New DataTable()
         Dim da As New SqlClient.SqlDataAdapter
         da.SelectCommand = cm
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         ' An empty table means no other record has this name.
         Return dt
     End Function
@@ -314,6 +320,7 @@ Public Class PageOverrides
         ' Rewrites lastModifiedDate and isActive along with the editable fields; createdByID,
         ' createdDate and guID are left as they are.
         _connection.Open()
+        Try
         Dim cm As New SqlClient.SqlCommand(sql, _connection)
         cm.CommandTimeout = _sqlCommandTimeout
         cm.Parameters.Clear()
@@ -342,7 +349,9 @@ Public Class PageOverrides
         ' The count of rows affected is not checked. An ID with no row still reaches the history
         ' step and is reported as success when it is above 0.
         cm.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
 
         'Log record field values
         Dim recordFieldValues = objectsBal.GetRecordFieldValue(objectID, pageoverride.ID)

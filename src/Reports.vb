@@ -151,16 +151,19 @@ Public Class Reports
     Public Function GetIdByName(ByVal name As String) As Integer
         If Len(Trim(name)) > 0 Then
             Dim selectString As String = "Select id as myid From vwReport Where name=@name;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cm As SqlCommand = New SqlCommand(selectString, _connection)
             cm.CommandTimeout = _sqlCommandTimeout
             cm.Parameters.Clear()
             cm.Parameters.AddWithValue("@name", name)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cm
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return dt.Rows(0)("myid")
             End If
@@ -174,17 +177,20 @@ Public Class Reports
     Public Function GetDuplicateReports(ByVal id As Integer, _
                                        ByVal name As String) As DataTable
         Dim selectString As String = "Select * From vwReport Where id<>@id And name=@name;"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cm As SqlCommand = New SqlCommand(selectString, _connection)
         cm.CommandTimeout = _sqlCommandTimeout
         cm.Parameters.Clear()
         cm.Parameters.AddWithValue("@id", id)
         cm.Parameters.AddWithValue("@name", name)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cm
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return dt
     End Function
 

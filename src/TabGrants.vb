@@ -90,17 +90,20 @@ Public Class TabGrants
         ' An empty or whitespace-only GUID returns 0 without touching the database.
         If (Len(Trim(guID)) > 0) Then
             Dim sqlQuery As String = "Select id as myid From vwTabGrant Where guID=@guID;"
+            Dim dt As New DataTable()
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sqlQuery, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@guID", guID)
-            Dim dt As New DataTable()
             Dim da As New SqlDataAdapter()
             da.SelectCommand = cmd
             ' Fill reads every match, but only the first row's ID is returned.
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
 
             If (dt.Rows.Count > 0) Then
                 Return dt.Rows(0).Item("myid")

@@ -109,16 +109,19 @@ Public Class Tabs
         ' GUID both give 0.
         If (Len(Trim(guID)) > 0) Then
             Dim sqlQuery As String = "Select id as myid From vwTab Where guID=@guID;"
+            Dim dt As New DataTable()
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sqlQuery, _connection)
             cmd.CommandTimeout = _sqlCommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@guID", guID)
-            Dim dt As New DataTable()
             Dim da As New SqlDataAdapter()
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
 
             If (dt.Rows.Count > 0) Then
                 Return dt.Rows(0).Item("myid")
@@ -134,17 +137,20 @@ Public Class Tabs
     ''' </summary>
     Public Function GetDuplicateTabs(ByVal id As Integer, ByVal name As String) As DataTable
         Dim sqlQuery As String = "Select * From vwTab Where id<>@id And name=@name;"
+        Dim dt As New DataTable()
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sqlQuery, _connection)
         cmd.CommandTimeout = _sqlCommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", id)
         cmd.Parameters.AddWithValue("@name", name)
-        Dim dt As New DataTable()
         Dim da As New SqlDataAdapter()
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return dt
     End Function
 

@@ -153,17 +153,20 @@ Public Class Transactions
             & "And xyz.isActive In (@isActive)" & " " _
             & "Order By xyz.[order];"
 
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim sqlComm As New SqlCommand(sSQL, _connection)
         sqlComm.CommandTimeout = _sqlCommandTimeout
         sqlComm.Parameters.Clear()
         sqlComm.Parameters.AddWithValue("@transactionID", transactionID)
         sqlComm.Parameters.AddWithValue("@isActive", Enums.Statuses.Active)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = sqlComm
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function
@@ -181,17 +184,20 @@ Public Class Transactions
             & "And xyz.isActive In (@isActive)" & " " _
             & "Order By xyz.[order];"
 
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim sqlComm As New SqlCommand(sSQL, _connection)
         sqlComm.CommandTimeout = _sqlCommandTimeout
         sqlComm.Parameters.Clear()
         sqlComm.Parameters.AddWithValue("@transactionID", transactionID)
         sqlComm.Parameters.AddWithValue("@isActive", Enums.Statuses.Active)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = sqlComm
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function
@@ -209,17 +215,20 @@ Public Class Transactions
             & "And xyz.isActive In (@isActive)" & " " _
             & "Order By xyz.[order];"
 
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim sqlComm As New SqlCommand(sSQL, _connection)
         sqlComm.CommandTimeout = _sqlCommandTimeout
         sqlComm.Parameters.Clear()
         sqlComm.Parameters.AddWithValue("@transactionID", transactionID)
         sqlComm.Parameters.AddWithValue("@isActive", Enums.Statuses.Active)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = sqlComm
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function

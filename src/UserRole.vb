@@ -394,17 +394,20 @@ Public Class UserRoles
     Public Function GetIdByAssciatedGroupID(ByVal associatedGroupID As Integer) As Integer
         If (associatedGroupID > 0) Then
             Dim sql As String = "Select id as myid From vwUserRole Where associatedGroupID=@associatedGroupID;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim sqlComm As New SqlCommand(sql, _connection)
             sqlComm.CommandTimeout = _sqlCommandTimeout
             sqlComm.Parameters.Clear()
             sqlComm.Parameters.AddWithValue("@associatedGroupID", associatedGroupID)
 
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter(sqlComm)
             da.Fill(dt)
 
+            Finally
             _connection.Close()
+            End Try
             If (dt.Rows.Count > 0) Then
                 Return dt.Rows(0)("myid")
             End If
@@ -414,18 +417,21 @@ Public Class UserRoles
 
     Public Function GetDuplicateUserRoles(ByVal id As Integer, ByVal name As String) As DataTable
         Dim sql As String = "Select * From vwUserRole Where id<>@id And name=@name;"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim sqlComm As New SqlCommand(sql, _connection)
         sqlComm.CommandTimeout = _sqlCommandTimeout
         sqlComm.Parameters.Clear()
         sqlComm.Parameters.AddWithValue("@id", id)
         sqlComm.Parameters.AddWithValue("@name", name)
 
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter(sqlComm)
         da.Fill(dt)
 
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function

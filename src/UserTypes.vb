@@ -119,19 +119,22 @@ Public Class UserTypes
         If Len(Trim(guID)) > 0 Then
             Dim sql As String = "Select id as myid From vwUserType Where guID=@guID;"
 
+            Dim dt As New DataTable
             _connection.Open()
+            Try
 
             Dim command As New SqlCommand(sql, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
             command.Parameters.AddWithValue("@guID", guID)
 
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = command
             da.Fill(dt)
 
+            Finally
             _connection.Close()
+            End Try
 
             If dt.Rows.Count > 0 Then
                 ' The query aliases the column as myid, so the row is read by that name.
@@ -149,7 +152,9 @@ Public Class UserTypes
 
         Dim sql As String = "Select * From vwUserType Where id<>@id And name=@name;"
 
+        Dim dt As New DataTable
         _connection.Open()
+        Try
 
         Dim command As New SqlCommand(sql, _connection)
         command.CommandTimeout = _sqlCommandTimeout
@@ -157,12 +162,13 @@ Public Class UserTypes
         command.Parameters.AddWithValue("@id", id)
         command.Parameters.AddWithValue("@name", name)
 
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = command
         da.Fill(dt)
 
+        Finally
         _connection.Close()
+        End Try
 
         Return dt
     End Function

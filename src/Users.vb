@@ -657,16 +657,19 @@ Public Class Users
         ' spaces, so "   " counts as empty.
         If Len(Trim(username)) > 0 Then
             Dim sSql As String = "Select id as myid From vwUser Where username=@username;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sSql, _connection)
             cmd.CommandTimeout = _sqlcommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@username", username)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             ' The found value is converted from the row's Object to Integer. If several rows
             ' share the username, the first row the server returns wins. A return of 0 means
             ' no user matched.
@@ -685,16 +688,19 @@ Public Class Users
         ' first row's ID, and no match also returns 0.
         If Len(Trim(email)) > 0 Then
             Dim sSql As String = "Select id as myid From vwUser Where email=@email;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sSql, _connection)
             cmd.CommandTimeout = _sqlcommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@email", email)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return (dt.Rows(0)("myid"))
             End If
@@ -710,16 +716,19 @@ Public Class Users
         ' returned, or 0 when none matches.
         If Len(Trim(guID)) > 0 Then
             Dim sSql As String = "Select id as myid From vwUser Where guID=@guID;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sSql, _connection)
             cmd.CommandTimeout = _sqlcommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@guID", guID)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return (dt.Rows(0)("myid"))
             End If
@@ -735,16 +744,19 @@ Public Class Users
         ' touching the database.
         If associatedGroupID > 0 Then
             Dim sSql As String = "Select id as myid From vwUser Where associatedGroupID=@associatedGroupID;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sSql, _connection)
             cmd.CommandTimeout = _sqlcommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@associatedGroupID", associatedGroupID)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 Return (dt.Rows(0)("myid"))
             End If
@@ -759,16 +771,19 @@ Public Class Users
         ' Non-positive user IDs return 0 without a query.
         If userID > 0 Then
             Dim sSql As String = "Select LanguageID From vwUser Where ID=@ID;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sSql, _connection)
             cmd.CommandTimeout = _sqlcommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", userID)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 ' A NULL LanguageID arrives as DBNull, and converting DBNull to Integer throws
                 ' InvalidCastException. So 0 comes back only for a missing user or a
@@ -788,17 +803,20 @@ Public Class Users
         ' users. An empty table means no other row has this username. Matching follows the
         ' database collation, so case may or may not matter.
         Dim sSql As String = "Select * From vwUser Where id<>@id And username=@username;"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", ID)
         cmd.Parameters.AddWithValue("@username", username)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return (dt)
     End Function
 
@@ -812,17 +830,20 @@ Public Class Users
         ' are kept. Rows are sorted by [order] to return them in display sequence. An unknown
         ' userID gives an empty table.
         Dim sSql As String = "Select xyz.* From vwAppGrant xyz Inner Join vwUser u On u.usertypeID=xyz.usertypeID Where u.ID=@userID And xyz.isActive In (@isActive) Order By xyz.[order];"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@userID", userID)
         cmd.Parameters.AddWithValue("@isActive", Statuses.Active)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return (dt)
     End Function
 
@@ -834,17 +855,20 @@ Public Class Users
         ' Same rule as GetAppGrants: tab rights follow the user's type, inactive grants are
         ' dropped and rows come back sorted by [order].
         Dim sSql As String = "Select xyz.* From vwTabGrant xyz Inner Join vwUser u On u.usertypeID=xyz.usertypeID Where u.ID=@userID And xyz.isActive In (@isActive) Order By xyz.[order];"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@userID", userID)
         cmd.Parameters.AddWithValue("@isActive", Statuses.Active)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return (dt)
     End Function
 
@@ -856,17 +880,20 @@ Public Class Users
         ' Object rights follow the user's type through usertypeID, with inactive grants
         ' dropped. No Order By is given, so callers must not rely on row order.
         Dim sSql As String = "Select xyz.* From vwObjectGrant xyz Inner Join vwUser u On u.usertypeID=xyz.usertypeID Where u.ID=@userID And xyz.isActive In (@isActive);"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@userID", userID)
         cmd.Parameters.AddWithValue("@isActive", Statuses.Active)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return (dt)
     End Function
 
@@ -878,17 +905,20 @@ Public Class Users
         ' Permission rights follow the user's type in the same way as the other grant queries.
         ' The result is unordered and holds active grants only.
         Dim sSql As String = "Select xyz.* From vwPermissionGrant xyz Inner Join vwUser u On u.usertypeID=xyz.usertypeID Where u.ID=@userID And xyz.isActive In (@isActive);"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@userID", userID)
         cmd.Parameters.AddWithValue("@isActive", Statuses.Active)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return (dt)
     End Function
 
@@ -904,17 +934,20 @@ Public Class Users
         ' table, each access row appears at most once even when several sources match it.
         ' @userID is declared once and reused in every subquery.
         Dim sSql As String = "Select xyz.* From vwCallCenterAccess xyz Where ( xyz.groupID In (Select associatedGroupID From vwUser Where ID=@userID) Or xyz.groupID In (Select associatedGroupID From vwUserRole Where ID In (Select userroleID From vwUser Where ID=@userID)) Or xyz.groupID In (Select Distinct associatedGroupID From vwUserRole Where ID In (Select Distinct LinkID From vwUserRoleParentHierarchyLink Where RecordID In (Select userroleID From vwUser Where ID=@userID)))) And xyz.isActive In (@isActive);"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@userID", userID)
         cmd.Parameters.AddWithValue("@isActive", Statuses.Active)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return (dt)
     End Function
     '// Gets the associated groups  of the given user
@@ -926,17 +959,20 @@ Public Class Users
         ' SetupListViewRecordCountUsages reads its GroupID column to limit record counts to
         ' the user's groups.
         Dim sSql As String = "spGetUserAssociatedGroup"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.CommandType = CommandType.StoredProcedure
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@UserID", userID)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return (dt)
     End Function
     '// Gets the record level access rights of the given user
@@ -947,7 +983,9 @@ Public Class Users
         ' All four arguments go to spGetUserRecordAccess. An omitted filterUserKeyword is sent
         ' as an empty string, not as NULL.
         Dim sSql As String = "spGetUserRecordAccess"
+        Dim dt As New DataTable
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.CommandType = CommandType.StoredProcedure
@@ -956,11 +994,12 @@ Public Class Users
         cmd.Parameters.AddWithValue("@ObjectID", objectID)
         cmd.Parameters.AddWithValue("@RecordID", recordID)
         cmd.Parameters.AddWithValue("@FilterUserKeyword", filterUserKeyword)
-        Dim dt As New DataTable
         Dim da As New SqlDataAdapter
         da.SelectCommand = cmd
         da.Fill(dt)
+        Finally
         _connection.Close()
+        End Try
         Return (dt)
     End Function
     '// Confirms the login credentials of the given user
@@ -976,16 +1015,19 @@ Public Class Users
             ' Inactive users are filtered out in SQL, so logging in as one returns 0 and
             ' writes no login history row.
             Dim sSql As String = "Select id, password, isLocked From vwUser Where username=@username And isActive=1;"
+            Dim dt As New DataTable
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sSql, _connection)
             cmd.CommandTimeout = _sqlcommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@username", username)
-            Dim dt As New DataTable
             Dim da As New SqlDataAdapter
             da.SelectCommand = cmd
             da.Fill(dt)
+            Finally
             _connection.Close()
+            End Try
             If dt.Rows.Count > 0 Then
                 ' From this point _currentuserID is the matched user. The login history
                 ' objects created below and any later call on this instance act as that user.
@@ -1131,7 +1173,10 @@ Public Class Users
         ' lastModifiedDate, so a new user gets whatever the table supplies for them. The
         ' password is set separately through UpdateLoginPassword.
         Dim sSql As String = "Insert Into [User] ([description],ownerID,createdByID,lastModifiedByID,isLocked,firstname,lastname,username,phone,email,usertypeID,userroleID,callcenterID,agenttypeID,managerID,timeZoneID,languageID,localeID,isDeveloper) Values (@description,@ownerID,@createdByID,@lastModifiedByID,@isLocked,@firstname,@lastname,@username,@phone,@email,@usertypeID,@userroleID,@callcenterID,@agenttypeID,@managerID,@timeZoneID,@languageID,@localeID,@isDeveloper);"
+        Dim returnValue As Integer = 0
+        Dim objectvalidateResult As ReturnItem = Nothing
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
@@ -1189,17 +1234,18 @@ Public Class Users
         ' Appending "Select SCOPE_IDENTITY();" makes one round trip both insert the row and
         ' return its new identity value to ExecuteScalar.
         cmd.CommandText &= "Select SCOPE_IDENTITY();"
-        Dim returnValue As Integer = 0
         ' Validation runs while _connection is already open. ValidateUser builds its own
         ' Objects helper and never touches _connection, so the two don't clash. Any message at
         ' all skips the insert and leaves returnValue at 0.
-        Dim objectvalidateResult As ReturnItem = ValidateUser(user, Objects.ActionEvents.Insert)
+        objectvalidateResult = ValidateUser(user, Objects.ActionEvents.Insert)
         If objectvalidateResult.GetMessages().Count = 0 Then
             ' SCOPE_IDENTITY comes back as a decimal, which is converted to Integer. For
             ' example, a new row with ID 42 sets returnValue to 42.
             returnValue = (cmd.ExecuteScalar())
         End If
+        Finally
         _connection.Close()
+        End Try
         ' Transaction evaluation and field history run even when validation failed, in which
         ' case they receive record ID 0. Transaction messages are merged with the validation
         ' messages, and success is reported only when a positive ID came back.
@@ -1227,7 +1273,10 @@ Public Class Users
         ' The update sets lastModifiedDate to the current UTC time. It leaves createdByID,
         ' password and lastLoginDate untouched, so those stay as they were.
         Dim sSql As String = "Update [User] Set [description]=@description,ownerID=COALESCE(@ownerID,ownerID),lastModifiedByID=@lastModifiedByID,lastModifiedDate=@lastModifiedDate,isLocked=@isLocked,firstname=@firstname,lastname=@lastname,username=@username,phone=@phone,email=@email,usertypeID=@usertypeID,userroleID=@userroleID,callcenterID=@callcenterID,agenttypeID=@agenttypeID,managerID=@managerID,timeZoneID=@timeZoneID,languageID=@languageID,localeID=@localeID,isDeveloper=@isDeveloper,associatedGroupID=@associatedGroupID,isActive=@isActive Where ID=@ID;"
+        Dim returnValue As Integer = 0
+        Dim objectvalidateResult As ReturnItem = Nothing
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
@@ -1297,17 +1346,18 @@ Public Class Users
         End If
         cmd.Parameters.AddWithValue("@isDeveloper", IIf(user.IsDeveloper = True, 1, 0))
         cmd.Parameters.AddWithValue("@isActive", IIf(user.IsActive = True, 1, 0))
-        Dim returnValue As Integer = 0
         ' Same validation as on insert. Any message leaves returnValue at 0 and skips the
         ' database write.
-        Dim objectvalidateResult As ReturnItem = ValidateUser(user, Objects.ActionEvents.Update)
+        objectvalidateResult = ValidateUser(user, Objects.ActionEvents.Update)
         If objectvalidateResult.GetMessages().Count = 0 Then
             ' returnValue is set to user.ID regardless of how many rows the update changes. An
             ' ID that matches no row still reports success.
             returnValue = user.ID
             cmd.ExecuteNonQuery()
         End If
+        Finally
         _connection.Close()
+        End Try
         Dim objecttransactionResult As ReturnItem = objectbo.EvaluateTransactionProcess(transactionID, objectID, user.ID, transactionDs)
         objectvalidateResult.AddMessages(objecttransactionResult.GetMessages())
         ' On a validation failure returnValue is 0, so the field values are read for record 0
@@ -1376,6 +1426,7 @@ Public Class Users
         ' must receive the same securekey for the user to log in afterwards.
         Dim encryptedpassword As String = Encryptor.EncryptSecureText(password, securekey)
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
@@ -1384,7 +1435,9 @@ Public Class Users
         ' Setting a password also clears isLocked, so a password reset unlocks the account.
         cmd.Parameters.AddWithValue("@isLocked", 0)
         cmd.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
         Dim recordfieldvalues As New List(Of Objects.RecordFieldValue)()
         Dim objectitem As New [Object](objectID, _connectionString, _currentuserID)
         ' History is recorded for the "Password" field only, with the encrypted text as the
@@ -1410,13 +1463,16 @@ Public Class Users
         ' Login passes the UTC time of the successful attempt here, so lastLoginDate is UTC.
         Dim sSql As String = "Update [User] Set lastLoginDate=@logindate Where ID=@userID;"
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@userID", userID)
         cmd.Parameters.AddWithValue("@logindate", logindate)
         cmd.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
         Return (New ReturnItem(userID > 0, "", userID))
     End Function
 
@@ -1456,13 +1512,16 @@ Public Class Users
             ' and neither this method nor Login ever clears the flag.
             Dim sSql As String = "Update [User] Set isLocked=@isLocked Where ID=@userID;"
             _connection.Open()
+            Try
             Dim cmd As New SqlCommand(sSql, _connection)
             cmd.CommandTimeout = _sqlcommandTimeout
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@userID", userID)
             cmd.Parameters.AddWithValue("@isLocked", 1)
             cmd.ExecuteNonQuery()
+            Finally
             _connection.Close()
+            End Try
         End If
 
         Return (New ReturnItem(userID > 0, "", userID))
@@ -1479,13 +1538,16 @@ Public Class Users
         ' and new lock states.
         Dim objectdata As List(Of Objects.RecordObjectData) = objectbo.GetRecordObjectData(objectID, userID)
         _connection.Open()
+        Try
         Dim cmd As New SqlCommand(sSql, _connection)
         cmd.CommandTimeout = _sqlcommandTimeout
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@userID", userID)
         cmd.Parameters.AddWithValue("@isLocked", 0)
         cmd.ExecuteNonQuery()
+        Finally
         _connection.Close()
+        End Try
         Dim recordfieldvalues As New List(Of Objects.RecordFieldValue)()
         Dim objectitem As New [Object](objectID, _connectionString, _currentuserID)
         Dim objectfielditem As Field = objectitem.GetField("IsLocked")
