@@ -146,6 +146,8 @@ Public Class CollaborationTests
         AddFieldUpdateProcess("Task", "status", "Open", True, False)
         Dim orgObjectID As Integer = New Objects(cs, 1).GetIdByName("Organization")
         Dim bal As New Tasks(cs, 1)
+        ' A task whose texts are left unset fails to insert; the same Tasks instance still works after.
+        Assert.ThrowsAny(Of Exception)(Function() bal.InsertTask(0, New Task(cs, 1) With {.Name = "Unset", .Subject = "Unset"}))
         Dim call1 As ReturnItem = InTransaction(Function(tx) bal.InsertTask(tx, New Task(cs, 1) With {.Description = "", .Body = "", .Priority = "", .Status = "", .Name = "Call back", .Subject = "Call the client", .Type = "Call", .ParentObjectID = orgObjectID, .ParentID = 7, .StartTime = New Date(2030, 5, 1, 9, 0, 0)}))
         Assert.True(call1.Value, String.Join(";", call1.GetMessages()))
         Dim mail1 As ReturnItem = bal.InsertTask(0, New Task(cs, 1) With {.Description = "", .Body = "", .Priority = "", .Status = "", .Name = "Write", .Subject = "Write to the client", .Type = "Email", .ParentObjectID = orgObjectID, .ParentID = 7})
@@ -301,7 +303,12 @@ Public Class CollaborationTests
         Assert.Equal("Supplier", New Organization(ins.RecordID, cs, 1).Description)
         Assert.True(InTransaction(Function(tx) bal.UpdateOrganization(tx, New Organization(ins.RecordID, cs, 1))).Value)
         Assert.Equal("Customer", New Organization(ins.RecordID, cs, 1).Description)
-        Assert.True(bal.DeleteOrganizations(0, New List(Of Integer)({ins.RecordID})).Value)
+        ' A row stored without an owner is updated and keeps having none.
+        Dim rawID As Integer = CInt(TestServer.Execute(cs, "Insert Into [Organization] (name,code) Values ('Raw','RAW'); Select SCOPE_IDENTITY();"))
+        Dim raw As New Organization(rawID, cs, 1) With {.Description = "No owner"}
+        Assert.True(bal.UpdateOrganization(0, raw).Value)
+        Assert.Equal({"No owner", "0"}, {New Organization(rawID, cs, 1).Description, New Organization(rawID, cs, 1).OwnerID.ToString()})
+        Assert.True(bal.DeleteOrganizations(0, New List(Of Integer)({ins.RecordID, rawID})).Value)
         Assert.Equal(0, bal.GetOrganizations().Rows.Count)
 
         ' A user without FullControl reads back the organization they wrote.

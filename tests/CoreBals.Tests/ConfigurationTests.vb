@@ -191,6 +191,9 @@ Public Class ConfigurationTests
             Assert.Equal(c.Item1 & ": " & c.Item3, c.Item1 & ": " & c.Item4(c.Item2, 1))
             Assert.Equal(c.Item1 & ": " & c.Item3 & " (es)", c.Item1 & ": " & c.Item4(c.Item2, lang))
         Next
+        ' One instance answers each language it is asked for.
+        Dim field As New Field(fieldID, cs, 1)
+        Assert.Equal({"subject", "subject (es)", "subject"}, {field.GetTranslatedLabel(1), field.GetTranslatedLabel(lang), field.GetTranslatedLabel(1)})
         Assert.Equal("Tareas (es)", New [Object](taskObject, cs, 1).GetTranslatedPluralLabel(lang))
         Assert.Equal("Tasks", New [Object](taskObject, cs, 1).GetTranslatedPluralLabel(1))
     End Sub

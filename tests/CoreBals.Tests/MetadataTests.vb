@@ -220,6 +220,9 @@ Public Class MetadataTests
         Dim betaID As Integer = CInt(beta.Rows(0)("ID"))
         Assert.True(o.DeletePermanentObjectRecords(orgID, New List(Of Integer) From {betaID}).Value)
         Assert.Null(o.GetObjectRecordByID(orgID, betaID))
+        Assert.Equal(1, CInt(TestServer.Execute(cs, "Select Count(*) From [SystemJobRecordAccess] Where objectID=" & orgID & " And recordID=" & betaID & " And processImmediately=0")))
+        ' Updating a record that is gone reports it as not updated.
+        Assert.False(o.UpdateObjectRecords(Values("Organization", betaID, "ID", betaID, "name", "Gone")).GetRecords().Single().IsSuccess)
     End Sub
 
     <Fact>
@@ -435,6 +438,7 @@ Public Class MetadataTests
         Assert.Equal({"The value is not a valid number."}, c.ValidateCondition(admin, Core.Enums.FieldTypes.Number, "abc", False).GetMessages())
         Assert.True(c.ValidateCondition(admin, Core.Enums.FieldTypes.Date, "{#TODAY#}+2", True).Value)
         Assert.False(c.ValidateCondition(admin, Core.Enums.FieldTypes.Date, "{#TODAY#}+2", False).Value)
+        Assert.False(c.ValidateCondition(admin, Core.Enums.FieldTypes.Date, "{#TODAY#}+x", True).Value)
         Assert.True(c.ValidateCondition(admin, Core.Enums.FieldTypes.DateTime, "", False).Value)
         Assert.Equal(Today.AddDays(-2), c.ReplaceCriteriaDateTimeValue("{#TODAY#} - 2"))
         Assert.Equal("admin", c.ReplaceCriteriaGlobalField("User", "CURRENTUSER", New Users(cs, 1).GetUser(1), "{#CURRENTUSER.username#}"))

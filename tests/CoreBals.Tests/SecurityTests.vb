@@ -504,6 +504,9 @@ Public Class SecurityTests
         Assert.Null(bal.GetObjectAccessSetup(r.RecordID))
         Assert.Equal("", Readable(w.U2, "rule-"))
         Assert.False(bal.DeleteObjectAccessSetup(r.RecordID).Value)
+        ' A rule with a group but no saved criteria keeps its group.
+        s.Name = "Group only" : s.CriteriaID = 0 : s.CriteriaSQLString = "" : s.CriteriaSQLParams = ""
+        Assert.Equal(w.Own2, CInt(bal.GetObjectAccessSetup(bal.InsertObjectAccessSetup(s).RecordID)("shareToGroupID")))
     End Sub
 
     ' Job 39
