@@ -419,10 +419,10 @@ Public Class Attachments
 
         ' Validation runs while the connection is already open. Any message skips the insert
         ' and leaves id at 0.
-        Dim retXresults As ReturnItem = Nothing
+        Dim validationResult As ReturnItem = Nothing
         Try
-            retXresults = ValidateAttachment(attachment, Objects.ActionEvents.Insert)
-            If retXresults.GetMessages.Count = 0 Then
+            validationResult = ValidateAttachment(attachment, Objects.ActionEvents.Insert)
+            If validationResult.GetMessages.Count = 0 Then
                 id = command.ExecuteScalar
             End If
         Finally
@@ -431,15 +431,15 @@ Public Class Attachments
 
         ' Transaction evaluation and history recording run even when the insert was skipped,
         ' with id 0. Messages from the evaluation are merged into the validation messages.
-        Dim retXprocess = objObjects.EvaluateTransactionProcess(transactionID, objectID, id, ds)
-        retXresults.AddMessages(retXprocess.GetMessages)
+        Dim processResult = objObjects.EvaluateTransactionProcess(transactionID, objectID, id, ds)
+        validationResult.AddMessages(processResult.GetMessages)
         Dim objFieldValues As List(Of Objects.RecordFieldValue) = objObjects.GetRecordFieldValue(objectID, id)
         Dim retXhistories = objObjects.InsertObjectRecordFieldHistories(objFieldValues, Nothing)
         Call objObjects.InsertSystemJobRecordAccess(objectID, id, True)
 
         ' The item reports success only when a row was inserted, and carries the new ID as its
         ' value.
-        Return New ReturnItem(id > 0, retXresults.GetMessages, id)
+        Return New ReturnItem(id > 0, validationResult.GetMessages, id)
     End Function
 
 #End Region
@@ -492,10 +492,10 @@ Public Class Attachments
         ' id becomes the attachment's ID only when validation passes. Otherwise the item
         ' reports failure and the field values below are read for id 0.
         Dim id As Integer = 0
-        Dim retXresults As ReturnItem = Nothing
+        Dim validationResult As ReturnItem = Nothing
         Try
-            retXresults = ValidateAttachment(attachment, Objects.ActionEvents.Update)
-            If retXresults.GetMessages.Count = 0 Then
+            validationResult = ValidateAttachment(attachment, Objects.ActionEvents.Update)
+            If validationResult.GetMessages.Count = 0 Then
                 id = attachment.ID
                 command.ExecuteNonQuery()
             End If
@@ -504,13 +504,13 @@ Public Class Attachments
         End Try
 
         ' Evaluation always uses attachment.ID, even when validation blocked the update.
-        Dim retXprocess = objObjects.EvaluateTransactionProcess(transactionID, objectID, attachment.ID, ds)
-        retXresults.AddMessages(retXprocess.GetMessages)
+        Dim processResult = objObjects.EvaluateTransactionProcess(transactionID, objectID, attachment.ID, ds)
+        validationResult.AddMessages(processResult.GetMessages)
         Dim objFieldValues As List(Of Objects.RecordFieldValue) = objObjects.GetRecordFieldValue(objectID, id)
         Dim retXhistories = objObjects.InsertObjectRecordFieldHistories(objFieldValues, datapriors)
         Call objObjects.InsertSystemJobRecordAccess(objectID, id, False)
 
-        Return New ReturnItem(id > 0, retXresults.GetMessages, id)
+        Return New ReturnItem(id > 0, validationResult.GetMessages, id)
     End Function
 
 #End Region

@@ -632,7 +632,7 @@ Partial Public Class Objects
 
         Dim externalIDToSystemIDMap As New Hashtable()
         Dim externalIDTointernalIDValueHash As New Hashtable
-        Dim externalToSystemIDSinceCleanupTsql As String = "Declare @IDTable Table([ID] int, [ExternalID] nvarchar(4000));"
+        Dim externalToSystemIDSql As String = "Declare @IDTable Table([ID] int, [ExternalID] nvarchar(4000));"
         Dim i As Integer = 0
         For Each externalIDMap As RecordExternalFieldIDMap In externalIDMaps
             Dim obj As New [Object](externalIDMap.ObjectID, _connectionString, _currentuserID)
@@ -656,7 +656,7 @@ Partial Public Class Objects
                                 ' One Insert statement is added per distinct value. The field name
                                 ' and the object's view name are written into the SQL text, while
                                 ' the value itself is passed as the numbered parameter.
-                                externalToSystemIDSinceCleanupTsql += "Insert Into @IDTable ([ID], [ExternalID]) Select [ID], [" & externalfield.Name & "] From vw" & obj.Name & " Where [" & externalfield.Name & "]=@ExternalID_" & i & ";"
+                                externalToSystemIDSql += "Insert Into @IDTable ([ID], [ExternalID]) Select [ID], [" & externalfield.Name & "] From vw" & obj.Name & " Where [" & externalfield.Name & "]=@ExternalID_" & i & ";"
                                 externalIDToSystemIDMap.Add("@ExternalID_" & i, fieldValue.Value.ToString)
                             End If
                         End If
@@ -668,12 +668,12 @@ Partial Public Class Objects
         Next
 
         ' The final Select returns every pair gathered by the Insert statements.
-        externalToSystemIDSinceCleanupTsql += "Select * From @IDTable;"
+        externalToSystemIDSql += "Select * From @IDTable;"
 
         resultTable = New DataTable()
         Try
             _connection.Open()
-            Dim command As New SqlCommand(externalToSystemIDSinceCleanupTsql, _connection)
+            Dim command As New SqlCommand(externalToSystemIDSql, _connection)
             command.CommandTimeout = _sqlCommandTimeout
             command.Parameters.Clear()
             If externalIDToSystemIDMap IsNot Nothing Then

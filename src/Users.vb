@@ -1890,17 +1890,17 @@ Public Class Users
                         ' Without ManageCallCenter, the editor is limited to users in their
                         ' own call centre plus those in CallCenterAccesses.
                         If Not userbo.HasPermission(Enums.Permissions.ManageCallCenter) Then
-                            Dim calLCenterList As New List(Of String)()
+                            Dim callCenterList As New List(Of String)()
                             ' The editor's own CallCenterID is always added, even when it is
                             ' 0, so the list is never empty and the condition is always
                             ' applied. For example, call centre 3 with accesses to 5 and 8
                             ' gives "CallCenterID In (3,5,8)".
-                            calLCenterList.Add(userbo.CallCenterID)
+                            callCenterList.Add(userbo.CallCenterID)
                             For Each callcenteraccessitem As CallCenterAccess In userbo.CallCenterAccesses
-                                calLCenterList.Add(callcenteraccessitem.CallCenterID)
+                                callCenterList.Add(callcenteraccessitem.CallCenterID)
                             Next
-                            If calLCenterList.Count > 0 Then
-                                conditionList.Add("CallCenterID In (" & String.Join(",", calLCenterList.ToArray()) & ")")
+                            If callCenterList.Count > 0 Then
+                                conditionList.Add("CallCenterID In (" & String.Join(",", callCenterList.ToArray()) & ")")
                             End If
                         End If
                         Dim dt As DataTable = GetUsers("*", String.Join(" And ", conditionList.ToArray()), conditionParams)
