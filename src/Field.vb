@@ -536,10 +536,9 @@ Public Class Field
     Public Function GetTranslatedLabel(translateToLanguageID As Integer) As String
 
         ' The lookup runs only while the stored value is empty or blank, or was stored for another
-        ' language: if _label is "Name" and
-        ' there is no translation, "Name" is stored and returned from then on; if _label is also
-        ' empty and no translation exists, the stored value stays empty and every call queries
-        ' again.
+        ' language: if _label is "Name" and there is no translation, "Name" is stored and returned
+        ' for that language from then on; if _label is also empty and no translation exists, the
+        ' stored value stays empty and every call queries again.
         If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLabelLanguageID <> translateToLanguageID Then
             _translatedLabel = _label
             _translatedLabelLanguageID = translateToLanguageID

@@ -326,9 +326,9 @@ Public Class Validation
     End Sub
 
     Private _translatedLabel As String = ""
-    Private _translatedLanguageID As Integer? = Nothing
+    Private _translatedLanguageID As Integer = 0
     Public Function GetTranslatedLabel(ByVal translateToLanguageID As Integer) As String
-        If Len(Trim(_translatedLabel)) = 0 OrElse Not _translatedLanguageID.HasValue OrElse _translatedLanguageID.Value <> translateToLanguageID Then
+        If Len(Trim(_translatedLabel)) = 0 OrElse _translatedLanguageID <> translateToLanguageID Then
             _translatedLanguageID = translateToLanguageID
             _translatedLabel = _label
             Dim ids As New List(Of Integer)
