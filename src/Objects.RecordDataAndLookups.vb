@@ -691,6 +691,8 @@ Partial Public Class Objects
             If _connection.State = ConnectionState.Open Then
                 _connection.Close()
             End If
+            ' A failed lookup is not an empty one: the caller would insert records that exist.
+            Throw
         End Try
 
         Dim rethash As New Hashtable

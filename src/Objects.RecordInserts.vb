@@ -156,8 +156,8 @@ Partial Public Class Objects
                 Next
             End If
         Next
-        ' Each batch runs on its own connection with no transaction spanning batches, so every
-        ' batch commits or fails independently.
+        ' Each batch runs on its own connection in its own transaction, with no transaction
+        ' spanning batches, so every batch commits or fails as a whole, independently.
         For Each batchID As Integer In sqlInsertStatements.Keys
             Dim sqlStatements As List(Of String) = CType(sqlInsertStatements(batchID), List(Of String))
             Dim paramHash As Hashtable = CType(sqlParameters(batchID), Hashtable)
@@ -179,8 +179,9 @@ Partial Public Class Objects
                         End If
                         ' The table variable is declared first so that every statement in the
                         ' batch can insert into it. The final SELECT is the only statement that
-                        ' produces rows, so it alone fills dt.
-                        command.CommandText = "Declare @InsertedIDTable Table ([ObjectID] int, [RecordID] int, [TransactionID] int, [IsSuccess] bit, [Message] nvarchar(4000), [InsertedGroupID] int);" & String.Join("", sqlStatements.ToArray) & "Select * From @InsertedIDTable;"
+                        ' produces rows, so it alone fills dt. With XACT_ABORT an insert that fails
+                        ' rolls back the batch's earlier inserts too.
+                        command.CommandText = "Set XACT_ABORT On;Declare @InsertedIDTable Table ([ObjectID] int, [RecordID] int, [TransactionID] int, [IsSuccess] bit, [Message] nvarchar(4000), [InsertedGroupID] int);Begin Transaction;" & String.Join("", sqlStatements.ToArray) & "Commit Transaction;Select * From @InsertedIDTable;"
                         Dim da As New SqlDataAdapter
                         da.SelectCommand = command
                         da.Fill(dt)
@@ -209,9 +210,9 @@ Partial Public Class Objects
                     If _connection.State = ConnectionState.Open Then
                         _connection.Close()
                     End If
-                    ' A failure returns at once, so later batches are never run. Batches that
-                    ' already ran stay in the database, and their records are not included in the
-                    ' returned item.
+                    ' A failure returns at once, so later batches are never run. The failed batch
+                    ' leaves no rows; batches that already ran stay in the database, and their
+                    ' records are not included in the returned item.
                     Return New Libraries.ReturnItem(False, ex.ToString, 0)
                 End Try
             End If

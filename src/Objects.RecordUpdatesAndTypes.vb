@@ -134,7 +134,8 @@ Partial Public Class Objects
                             Next parameter
                         End If
 
-                        mysqlcommand.CommandText = "Declare @InsertedIDTable Table ([ObjectID] int, [RecordID] int, [TransactionID] int, [IsSuccess] bit, [Message] nvarchar(4000));" & String.Join("", mysql.ToArray()) & "Select * From @InsertedIDTable;"
+                        ' With XACT_ABORT an update that fails rolls back the batch's earlier updates too.
+                        mysqlcommand.CommandText = "Set XACT_ABORT On;Declare @InsertedIDTable Table ([ObjectID] int, [RecordID] int, [TransactionID] int, [IsSuccess] bit, [Message] nvarchar(4000));Begin Transaction;" & String.Join("", mysql.ToArray()) & "Commit Transaction;Select * From @InsertedIDTable;"
 
                         Dim mysqladapter As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter()
                         mysqladapter.SelectCommand = mysqlcommand

@@ -145,6 +145,10 @@ Partial Public Class Objects
             End If
             Dim ebal As New Errors(_connectionString, _currentuserID)
             ebal.InsertError(e, True)
+            ' Like a step that fails, the failure is reported and the transaction ends as an error.
+            result.Value = False
+            result.AddMessage(ex.Message)
+            Call New Transactions(_connectionString, _currentuserID).CompleteTransaction(transactionID, True)
         End Try
 
         Return result

@@ -405,8 +405,9 @@ Partial Public Class Objects
         Dim criteriavalidations As New Hashtable 'validationID - criteria
         ' One parameter set is shared by every rule of every record, because all conditions
         ' run in a single command. Parameter names carry the rule's criteria ID and the
-        ' running counter c_.
+        ' running counter c_, which is shared too, so no two records or rules reuse a name.
         Dim parameters_ As New Hashtable
+        Dim c_ As Integer = 0
         Dim criterias_ As New Criterias(_connectionString, _currentuserID)
 
         For Each objectID As Integer In recordIDs.Keys
@@ -429,12 +430,10 @@ Partial Public Class Objects
                             Dim _technical_criteria As String = criterias_.GetEvaluatedCriteria(validationrow("criteriaID"), _criterias, _parameters)
 
                             Dim _criteria As New List(Of String)
-                            ' c_ is declared per rule, not per condition, so it keeps rising
-                            ' across all conditions and passes of one rule. For example, the
-                            ' third placeholder made for criteria 12 is
-                            ' "@validationparam_12_3", even if it belongs to the second
-                            ' condition.
-                            Dim c_ As Integer = 0
+                            ' c_ keeps rising across all conditions and passes of every rule and
+                            ' record. For example, the third placeholder made is
+                            ' "@validationparam_12_3" for criteria 12, even if it belongs to the
+                            ' second condition.
                             For Each criteria_ As String In _criterias
                                 'fieldvalues is a shortcut to the value in the table(s)
                                 'Check on adding records
@@ -549,12 +548,16 @@ Partial Public Class Objects
                             ' "@validationparam_12_1>1000" and "@validationparam_12_2=''" are
                             ' joined as "@validationparam_12_1>1000 And
                             ' @validationparam_12_2=''". The entry is keyed by the rule's ID,
-                            ' not its criteria ID.
-                            criteriavalidations.Add(validationrow("ID").ToString, String.Join(" " & _technical_criteria & " ", _criteria.ToArray))
+                            ' not its criteria ID; a rule met by several records joins their
+                            ' conditions with Or, so it fails when any record fails it.
+                            Dim condition_ As String = String.Join(" " & _technical_criteria & " ", _criteria.ToArray)
+                            If criteriavalidations.ContainsKey(validationrow("ID").ToString) Then condition_ = "(" & criteriavalidations(validationrow("ID").ToString) & ") Or (" & condition_ & ")"
+                            criteriavalidations(validationrow("ID").ToString) = condition_
                             ' The evaluator's own parameters are copied into the shared set so
-                            ' they travel with the single batch command.
+                            ' they travel with the single batch command; a criteria evaluated
+                            ' for several records adds them once.
                             For Each key As String In _parameters.Keys
-                                parameters_.Add(key, _parameters(key))
+                                If Not parameters_.ContainsKey(key) Then parameters_.Add(key, _parameters(key))
                             Next
                         End If
                     Next

@@ -139,11 +139,11 @@ Public Class ReportViewFieldAssignments
     ''' <summary>
     ''' Inserts one row and returns its new identity. reportviewID, fieldID and order of 0 or
     ''' less are stored as NULL, so order 0 becomes NULL while order 3 stays 3. The aggregate
-    ''' function goes in as a string to a column named aggregateFunction, and no date columns
-    ''' are set here.
+    ''' function is given by name and stored as its aggregateFunctionID (NULL for an unknown
+    ''' or empty name), and no date columns are set here.
     ''' </summary>
     Public Function InsertReportViewFieldAssignment(ByVal reportviewID As Integer, ByVal fieldID As Integer, ByVal order As Integer, ByVal aggregateFunction As String, ByVal [alias] As String, ByVal showInnerChart As Boolean) As ReturnItem
-        Dim sSql As String = "Insert Into [ReportViewFieldAssignment] (createdByID,lastModifiedByID,reportviewID,fieldID,[order],aggregateFunction,[alias],showInnerChart) Values (@createdByID,@lastModifiedByID,@reportviewID,@fieldID,@order,@aggregateFunction,@alias,@showInnerChart);"
+        Dim sSql As String = "Insert Into [ReportViewFieldAssignment] (createdByID,lastModifiedByID,reportviewID,fieldID,[order],aggregateFunctionID,[alias],showInnerChart) Values (@createdByID,@lastModifiedByID,@reportviewID,@fieldID,@order,(Select ID From [AggregateFunction] Where name=@aggregateFunction),@alias,@showInnerChart);"
         _connection.Open()
         Dim command As New SqlCommand(sSql, _connection)
         command.CommandTimeout = _sqlCommandTimeout

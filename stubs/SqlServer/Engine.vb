@@ -117,6 +117,7 @@ Public Class Batch
     Private ReadOnly tableVars As New Dictionary(Of String, String)    ' "@t" (lower case) -> temp table
     Private scopeIdentity As Object = DBNull.Value
     Private rowCount As Long        ' @@ROWCOUNT: the rows the last statement read or changed
+    Private tranDepth As Integer    ' open BEGIN TRANSACTIONs, each a SQLite savepoint
     Public ReadOnly Results As New List(Of ResultSet)
     Public Current As String          ' the statement running (for the schema script's error message)
     Private Shared counter As Integer
@@ -138,6 +139,12 @@ Public Class Batch
                 RunStatement(s)
             Next
             Current = Nothing
+        Catch When tranDepth > 0
+            ' an error undoes the open transaction, as SQL Server does under SET XACT_ABORT ON
+            For i = 1 To tranDepth
+                Catalog.Exec(db, "ROLLBACK TO tsql_tran; RELEASE tsql_tran")
+            Next
+            Throw
         Finally
             For Each t In tableVars.Values
                 Catalog.Exec(db, "DROP TABLE IF EXISTS temp." & QuoteName(t))
@@ -184,6 +191,10 @@ Public Class Batch
             Catalog.Exec(db, "CREATE TABLE " & QuoteName(s(open - 1).Text) & ColumnDefs(s, open))
         ElseIf first.IsWord("EXEC", "EXECUTE") Then
             Execute(s)
+        ElseIf first.IsWord("BEGIN") AndAlso s.Count > 1 AndAlso s(1).IsWord("TRAN", "TRANSACTION") Then
+            Catalog.Exec(db, "SAVEPOINT tsql_tran") : tranDepth += 1
+        ElseIf first.IsWord("COMMIT") AndAlso tranDepth > 0 Then
+            Catalog.Exec(db, "RELEASE tsql_tran") : tranDepth -= 1
         ElseIf first.IsWord("BEGIN", "END", "PRINT", "USE", "ALTER", "GRANT", "COMMIT", "ROLLBACK") Then
             ' nothing to do in the stand-in
         Else

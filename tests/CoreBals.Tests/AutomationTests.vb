@@ -152,6 +152,13 @@ Public Class AutomationTests
         Assert.True(organizations.UpdateOrganization(tx, org).Value)
         Assert.Equal(0, queued(tx))
 
+        ' A record gone before its transaction ends: the end fails and closes the transaction as an error.
+        tx = objects.BeginTransaction("insert gone")
+        Dim goneID As Integer = organizations.InsertOrganization(tx, NewOrg("Gone50", "C50")).RecordID
+        Assert.True(objects.DeletePermanentObjectRecords(objects.GetIdByName("Organization"), New List(Of Integer) From {goneID}).Value)
+        Assert.False(objects.EndTransaction(tx).Value)
+        Assert.True(New Transaction(tx, cs, 1).IsError)
+
         ' Transaction 0 runs no automation.
         Assert.Null(objects.InitiateTransactionProcess(0, objects.GetIdByName("Organization"), id, Objects.ActionEvents.Update))
         Assert.True(organizations.UpdateOrganization(0, org).Value)

@@ -29,6 +29,9 @@ Public Class LibraryTests
     Public Sub TextHelpersCleanAndFormat()
         Assert.Equal("Hello<br/>World", Tools.ParseHTMLString("<html><body><p>Hello</p><script>x()</script><br>World</body></html>", Tools.StringType.Text).Replace("<br/><br/>", "<br/>").TrimStart("<br/>".ToCharArray()))
         Assert.Equal("<b>x</b>", Tools.ParseHTMLString("<link rel='a'><b>x</b>", Tools.StringType.HTML))
+        ' Blocks that span lines go, each on its own; self-closing breaks stay breaks.
+        Assert.Equal("<b>x</b>", Tools.ParseHTMLString("<script>a()</script><b>x</b><script>" & vbLf & "b()" & vbLf & "</script>", Tools.StringType.HTML))
+        Assert.Equal("a<br/>b<br/>c", Tools.ParseHTMLString("a<br/>b<br />c", Tools.StringType.Text))
         Assert.Equal("(416) 555-0123", Tools.GetFormattedPhone("416-555-0123"))
         Assert.Equal("416.555.0123", Tools.GetFormattedPhone("416.555.0123"))
         Assert.Equal("416", Tools.GetPhoneAreaCode("(416) 555-0123"))
@@ -44,6 +47,7 @@ Public Class LibraryTests
         Assert.Equal("C", Tools.GetNextCharacter("B"c))
         Assert.Equal("ZA", Tools.GetNextCharacter("Z"c))
         Assert.Equal("x-Y-x", Tools.ReplaceString("x-y-x", "Y", "Y"))
+        Assert.Equal("v10.2 at $0.99", Tools.ReplaceString(Tools.ReplaceString("v10.0 at {#P#}", ".0", ".2"), "{#p#}", "$0.99"))
     End Sub
 
     <Fact>

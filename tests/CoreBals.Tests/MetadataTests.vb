@@ -143,6 +143,10 @@ Public Class MetadataTests
         ' On update the stored values fill in what was not sent.
         Assert.False(o.ValidateRecordFieldValues(Values("Organization", okID, "ID", okID, "code", "REFUSED"), Objects.ActionEvents.Update).Value)
         Assert.True(o.ValidateRecordFieldValues(Values("Organization", okID, "ID", okID, "name", "Still fine"), Objects.ActionEvents.Update).Value)
+        ' Two records checked in one batch each meet the rule.
+        Dim pair As List(Of Objects.RecordFieldValue) = Values("Organization", 1, "ID", 0, "name", "Pair 1", "code", "P-1")
+        pair.AddRange(Values("Organization", 2, "ID", 0, "name", "Pair 2", "code", "REFUSED"))
+        Assert.Equal({"The code REFUSED is not allowed."}, o.InsertObjectRecords(pair).GetMessages())
         Assert.True(New Validations(cs, 1).DeleteValidation(ruleID).Value)
 
         ' A rule may test a field of the record a lookup points at: tasks of the administrator.
@@ -223,6 +227,18 @@ Public Class MetadataTests
         Assert.Equal(1, CInt(TestServer.Execute(cs, "Select Count(*) From [SystemJobRecordAccess] Where objectID=" & orgID & " And recordID=" & betaID & " And processImmediately=0")))
         ' Updating a record that is gone reports it as not updated.
         Assert.False(o.UpdateObjectRecords(Values("Organization", betaID, "ID", betaID, "name", "Gone")).GetRecords().Single().IsSuccess)
+
+        ' A write batch that fails part-way leaves none of its rows written.
+        TestServer.Execute(cs, "Create Unique Index uxOrganizationDup On [Organization] (code) Where code='DUP'")
+        Dim dup As List(Of Objects.RecordFieldValue) = Values("Organization", 1, "ID", 0, "name", "Dup 1", "code", "DUP")
+        dup.AddRange(Values("Organization", 2, "ID", 0, "name", "Dup 2", "code", "DUP"))
+        Assert.False(o.InsertObjectRecords(dup).Value)
+        Assert.Empty(Names(o.GetObjectRecords("Organization", "*", "code=@c", New Hashtable From {{"@c", "DUP"}})))
+        Dim pair() As Integer = {Insert("Organization", "ID", 0, "name", "Dup 3"), Insert("Organization", "ID", 0, "name", "Dup 4")}
+        dup = Values("Organization", pair(0), "ID", pair(0), "code", "DUP")
+        dup.AddRange(Values("Organization", pair(1), "ID", pair(1), "code", "DUP"))
+        Assert.False(o.UpdateObjectRecords(dup).Value)
+        Assert.Empty(Names(o.GetObjectRecords("Organization", "*", "code=@c", New Hashtable From {{"@c", "DUP"}})))
     End Sub
 
     <Fact>

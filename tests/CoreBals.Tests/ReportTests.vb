@@ -153,7 +153,7 @@ Public Class ReportTests
         Assert.Equal("Names", fa.Alias)
         Assert.Equal(id, fa.ReportViewID)
         Assert.True(fa.ShowInnerChart)
-        Assert.Equal("Count", bal.GetReportViewFieldAssignment(a.RecordID)("aggregateFunction"))
+        Assert.Equal("Count", New AggregateFunction(fa.AggregateFunctionID, cs, 1).Name)
         Assert.Equal(b.RecordID, bal.GetIdByGuID(New ReportViewFieldAssignment(b.RecordID, cs, 1).GuID))
 
         Assert.True(bal.UpdateReportViewFieldAssignment(a.RecordID, id, fa.FieldID, 3, 5, "Org names", False).Value)

@@ -48,20 +48,19 @@ Public Class Tools
         s = Regex.Replace(s, "(<( )*(/)( )*body( )*>)", String.Empty, RegexOptions.IgnoreCase)
 
         ' Head, script and style tags are first reduced to bare tags so the removal pattern can
-        ' match them. Without Singleline, "." does not cross line breaks, so only blocks that open
-        ' and close on one line are removed. Because the match is greedy, it runs from the first
-        ' opening tag to the last closing tag on that line.
+        ' match them. With Singleline, "." crosses line breaks, so blocks spanning several lines
+        ' are removed too; the lazy match ends each block at its own closing tag.
         s = Regex.Replace(s, "<( )*head([^>])*>", "<head>", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "(<( )*(/)( )*head( )*>)", "</head>", RegexOptions.IgnoreCase)
-        s = Regex.Replace(s, "(<head>).*(</head>)", String.Empty, RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "(<head>).*?(</head>)", String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
         s = Regex.Replace(s, "<( )*script([^>])*>", "<script>", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "(<( )*(/)( )*script( )*>)", "</script>", RegexOptions.IgnoreCase)
-        s = Regex.Replace(s, "(<script>).*(</script>)", String.Empty, RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "(<script>).*?(</script>)", String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
         s = Regex.Replace(s, "<( )*style([^>])*>", "<style>", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "(<( )*(/)( )*style( )*>)", "</style>", RegexOptions.IgnoreCase)
-        s = Regex.Replace(s, "(<style>).*(</style>)", String.Empty, RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "(<style>).*?(</style>)", String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
         If contentType = StringType.Text Then
             ' s1 is only copied back into s after every replacement has succeeded. If any step
@@ -70,10 +69,10 @@ Public Class Tools
             Try
                 Dim s1 As String = s
                 s1 = Regex.Replace(s1, "<( )*td([^>])*>", String.Empty, RegexOptions.IgnoreCase)
-                ' A br tag followed by a newline is reduced to the tag alone first, so the next
-                ' step turns it into one line break instead of two.
-                s1 = Regex.Replace(s1, "<( )*br( )*>" & Environment.NewLine, "<br>", RegexOptions.IgnoreCase)
-                s1 = Regex.Replace(s1, "<( )*br( )*>", Environment.NewLine, RegexOptions.IgnoreCase)
+                ' A br tag, self-closing or not, followed by a newline is reduced to the tag alone
+                ' first, so the next step turns it into one line break instead of two.
+                s1 = Regex.Replace(s1, "<( )*br( )*(/)?>" & Environment.NewLine, "<br>", RegexOptions.IgnoreCase)
+                s1 = Regex.Replace(s1, "<( )*br( )*(/)?>", Environment.NewLine, RegexOptions.IgnoreCase)
                 ' Opening li, div, tr and p tags become line breaks. The p pattern also matches
                 ' any tag whose name starts with p, such as pre. Closing tags are left for the
                 ' catch-all removal below.
@@ -119,12 +118,11 @@ Public Class Tools
 
     Public Shared Function ReplaceString(ByVal value As String, ByVal s1 As String, ByVal s2 As String) As String
         Try
-            ' Only "[" is escaped, so any other regex metacharacter in s1 keeps its special
-            ' meaning, and matching ignores case. Matches are replaced left to right in one pass
-            ' and do not overlap. If the pattern fails to build, the literal Replace fallback is
-            ' case-sensitive by default.
-            Dim pattern As New Regex(Replace(s1, "[", "\["), RegexOptions.IgnoreCase)
-            value = pattern.Replace(value, s2)
+            ' s1 and s2 are escaped, so they are taken as plain text, and matching ignores case.
+            ' Matches are replaced left to right in one pass and do not overlap. If the pattern
+            ' fails to build, the literal Replace fallback is case-sensitive by default.
+            Dim pattern As New Regex(Regex.Escape(s1), RegexOptions.IgnoreCase)
+            value = pattern.Replace(value, s2.Replace("$", "$$"))
             Return value
         Catch ex As Exception
             Return Replace(value, s1, s2)
